@@ -1,0 +1,291 @@
+Imports Firebase.Database.Streaming
+Imports FireBaseClient
+Imports MELDAREL.L4ToGrpc.L4ToGrpc
+Imports Localization
+Imports ExceptionHandling
+
+Namespace MELDAREL.velneVia.L4ToGrpc
+Partial Public Class MainForm
+    Inherits Form
+
+
+    Private Async Function ProcessDeviceAsync(ByVal stage As ConnectionStage) As Task
+
+        If Me.InvokeRequired Then
+
+            ' Marshals the call onto the UI thread. Invoke only waits until the async lambda
+            ' reaches its first Await, so the caller's await finishes before this stage is done.
+            Me.Invoke(New Callback(Async Sub() Await Me.ProcessDeviceAsync(stage)))
+            Return
+
+        End If
+
+        Me._currentState = stage
+
+        Select Case stage
+
+            Case ConnectionStage.ScanningForCoreService
+
+                If Me._grpcClient IsNot Nothing Then
+
+                    Await Task.Run(Sub() Me.ReloadDevices())
+
+                    ' Handlers are detached before the disconnect, so no discovery events reach a
+                    ' client that is being disposed. Errors from detaching are ignored.
+                    Try
+                        RemoveHandler Me._grpcClient.DeviceConnectDiscovered, AddressOf Me.OnDeviceDiscovered
+                    Catch ex As Exception
+                    End Try
+                    Try
+                        RemoveHandler Me._grpcClient.DeviceConnectDiscoveredAll, AddressOf Me.SyncDiscoveredDevices
+                    Catch ex As Exception
+                    End Try
+
+                    Await Me._grpcClient.DisconnectFromCoreService()
+                    Await Task.Run(Sub() Me.DisposeClient())
+
+                    Me._grpcClient = Nothing
+                    Me._discoveredDevices.Clear()
+                    Me.RequestRefresh()
+
+                End If
+
+                ' This is always true here, because the block above sets the old client to
+                ' Nothing. Each scan therefore starts with a new client and a single set of
+                ' handlers.
+                If Me._grpcClient Is Nothing Then
+
+                    Me._grpcClient = New L4ToGrpcClient()
+                    AddHandler Me._grpcClient.DeviceConnectDiscovered, AddressOf Me.OnDeviceDiscovered
+                    AddHandler Me._grpcClient.DeviceConnectDiscoveredAll, AddressOf Me.SyncDiscoveredDevices
+                End If
+
+                Await Task.Run(Sub() Me.ReloadSystems())
+                Await Task.Run(Sub() Me.ClearCaches())
+
+                Me.ScheduleRefresh()
+
+                ' Clearing the account means returning to login always drops the current sign-in.
+                Me._userAuth = Nothing
+                Me.GetCoreSystemsForm().Hide()
+                Me.GetCoreConnectionForm().Hide()
+                Me.GetAccountSelectForm().Hide()
+                Me.HideOverlay()
+
+                Me.GetUserLoginForm().ResetForm()
+                Me.GetUserLoginForm().Show()
+                Me.GetUserLoginForm().Focus()
+
+            Case ConnectionStage.SelectingUserAccount
+
+                Me.GetUserLoginForm().Hide()
+                Me.GetCoreSystemsForm().Hide()
+                Me.GetCoreConnectionForm().Hide()
+                Me.HideOverlay()
+
+                Me._userAuth = Nothing
+                Me.GetAccountSelectForm().Show()
+                Me.GetAccountSelectForm().Focus()
+
+            Case ConnectionStage.ConnectDialogCorePortal
+
+                Me.GetAccountSelectForm().Hide()
+                Me.GetCoreConnectionForm().Hide()
+                Me.GetUserLoginForm().Hide()
+
+                Dim psUser As String
+                Dim psEmail As String
+                Dim psParent As String
+
+                If Me._userAuth IsNot Nothing Then
+
+                    psUser = Me._userAuth.userName
+                    psEmail = String.Empty
+                    psParent = If(String.IsNullOrEmpty(Me._userAuth.partnerName), String.Empty, Me._userAuth.partnerName)
+
+                    ' Non-empty server values replace the local ones. If the lookup fails, the
+                    ' local values are kept.
+                    Try
+
+                        Dim psUserOnServer = Await Me.GetUserAsync(Me._userAuth.userUid)
+
+                        If psUserOnServer IsNot Nothing Then
+
+                            If Not String.IsNullOrEmpty(psUserOnServer.name) Then psUser = psUserOnServer.name
+                            If Not String.IsNullOrEmpty(psUserOnServer.email) Then psEmail = psUserOnServer.email
+                            If Not String.IsNullOrEmpty(psUserOnServer.parentName) Then psParent = psUserOnServer.parentName
+
+                        End If
+                    Catch ex As Exception
+
+                    End Try
+
+
+                    ' Empty values are shown as the StringTable placeholder text rather than as
+                    ' blank labels.
+                    Me.GetCoreSystemsForm().lblUserName.Text = If(String.IsNullOrEmpty(psUser), StringTable.GetText57(), psUser)
+                    Me.GetCoreSystemsForm().lblUserEmail.Text = If(String.IsNullOrEmpty(psEmail), StringTable.GetText57(), psEmail)
+                    Me.GetCoreSystemsForm().lblPartnerName.Text = If(String.IsNullOrEmpty(psParent), StringTable.GetText57(), psParent)
+                    Me.GetCoreSystemsForm().lblUserProfile.Text = If(String.IsNullOrEmpty(Me._userAuth.userProfile), String.Empty, Me._userAuth.userProfile)
+
+                Else
+
+                    ' Without a stored account, the email comes from the login box. The profile
+                    ' comes from the server, or is left empty if that call fails.
+                    Me.GetCoreSystemsForm().lblUserName.Text = StringTable.GetText57()
+                    Me.GetCoreSystemsForm().lblUserEmail.Text = Me.GetUserLoginForm().txtEmail.Text
+                    Me.GetCoreSystemsForm().lblPartnerName.Text = StringTable.GetText57()
+
+                    Try
+
+                        Dim profileOnServer = Await Me.GetUserProfileAsync()
+                        Me.GetCoreSystemsForm().lblUserProfile.Text = profileOnServer.ToString
+
+                    Catch ex As Exception
+
+                        Me.GetCoreSystemsForm().lblUserProfile.Text = String.Empty
+
+                    End Try
+
+                End If
+
+                ' ListenPort is period plus offset, e.g. period 5000 and offset 20 give 5020.
+                ' Convert.ToUInt16 throws OverflowException if the sum is outside 0 to 65535, and
+                ' nothing in this method catches it.
+                Dim hearthConfig = Await Me.GetHeartBeatConfigAsync()
+                Me.RemotePort = hearthConfig.period
+                Me.ClientCount = hearthConfig.offset
+                Me.ListenPort = Convert.ToUInt16(hearthConfig.period + hearthConfig.offset)
+
+                Me.SubscribeHeartBeatConfig(New Action(Of String, Object, FirebaseEventType)(AddressOf Me.OnPortSettingChanged))
+                ' Rows from a previous account are removed before the connection check and the
+                ' subscription that follow.
+                Me.GetCoreSystemsForm().dgvSystems.Rows.Clear()
+                Await Me.CheckConnectionAsync2()
+                Await Me.SubscribeHeartBeatConfig(New Action(Of String, FireBaseClient.System, FirebaseEventType)(AddressOf Me.OnSystemChangedAsync))
+
+                Me.GetCoreSystemsForm().Show()
+                Me.HideOverlay()
+
+            Case ConnectionStage.DisplayingSystems
+
+                Me.GetCoreConnectionForm().lblCoreName.Text = Me._connectionInfo.CoreName
+                Me.GetCoreConnectionForm().lblSystemAccount.Text = If(String.IsNullOrEmpty(Me._connectionInfo.SystemAccount), StringTable.GetText57(), Me._connectionInfo.SystemAccount)
+                Me.GetCoreConnectionForm().lblSerialNumber.Text = Me._connectionInfo.SerialNumber
+                Me.GetCoreConnectionForm().lblModel.Text = Me._connectionInfo.Model
+
+                ' Model and Profile must not be Nothing, because ToLower on Nothing throws.
+                ' Matching ignores case.
+                If Me._connectionInfo.Model.ToLower() = StringTable.GetText466().ToLower() Then
+                    Me.GetCoreConnectionForm().pnlModelOptions.Visible = True
+                Else
+                    Me.GetCoreConnectionForm().pnlModelOptions.Visible = False
+                End If
+
+                Me.GetCoreConnectionForm().lblProject.Text = Me._connectionInfo.Project
+                Me.GetCoreConnectionForm().lblCountry.Text = Me._connectionInfo.Country
+                Me.GetCoreConnectionForm().lblLocation.Text = Me._connectionInfo.Location
+                Me.GetCoreConnectionForm().lblUser.Text = Me._connectionInfo.User
+                Me.GetCoreConnectionForm().lblUserAccount.Text = If(String.IsNullOrEmpty(Me._connectionInfo.UserAccount), StringTable.GetText57(), Me._connectionInfo.UserAccount)
+                Me.GetCoreConnectionForm().lblProfile.Text = Me._connectionInfo.Profile
+
+                ' Profile is compared with the lower-cased enum names, so the match ignores case.
+                Dim isManufacturer As Boolean = Me._connectionInfo.Profile.ToLower() = FireBaseClient.UserProfile.Manufacturer.ToString().ToLower()
+
+                If isManufacturer Then
+                    Me.GetCoreConnectionForm().colManufacturer.Visible = True
+                    Me.GetCoreConnectionForm().pnlManufacturer.Visible = True
+                Else
+                    Me.GetCoreConnectionForm().colManufacturer.Visible = False
+                    Me.GetCoreConnectionForm().pnlManufacturer.Visible = False
+                End If
+
+                ' These four roles get the Configure button; every other role has it hidden and
+                ' disabled.
+                If Me._connectionInfo.Profile.ToLower() = FireBaseClient.UserProfile.Manufacturer.ToString().ToLower() OrElse
+                    Me._connectionInfo.Profile.ToLower() = FireBaseClient.UserProfile.Superadmin.ToString().ToLower() OrElse
+                    Me._connectionInfo.Profile.ToLower() = FireBaseClient.UserProfile.Administrator.ToString().ToLower() OrElse
+                    Me._connectionInfo.Profile.ToLower() = FireBaseClient.UserProfile.Installer.ToString().ToLower() Then
+
+                    Me.GetCoreConnectionForm().btnConfigure.Visible = True
+                    Me.GetCoreConnectionForm().btnConfigure.Enabled = True
+                Else
+                    Me.GetCoreConnectionForm().btnConfigure.Visible = False
+                    Me.GetCoreConnectionForm().btnConfigure.Enabled = False
+                End If
+
+                ' Runs after the visibility changes above, so it works on the final set of shown
+                ' controls.
+                Me.GetCoreConnectionForm().AdjustControlsWidthByProfile(isManufacturer)
+                Me.GetCoreConnectionForm().UpdateScrollBarVisibility()
+
+                Await Task.Run(Sub() Me.ReloadGroups())
+
+                Me.GetCoreSystemsForm().Hide()
+                Me.GetUserLoginForm().Hide()
+
+                ' Needs the client created during ScanningForCoreService. If that stage has not
+                ' run first, _grpcClient is Nothing here.
+                Me._grpcClient.StartDiscoverDeviceConnect()
+
+                Me.GetCoreConnectionForm().Show()
+
+            Case ConnectionStage.FromSystemsToDashboard
+
+                Await Me.SignInAsync()
+
+                Me.HideOverlay()
+                Me.InitializeGrpcClient()
+
+                ' Both stored values must be non-empty; otherwise the flow returns to the login
+                ' stage. If SignInWithCredentialsAsync returns False, no stage change happens
+                ' here.
+                If Not Me._sessionState.Left = String.Empty AndAlso Not Me._sessionState.Right = String.Empty Then
+
+                    If Await Me.SignInWithCredentialsAsync(Me._sessionState.Left, Me._sessionState.Right) Then
+
+                        If Me._userAuth IsNot Nothing Then
+                            ' Set before the profile query below, so the query runs against the
+                            ' signed-in account, or against none.
+                            Me._firebaseClient.SelectedUserUid = Me._userAuth.userUid
+                        Else
+                            Me._firebaseClient.SelectedUserUid = Nothing
+                        End If
+
+                        Select Case Await Me.GetUserProfileAsync()
+
+                            Case FireBaseClient.UserProfile.Manufacturer, FireBaseClient.UserProfile.Superadmin,
+                            FireBaseClient.UserProfile.Administrator, FireBaseClient.UserProfile.Installer
+
+                                ' Only these four roles go on to the systems screen; every other
+                                ' role is sent back to the login stage.
+                                Me.GetCoreSystemsForm().SetPreserveFilter()
+                                Me.ShowOverlay(StringTable.GetText463())
+                                ' The short delay and DoEvents let the overlay paint before the
+                                ' long systems load. ConnectDialogCorePortal hides it again when
+                                ' it finishes.
+                                Await Task.Delay(50)
+                                Application.DoEvents()
+                                Await Me.ProcessDeviceAsync(ConnectionStage.ConnectDialogCorePortal)
+
+                            Case Else
+
+                                Await Me.ProcessDeviceAsync(ConnectionStage.ScanningForCoreService)
+
+                        End Select
+
+                    End If
+
+                Else
+
+                    Await Me.ProcessDeviceAsync(ConnectionStage.ScanningForCoreService)
+
+                End If
+
+        End Select
+
+    End Function
+End Class
+
+
+End Namespace
