@@ -412,7 +412,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
                     if (timeSinceLastKeepAlive.TotalMilliseconds >= 5000.0 && _udpDataStreamUp && _dataStream != null)
                     {
                         // Enviar mensaje keepalive con flag Dummy = true
-                        var keepalive = new MELDAREL.velneVia.L4ToGrpc.Core.L4DataStream
+                        var keepalive = new Core.L4DataStream
                         {
                             Dummy = true,
                             Devaddr = _deviceAddr,

@@ -2810,7 +2810,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
             {
                 // Remove from in-progress set after a delay to allow retry to start
                 _ = Task.Delay(cENDPOINT_URL_CHECK_REQUEST_TIMEOUT_MS)
-                        .ContinueWith(_ => _streamsInReconnection.TryRemove(tcpStreamKey, out _));
+                        .ContinueWith(_ => _streamsInReconnection.TryRemove(tcpStreamKey, out bool _));
             }
         }
 

@@ -202,6 +202,9 @@ namespace MELDAREL.velneVia.L4ToGrpc
             
             /// <summary>Timeout de desconexión de Firebase en milisegundos</summary>
             public int DisconnectTimeoutMs { get; set; } = 2000; // 2 segundos
+
+            /// <summary>Dirección base de los servicios Firebase (Auth, Realtime Database, funciones)</summary>
+            public string Url { get; set; } = string.Empty;
         }
         
         /// <summary>

@@ -30,7 +30,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
         /// <summary>
         /// Verifica si el sistema operativo es Windows 11 o superior
         /// </summary>
-        /// <returns>True si es Windows 11/Server 2022 o superior, False en caso contrario</returns>
+        /// <returns>True si es Windows 11/Server 2022 o superior, o si no es Windows; False en caso contrario</returns>
         public static bool IsWindows11OrGreater()
         {
             try
@@ -40,9 +40,9 @@ namespace MELDAREL.velneVia.L4ToGrpc
                 // answer.
                 OperatingSystem os = Environment.OSVersion;
                 
-                // Solo verificar en Windows
+                // Solo verificar en Windows: any other OS passes the gate.
                 if (os.Platform != PlatformID.Win32NT)
-                    return false;
+                    return true;
                 
                 // Windows 11 y Windows Server 2022 tienen:
                 // - Build >= 22000
