@@ -213,16 +213,17 @@ namespace MELDAREL.velneVia.L4ToGrpc
         /// threads race on that first access.
         /// </summary>
         private static readonly Lazy<ProductionSettings> _instance = 
-            new Lazy<ProductionSettings>(() => new ProductionSettings());
+            new Lazy<ProductionSettings>(() => { var settings = new ProductionSettings(); settings.LoadFromFile(); return settings; });
         
         /// <summary>
         /// Private, so outside code reaches the settings only through Instance. Every section
         /// already holds its initializer defaults before LoadFromFile runs, so a missing or
-        /// unreadable file still leaves a usable object.
+        /// unreadable file still leaves a usable object. The JSON reader builds the file's copy
+        /// through it too, so the file is read by the Instance factory, not here.
         /// </summary>
+        [JsonConstructor]
         private ProductionSettings()
         {
-            LoadFromFile();
         }
         
         /// <summary>

@@ -24,7 +24,7 @@ Namespace ExceptionHandling
                 ' Draw the checkmark image manually
                 If e.Value Then
                     ' Centres a 12 x 12 image; a 40 x 20 cell at (0, 0) gets it at (14, 4).
-                    e.Graphics.DrawImage(ImageResources.Checkmark(), e.CellBounds.X + CInt(e.CellBounds.Width / 2) - 6, e.CellBounds.Y + CInt(e.CellBounds.Height / 2) - 6, 12, 12)
+                    e.Graphics.DrawImage(My.Resources.Checkmark(), e.CellBounds.X + CInt(e.CellBounds.Width / 2) - 6, e.CellBounds.Y + CInt(e.CellBounds.Height / 2) - 6, 12, 12)
                 End If
 
                 ' Stops the default glyph, so unchecked cells show the background only.

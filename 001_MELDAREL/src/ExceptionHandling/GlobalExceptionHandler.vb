@@ -18,8 +18,8 @@ Namespace ExceptionHandling
                     ' 顯示專業級版本的自訂訊息對話視窗
                     Dim version As String = GetWindowsVersionInfo()
                     Dim isServer As Boolean = IsWindowsServer()
-                    Dim title As String = Global.f.AppMetadata.Info.Title & Localization.StringTable.GetText81() & Global.f.AppMetadata.Info.Version.ToString()
-                    Dim copyright As String = Global.f.AppMetadata.Info.Copyright
+                    Dim title As String = My.Application.Info.Title & Localization.StringTable.GetText81() & My.Application.Info.Version.ToString()
+                    Dim copyright As String = My.Application.Info.Copyright
 
                     Dim dialog As New frmWindowsVersionDialogClass()
                     dialog.ShowDialog(version, title, copyright, isServer)
@@ -36,7 +36,7 @@ Namespace ExceptionHandling
         End Function
 
 
-        Private Sub SetupGlobalErrorHandling()
+        Friend Sub SetupGlobalErrorHandling()
             Try
                 AddHandler Application.ThreadException, AddressOf OnThreadException
                 AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf OnUnhandledException
@@ -165,8 +165,8 @@ Namespace ExceptionHandling
 
                 ' 顯示訊息框向用戶展示錯誤
                 Try
-                    If Global.f.MainWindowHost.dl IsNot Nothing Then
-                        CustomMessageBox.ShowCustomMessageBox(message, Localization.StringTable.GetText99(), CustomMessageBox.CustomMessageBoxButtons.OK, CustomMessageBox.CustomMessageBoxIcon.Error, Global.f.MainWindowHost.du() _
+                    If My.Forms.m_MainForm IsNot Nothing Then
+                        CustomMessageBox.ShowCustomMessageBox(message, Localization.StringTable.GetText99(), CustomMessageBox.CustomMessageBoxButtons.OK, CustomMessageBox.CustomMessageBoxIcon.Error, My.Forms.MainForm _
                             , CustomMessageBox.CustomMessageBoxDefaultButton.Button1)
                     Else
                         ' Plain MessageBox is used when dl is Nothing.
@@ -197,8 +197,8 @@ Namespace ExceptionHandling
                              Localization.StringTable.GetText101()
 
                 Try
-                    If Global.f.MainWindowHost.dl IsNot Nothing Then
-                        CustomMessageBox.ShowCustomMessageBox(message, Localization.StringTable.GetText84(), CustomMessageBox.CustomMessageBoxButtons.OK, CustomMessageBox.CustomMessageBoxIcon.Warning, Global.f.MainWindowHost.du(), CustomMessageBox.CustomMessageBoxDefaultButton.Button1)
+                    If My.Forms.m_MainForm IsNot Nothing Then
+                        CustomMessageBox.ShowCustomMessageBox(message, Localization.StringTable.GetText84(), CustomMessageBox.CustomMessageBoxButtons.OK, CustomMessageBox.CustomMessageBoxIcon.Warning, My.Forms.MainForm, CustomMessageBox.CustomMessageBoxDefaultButton.Button1)
                     Else
                         MessageBox.Show(message, Localization.StringTable.GetText84(), MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     End If
@@ -216,14 +216,14 @@ Namespace ExceptionHandling
         Private Sub RestartMainForm()
             Try
                 ' 關閉當前主窗體（如果有）
-                If Global.f.MainWindowHost.dl IsNot Nothing Then
-                    Global.f.MainWindowHost.du().Hide()
-                    Global.f.MainWindowHost.du().Close()
+                If My.Forms.m_MainForm IsNot Nothing Then
+                    My.Forms.MainForm.Hide()
+                    My.Forms.MainForm.Close()
                 End If
 
                 ' 創建並顯示新的主窗體
-                Global.f.MainWindowHost.dm(New MainForm())
-                Global.f.MainWindowHost.du().Show()
+                My.Forms.m_MainForm = New MainForm()
+                My.Forms.MainForm.Show()
 
 
             Catch ex As Exception

@@ -51,7 +51,7 @@ Partial Public Class MainForm
             ' form's ProductName and RetryCount. The failure and error handlers apply the same
             ' test, so the box is cleared whatever the outcome.
             If Me.DeviceId = Me.Owner.ProductName AndAlso Me.Port = Me.Owner.RetryCount Then
-                Me.Owner.GetCoreConnectionForm().txtActiveStream().Text = String.Empty
+                Me.Owner.GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
             End If
         End Sub
 
@@ -62,7 +62,7 @@ Partial Public Class MainForm
             Me.Owner.SetDeviceStreamPort(Me.DeviceId, Me.Port, Me.DeviceId2, String.Empty, Localization.StringTable.GetText21())
 
             If Me.DeviceId = Me.Owner.ProductName AndAlso Me.Port = Me.Owner.RetryCount Then
-                Me.Owner.GetCoreConnectionForm().txtActiveStream().Text = String.Empty
+                Me.Owner.GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
             End If
         End Sub
     End Class
@@ -83,7 +83,7 @@ Partial Public Class MainForm
             Me.Context.Owner.SetDeviceStreamPort(Me.Context.DeviceId, Me.Context.Port, Me.Context.DeviceId2, String.Empty, Localization.StringTable.GetText21())
 
             If Me.Context.DeviceId = Me.Context.Owner.ProductName AndAlso Me.Context.Port = Me.Context.Owner.RetryCount Then
-                Me.Context.Owner.GetCoreConnectionForm().txtActiveStream().Text = String.Empty
+                Me.Context.Owner.GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
             End If
         End Sub
     End Class
@@ -340,6 +340,21 @@ Partial Public Class MainForm
         Running = 2
         Stopping = 3
         Stopped = 4
+        ' The stages ProcessDeviceAsync handles, and the names its callers use for them.
+        ScanningForCoreService = 5
+        SelectingUserAccount = 6
+        ConnectDialogCorePortal = 7
+        DisplayingSystems = 8
+        FromSystemsToDashboard = 9
+        None = Idle
+        Initial = ScanningForCoreService
+        Login = ScanningForCoreService
+        AccountSelect = SelectingUserAccount
+        CoreSystems = ConnectDialogCorePortal
+        UsersAdminCert = ConnectDialogCorePortal
+        deviceSelectedConnected = DisplayingSystems
+        Connected = DisplayingSystems
+        Disconnected = FromSystemsToDashboard
     End Enum
 
     Private Structure SessionState

@@ -22,12 +22,12 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             ' updatedUids or a non-UserCoreSystem bound item, ends the restore silently.
             Try
                 ' Solo procesar si tenemos estados almacenados
-                If _checkedStates.Count = 0 OrElse GetCoreSystemsForm()?.GetCoreSystemsGridView()?.Rows Is Nothing Then
+                If _checkedStates.Count = 0 OrElse GetCoreSystemsForm()?.UserCoreSystemsGrid?.Rows Is Nothing Then
                     Return
                 End If
 
                 ' Recorrer las filas después de la actualización para restaurar estados
-                For Each row As DataGridViewRow In GetCoreSystemsForm().GetCoreSystemsGridView().Rows
+                For Each row As DataGridViewRow In GetCoreSystemsForm().UserCoreSystemsGrid.Rows
                     If row.DataBoundItem IsNot Nothing Then
                         Dim systemInfo = DirectCast(row.DataBoundItem, UserCoreSystem)
 
@@ -182,7 +182,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 If GetCoreConnectionForm() IsNot Nothing Then
                     Try
                         ' Verificar si el filtro tiene texto
-                        isFiltered = Not String.IsNullOrEmpty(GetCoreConnectionForm().GetFilterTextBox().Text)
+                        isFiltered = Not String.IsNullOrEmpty(GetCoreConnectionForm().FilterTextBox.Text)
                     Catch
                         isFiltered = False
                     End Try
@@ -193,8 +193,8 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                     GetCoreConnectionForm().UpdateDataSourceWithFilter(_discoveredDevices.Values)
                 Else
                     ' Sin filtro: actualizar completamente
-                    If GetCoreConnectionForm().GetCoreSystemsGridView().SelectedRows.Count > 0 Then
-                        Dim selectedRow As DataGridViewRow = GetCoreConnectionForm().GetCoreSystemsGridView().SelectedRows(0)
+                    If GetCoreConnectionForm().DiscoverDeviceGrid.SelectedRows.Count > 0 Then
+                        Dim selectedRow As DataGridViewRow = GetCoreConnectionForm().DiscoverDeviceGrid.SelectedRows(0)
 
                         If selectedRow.DataBoundItem IsNot Nothing Then
 
@@ -216,18 +216,18 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                     ' Intentar restaurar la selección
                     If _hasPendingSelection AndAlso Not String.IsNullOrEmpty(_lastUid) Then
                         ' Buscar la fila con la misma clave
-                        For i = 0 To GetCoreConnectionForm().GetCoreSystemsGridView().Rows.Count - 1
-                            Dim row = GetCoreConnectionForm().GetCoreSystemsGridView().Rows(i)
+                        For i = 0 To GetCoreConnectionForm().DiscoverDeviceGrid.Rows.Count - 1
+                            Dim row = GetCoreConnectionForm().DiscoverDeviceGrid.Rows(i)
                             If row.DataBoundItem IsNot Nothing Then
                                 Dim device = DirectCast(row.DataBoundItem, CoreDiscoveredDeviceV1)
 
                                 If BuildDeviceKey(device) = _lastUid Then
                                     ' Seleccionar la fila
-                                    GetCoreConnectionForm().GetCoreSystemsGridView().ClearSelection()
+                                    GetCoreConnectionForm().DiscoverDeviceGrid.ClearSelection()
                                     row.Selected = True
 
                                     ' Scrolls so the reselected row is visible.
-                                    GetCoreConnectionForm().GetCoreSystemsGridView().FirstDisplayedScrollingRowIndex = i
+                                    GetCoreConnectionForm().DiscoverDeviceGrid.FirstDisplayedScrollingRowIndex = i
 
                                     Exit For
                                 End If
@@ -262,7 +262,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' <summary>
         ''' Only logs the connection state; no connection is made here.
         ''' </summary>
-        Private Async Sub ConnectAsync(info As ConnectionInfo)
+        Private Async Sub OnFireBaseCoreUserConnectionStateChanged(info As ConnectionInfo)
 
             Try
                 Serilog.Log.Information("OnFireBaseCoreUserConnectionStateChanged. Connected: {Status}", info.Connected)
@@ -274,7 +274,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
         End Sub
 
-        Private Sub OpenCoreUrl()
+        Private Sub OpenCoreUrl() Handles FrmUserCoreConnection.OpenEvacSettingsWeb
 
             Try
 
@@ -292,7 +292,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
         End Sub
 
-        Private Sub OpenEvacControlUrl()
+        Private Sub OpenEvacControlUrl() Handles FrmUserCoreConnection.OpenEvacControlWeb
 
             Try
 
@@ -323,12 +323,12 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
         End Sub
 
-        Private Sub StartUdpL4Stream(serverHost As String, serverPort As Integer)
+        Private Sub StartUdpL4Stream(serverHost As String, serverPort As Integer) Handles FrmUserCoreConnection.StartUdpConnection
             Call StartUdpStreamWithPort(serverHost, serverPort, 0)
 
         End Sub
 
-        Private Sub StopUdpL4Stream(serverHost As String, serverPort As Integer)
+        Private Sub StopUdpL4Stream(serverHost As String, serverPort As Integer) Handles FrmUserCoreConnection.StopUdpConnection
             Call StopUdpStreamWithPort(serverHost, serverPort)
 
         End Sub
@@ -627,17 +627,59 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
         End Sub
 
+        ''' <summary>
+        ''' The row shows the pending port at once; the tunnel is added on a pool thread and the
+        ''' context reports the outcome back to the row.
+        ''' </summary>
+        Private Sub OnAddTcpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.AddTcpConnection
+            Call UpdateDeviceStreamPort(deviceAddr, port, prot, StringTable.GetText19(), StringTable.GetText20())
+            Dim context As New StreamStartContext With {.Host = deviceAddr, .Port = port, .DeviceId = prot, .Owner = Me}
+            Task.Run(AddressOf context.Run)
+        End Sub
+
+        Private Sub OnRemoveTcpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.RemoveTcpConnection
+            Call UpdateDeviceStreamPort(deviceAddr, port, prot, String.Empty, StringTable.GetText21())
+            Dim context As New PendingStreamContext With {.DeviceId = deviceAddr, .Port = port, .DeviceId2 = prot, .Owner = Me}
+            Task.Run(AddressOf context.TryRemoveStream)
+        End Sub
+
+        Private Sub OnAddUdpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.AddUdpConnection
+            Call UpdateDeviceStreamPort(deviceAddr, port, prot, StringTable.GetText19(), StringTable.GetText20())
+            Dim context As New UdpRunContext With {.Host = deviceAddr, .Port = port, .DeviceId = prot, .Owner = Me}
+            Task.Run(AddressOf context.Run)
+        End Sub
+
+        Private Sub OnRemoveUdpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.RemoveUdpConnection
+            Call UpdateDeviceStreamPort(deviceAddr, port, prot, String.Empty, StringTable.GetText21())
+            Dim context As New UdpStartContext With {.Host = deviceAddr, .Port = port, .DeviceId = prot, .Owner = Me}
+            Task.Run(AddressOf context.Run)
+        End Sub
+
+        ''' <summary>
+        ''' OnConnectClick restarts a stopped tunnel only, so the SSH tunnel to the Core itself is
+        ''' added through the same context as a device tunnel.
+        ''' </summary>
+        Private Sub OnStartSshConnection() Handles FrmUserCoreConnection.StartSshConnection
+            OnConnectClick()
+            Dim context As New StreamStartContext With {.Host = ProductName, .Port = RetryCount, .DeviceId = L4ToGrpcClient.cPROT_L4_TCP_LOWER, .Owner = Me}
+            Task.Run(AddressOf context.Run)
+        End Sub
+
+        Private Sub OnDeviceFactoryReset(mac As String, ip As String) Handles FrmUserCoreConnection.DeviceFactoryReset
+            FactoryResetDevice(ip, mac)
+        End Sub
+
         Private Sub OnConnectClick()
 
             ' The button text is the connection state. When it already shows connected, the click
             ' does nothing, so no second stream is started.
-            If GetCoreConnectionForm().GetTcpL4StreamClientToggleButton().Text <> StringTable.GetText31() Then
+            If GetCoreConnectionForm().SshConnStatusValue.Text <> StringTable.GetText31() Then
 
                 If _grpcClient.Connected Then
                     Serilog.Log.Information(StringTable.GetText32(), ProductName, RetryCount)
-                    GetCoreConnectionForm().GetTcpL4StreamClientToggleButton().Text = StringTable.GetText31()
-                    GetCoreConnectionForm().GetTcpL4StreamClientToggleButton().BackColor = _connectedColor
-                    GetCoreConnectionForm().GetTcpL4StreamClientToggleButton().ForeColor = Color.White
+                    GetCoreConnectionForm().SshConnStatusValue.Text = StringTable.GetText31()
+                    GetCoreConnectionForm().SshConnStatusValue.BackColor = _connectedColor
+                    GetCoreConnectionForm().SshConnStatusValue.ForeColor = Color.White
 
 
                     Dim id As Integer = -1
@@ -646,7 +688,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
                 Else
                     Serilog.Log.Warning(StringTable.GetText33())
-                    GetCoreConnectionForm().GetTcpL4StreamServerConnectedValue().Text = String.Empty
+                    GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
 
                 End If
 
@@ -654,25 +696,25 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
         End Sub
 
-        Private Sub OnDisconnectClick()
+        Private Sub OnDisconnectClick() Handles FrmUserCoreConnection.StopSshConnection
 
             ' The button switches to the disconnected look before the stop is queued, whether or
             ' not the stop later succeeds.
-            If GetCoreConnectionForm().GetTcpL4StreamClientToggleButton().Text <> StringTable.GetText34() Then
+            If GetCoreConnectionForm().SshConnStatusValue.Text <> StringTable.GetText34() Then
                 Serilog.Log.Information(StringTable.GetText35(), ProductName, RetryCount)
-                GetCoreConnectionForm().GetTcpL4StreamClientToggleButton().Text = StringTable.GetText34()
-                GetCoreConnectionForm().GetTcpL4StreamClientToggleButton().BackColor = _disconnectedColor
-                GetCoreConnectionForm().GetTcpL4StreamClientToggleButton().ForeColor = Color.White
+                GetCoreConnectionForm().SshConnStatusValue.Text = StringTable.GetText34()
+                GetCoreConnectionForm().SshConnStatusValue.BackColor = _disconnectedColor
+                GetCoreConnectionForm().SshConnStatusValue.ForeColor = Color.White
 
                 If _grpcClient.Connected Then
                     ' The label is cleared only when the stop was actually queued.
                     If StartTcpStreamTask(ProductName, RetryCount, L4ToGrpcClient.cPROT_L4_TCP_LOWER) Then
-                        GetCoreConnectionForm().GetTcpL4StreamServerConnectedValue().Text = String.Empty
+                        GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
 
                     End If
 
                 Else
-                    GetCoreConnectionForm().GetTcpL4StreamServerConnectedValue().Text = String.Empty
+                    GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
 
                 End If
 

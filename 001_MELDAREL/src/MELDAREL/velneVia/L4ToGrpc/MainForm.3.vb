@@ -98,7 +98,7 @@ Partial Public Class MainForm
 
             ' The systems form is only updated while connected.
             If _currentState = ConnectionStage.Connected Then
-                GetCoreSystemsForm().UpdateSystemConnection(False, vPath)
+                GetCoreSystemsForm().SyncConnectionState(False, vPath)
             End If
         End If
     End Sub
@@ -116,12 +116,12 @@ Partial Public Class MainForm
             ScheduleRefresh()
 
             If _currentState = ConnectionStage.Connected Then
-                GetCoreSystemsForm().UpdateSystemConnection(False, vPath)
+                GetCoreSystemsForm().SyncConnectionState(False, vPath)
             End If
         End If
     End Sub
 
-    Private Sub StartDiscovery(vIP As String, vMac As String)
+    Private Sub StartDiscovery(vIP As String, vMac As String) Handles FrmUserCoreConnection.StartDiscover
 
         If Not _grpcClient Is Nothing Then
             _grpcClient.StartDiscoverDeviceConnect()
@@ -129,7 +129,7 @@ Partial Public Class MainForm
 
     End Sub
 
-    Private Sub StopDiscovery()
+    Private Sub StopDiscovery() Handles FrmUserCoreConnection.StopDiscover
 
         If Not _grpcClient Is Nothing Then
             _grpcClient.StopDiscoverDeviceConnect()
@@ -137,7 +137,7 @@ Partial Public Class MainForm
 
     End Sub
 
-    Private Sub ClearDevices()
+    Private Sub ClearDevices() Handles FrmUserCoreConnection.ClearDiscoveredDevicesList
         Log.Information(USER_MESSAGE__STOP_DEVICE_DETECTION)
         _discoveredDevices.Clear()
         RequestRefresh()
@@ -146,7 +146,7 @@ Partial Public Class MainForm
     Private Sub FactoryResetDevice(ByVal vIP As String, ByVal vMac As String)
 
         If Not _grpcClient Is Nothing Then
-            _grpcClient.DiscoverDeviceFactoryReset(vIP, vMac)
+            _grpcClient.DiscoverDeviceFactoryReset(vMac, vIP)
         End If
 
     End Sub
@@ -446,7 +446,7 @@ Partial Public Class MainForm
         End Try
     End Sub
 
-    Private Sub RefreshStreamStates()
+    Private Sub RefreshStreamStates() Handles FrmUserCoreConnection.UpdateL4StreamsState
         Dim lActive As Boolean
 
         If Not _grpcClient Is Nothing Then
@@ -551,7 +551,7 @@ Partial Public Class MainForm
             GetUserLoginForm().Enabled = False
 
             GetWaitDialogForm().Text = Me.Text
-            GetWaitDialogForm().lblWaitText.Text = vMessage
+            GetWaitDialogForm().lblWaitingText.Text = vMessage
 
             ' The dialog is centred with integer division. For example, a client width of 800 and
             ' a dialog width of 300 give X = 250.

@@ -66,56 +66,56 @@ Partial Public Class MainForm
 
     Private Sub FocusPrimaryControl()
         If GetCoreSystemsForm IsNot Nothing AndAlso GetCoreSystemsForm.Visible Then
-            GetCoreSystemsForm.abj.Focus()
+            GetCoreSystemsForm.FilterTextBox.Focus()
         End If
     End Sub
 
     Private Sub ShowStatusNeutral()
-        GetCoreConnectionForm.abl.Text = StringTable.GetText57()
-        GetCoreConnectionForm.abl.BackColor = Color.DimGray
-        GetCoreConnectionForm.abl.ForeColor = Color.Black
+        GetCoreConnectionForm.CoreConnectionStatusShow.Text = StringTable.GetText57()
+        GetCoreConnectionForm.CoreConnectionStatusShow.BackColor = Color.DimGray
+        GetCoreConnectionForm.CoreConnectionStatusShow.ForeColor = Color.Black
     End Sub
 
     Private Sub ShowSecondaryStatusNeutral()
-        GetCoreConnectionForm.ic.Text = StringTable.GetText57()
-        GetCoreConnectionForm.ic.BackColor = Color.DimGray
-        GetCoreConnectionForm.ic.ForeColor = Color.Black
+        GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText57()
+        GetCoreConnectionForm.SshConnStatusValue.BackColor = Color.DimGray
+        GetCoreConnectionForm.SshConnStatusValue.ForeColor = Color.Black
     End Sub
 
     Private Sub ClearStatusText()
-        GetCoreConnectionForm.acu.Text = String.Empty
+        GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
     End Sub
 
     Private Sub ShowStatusConnected()
-        GetCoreConnectionForm.abl.Text = StringTable.GetText58()
-        GetCoreConnectionForm.abl.BackColor = Color.DimGray
-        GetCoreConnectionForm.abl.ForeColor = Color.LightGreen
+        GetCoreConnectionForm.CoreConnectionStatusShow.Text = StringTable.GetText58()
+        GetCoreConnectionForm.CoreConnectionStatusShow.BackColor = Color.DimGray
+        GetCoreConnectionForm.CoreConnectionStatusShow.ForeColor = Color.LightGreen
     End Sub
 
     Private Sub ShowStatusDisconnected()
-        GetCoreConnectionForm.abl.Text = StringTable.GetText59()
-        GetCoreConnectionForm.abl.BackColor = Color.DimGray
-        GetCoreConnectionForm.abl.ForeColor = Color.Red
+        GetCoreConnectionForm.CoreConnectionStatusShow.Text = StringTable.GetText59()
+        GetCoreConnectionForm.CoreConnectionStatusShow.BackColor = Color.DimGray
+        GetCoreConnectionForm.CoreConnectionStatusShow.ForeColor = Color.Red
     End Sub
 
     Private Sub ShowDeviceOnline()
-        GetCoreConnectionForm.ic.Text = StringTable.GetText31()
-        GetCoreConnectionForm.ic.BackColor = _connectedColor
-        GetCoreConnectionForm.ic.ForeColor = Color.White
+        GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText31()
+        GetCoreConnectionForm.SshConnStatusValue.BackColor = _connectedColor
+        GetCoreConnectionForm.SshConnStatusValue.ForeColor = Color.White
     End Sub
 
     Private Sub ShowDeviceOffline()
-        GetCoreConnectionForm.ic.Text = StringTable.GetText34()
-        GetCoreConnectionForm.ic.BackColor = _disconnectedColor
-        GetCoreConnectionForm.ic.ForeColor = Color.White
+        GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText34()
+        GetCoreConnectionForm.SshConnStatusValue.BackColor = _disconnectedColor
+        GetCoreConnectionForm.SshConnStatusValue.ForeColor = Color.White
     End Sub
 
     Private Sub ClearDeviceStatusText()
-        GetCoreConnectionForm.acu.Text = String.Empty
+        GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
     End Sub
 
     Private Sub ResetLoginPanel()
-        GetCoreSystemsForm.ahe(True, String.Empty)
+        GetCoreSystemsForm.SyncConnectionState(True, String.Empty)
     End Sub
 
     Private Sub HandleReconnect()
@@ -125,7 +125,7 @@ Partial Public Class MainForm
     Private Sub FocusLoginInput()
         ' A failure to set focus is ignored.
         Try
-            GetCoreSystemsForm.abj.Focus()
+            GetCoreSystemsForm.FilterTextBox.Focus()
         Catch
         End Try
     End Sub
@@ -134,12 +134,12 @@ Partial Public Class MainForm
     ''' Async Sub: callers get control back at the first Await and cannot wait for the reconnection
     ''' to finish.
     ''' </summary>
-    Private Async Sub StartAsyncWorker()
+    Private Async Sub StartAsyncWorker() Handles FrmUserCoreConnection.UserCoreDisconnect
         Serilog.Log.Information(StringTable.GetText450())
 
         ' Failure to clear the text is ignored so the restart still goes ahead.
         Try
-            GetCoreConnectionForm.adm.Text = String.Empty
+            GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
         Catch
         End Try
 
@@ -238,7 +238,7 @@ Partial Public Class MainForm
         End While
     End Function
 
-    Private Async Function HandleStringPairAsync(userName As String, password As String) As Task(Of Boolean)
+    Private Async Function SignInWithCredentialsAsync(userName As String, password As String) As Task(Of Boolean)
         ' The previous client is disposed before it is replaced, so only one client is held.
         _firebaseClient?.Dispose()
         _firebaseClient = New FireBaseClient.FireBaseRealTimeDataBase()

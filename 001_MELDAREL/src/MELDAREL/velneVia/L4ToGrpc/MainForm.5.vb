@@ -16,7 +16,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             Try
 
                 'Get BE version and FB version...
-                Dim myResult1 As List(Of FireBaseClient.System) = Await Me.GetUserSystemsAsync()
+                Dim myResult1 As List(Of FireBaseClient.System) = Await Me.GetSystemsAsync()
 
                 If myResult1 IsNot Nothing Then
 
@@ -144,7 +144,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                     ' Settings are reloaded after every sync, but only for the Manufacturer
                     ' profile.
                     If myUserProfile = FireBaseClient.UserProfile.Manufacturer Then
-                        Await Me.LoadSettingsAsync()
+                        Await Me.RefreshPartnerDisplayAsync()
                     End If
 
                 Else
@@ -285,7 +285,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
                         Dim myUserProfile As FireBaseClient.UserProfile = Await Me.GetUserProfileAsync()
                         If myUserProfile = FireBaseClient.UserProfile.Manufacturer Then
-                            Await Me.LoadSettingsAsync()
+                            Await Me.RefreshPartnerDisplayAsync()
                         End If
 
                         'Handles its children
@@ -305,14 +305,14 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
                 If Me._currentState = ConnectionStage.UsersAdminCert Then
                     'systemconStateUidCanDontExist = False (this parameter is used in case of "delete"...
-                    Me.GetCoreSystemsForm().ahe(False, mySystem.uid)
+                    Me.GetCoreSystemsForm().SyncConnectionState(False, mySystem.uid)
                 End If
 
             End If
 
         End Sub
 
-        Private Async Sub StartLoadSequence()
+        Private Async Sub StartLoadSequence() Handles FrmUserCoreSystems.RefreshUserCoreSystemsList
 
             Try
 
@@ -367,7 +367,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' Async Sub, so callers cannot await it or catch its exceptions. It does nothing when
         ''' there is no gRPC client.
         ''' </summary>
-        Private Async Sub IdentifyDevice(ByVal identifier As String, ByVal hint As String)
+        Private Async Sub IdentifyDevice(ByVal identifier As String, ByVal hint As String) Handles FrmUserCoreConnection.IdentifyDevice
             If Me._grpcClient IsNot Nothing Then
                 Await Me._grpcClient.DiscoverDeviceIdentify(identifier, hint)
             End If
@@ -377,7 +377,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' Async Sub with the same limits as IdentifyDevice. It does nothing when there is no gRPC
         ''' client.
         ''' </summary>
-        Private Async Sub ChangeDeviceIp(ByVal identifier As String, ByVal currentIp As String, ByVal newIp As String)
+        Private Async Sub ChangeDeviceIp(ByVal identifier As String, ByVal currentIp As String, ByVal newIp As String) Handles FrmUserCoreConnection.ChangeDeviceIP
             If Me._grpcClient IsNot Nothing Then
                 Await Me._grpcClient.DiscoverDeviceChangeIp(identifier, currentIp, newIp)
             End If

@@ -4,7 +4,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 Partial Public Class MainForm
     Inherits Form
 
-    Public Async Sub InitializeAsync()
+    Public Async Sub InitializeAsync() Handles Me.Load
         ' Exits before any child form or the monitor task is created, so nothing needs cleanup
         ' when the Windows version check fails.
         If Not ExceptionHandling.GlobalExceptionHandler.CheckWindowsVersion() Then
@@ -27,8 +27,8 @@ Partial Public Class MainForm
         })
         ' This must follow the Me.Text assignment, because the login title copies whatever the
         ' window title holds at this point.
-        GetUserLoginForm().GetAppNameLabel().Text = Me.Text             'Sets both the title
-        GetUserLoginForm().GetCopyrightLabel().Text = ExceptionHandling.AppDescriptor.Info.Copyright    'And the copyright on the form
+        GetUserLoginForm().lblAppNameAndVer.Text = Me.Text             'Sets both the title
+        GetUserLoginForm().lblCopyright.Text = My.Application.Info.Copyright    'And the copyright on the form
 
         SetAccountSelectForm(New frmUserAccountSelectClass() With {
             .TopLevel = False,
@@ -63,9 +63,9 @@ Partial Public Class MainForm
         'Sets that this control can use DoubleBuffer to help with flicker
         ControlEnableDoubleBuffered(GetCoreSystemsForm().UserCoreSystemsGrid())
         ControlEnableDoubleBuffered(GetCoreConnectionForm().DiscoverDeviceGrid())
-        ControlEnableDoubleBuffered(GetAccountSelectForm().GetAccountsGrid())
+        ControlEnableDoubleBuffered(GetAccountSelectForm().dgvAccounts)
 
-        GetAccountSelectForm().GetAccountsGrid().AutoGenerateColumns = False
+        GetAccountSelectForm().dgvAccounts.AutoGenerateColumns = False
 
         GetCoreSystemsForm().UserCoreSystemsGrid().AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None  'this is the critial setting. the designer does not set this value and the ntire autosize just chops a column attribute out for no apparent reason
         GetCoreSystemsForm().UserCoreSystemsGrid().VirtualMode = False
@@ -118,8 +118,8 @@ Partial Public Class MainForm
         GetCoreSystemsForm().UserCoreSystemsGrid().AlternatingRowsDefaultCellStyle.BackColor = Color.White
         GetCoreSystemsForm().UserCoreSystemsGrid().DefaultCellStyle.BackColor = Color.FromArgb(240, 240, 240)
 
-        GetAccountSelectForm().GetAccountsGrid().AlternatingRowsDefaultCellStyle.BackColor = Color.White
-        GetAccountSelectForm().GetAccountsGrid().DefaultCellStyle.BackColor = Color.FromArgb(240, 240, 240)
+        GetAccountSelectForm().dgvAccounts.AlternatingRowsDefaultCellStyle.BackColor = Color.White
+        GetAccountSelectForm().dgvAccounts.DefaultCellStyle.BackColor = Color.FromArgb(240, 240, 240)
 
         GetCoreConnectionForm().DiscoverDeviceGrid().AlternatingRowsDefaultCellStyle.BackColor = Color.White
         GetCoreConnectionForm().DiscoverDeviceGrid().DefaultCellStyle.BackColor = Color.FromArgb(240, 240, 240)

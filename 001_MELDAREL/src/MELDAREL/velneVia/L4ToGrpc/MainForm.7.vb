@@ -72,7 +72,7 @@ Partial Public Class MainForm
                 Me.GetAccountSelectForm().Hide()
                 Me.HideOverlay()
 
-                Me.GetUserLoginForm().ResetForm()
+                Me.GetUserLoginForm().LoadSavedCredentials()
                 Me.GetUserLoginForm().Show()
                 Me.GetUserLoginForm().Focus()
 
@@ -107,7 +107,7 @@ Partial Public Class MainForm
                     ' local values are kept.
                     Try
 
-                        Dim psUserOnServer = Await Me.GetUserAsync(Me._userAuth.userUid)
+                        Dim psUserOnServer = Await Me.GetUserByUidAsync(Me._userAuth.userUid)
 
                         If psUserOnServer IsNot Nothing Then
 
@@ -123,27 +123,27 @@ Partial Public Class MainForm
 
                     ' Empty values are shown as the StringTable placeholder text rather than as
                     ' blank labels.
-                    Me.GetCoreSystemsForm().lblUserName.Text = If(String.IsNullOrEmpty(psUser), StringTable.GetText57(), psUser)
-                    Me.GetCoreSystemsForm().lblUserEmail.Text = If(String.IsNullOrEmpty(psEmail), StringTable.GetText57(), psEmail)
-                    Me.GetCoreSystemsForm().lblPartnerName.Text = If(String.IsNullOrEmpty(psParent), StringTable.GetText57(), psParent)
-                    Me.GetCoreSystemsForm().lblUserProfile.Text = If(String.IsNullOrEmpty(Me._userAuth.userProfile), String.Empty, Me._userAuth.userProfile)
+                    Me.GetCoreSystemsForm().UserValueLabel.Text = If(String.IsNullOrEmpty(psUser), StringTable.GetText57(), psUser)
+                    Me.GetCoreSystemsForm().EmailValueLabel.Text = If(String.IsNullOrEmpty(psEmail), StringTable.GetText57(), psEmail)
+                    Me.GetCoreSystemsForm().AccountValueLabel.Text = If(String.IsNullOrEmpty(psParent), StringTable.GetText57(), psParent)
+                    Me.GetCoreSystemsForm().ProfileValueLabel.Text = If(String.IsNullOrEmpty(Me._userAuth.userProfile), String.Empty, Me._userAuth.userProfile)
 
                 Else
 
                     ' Without a stored account, the email comes from the login box. The profile
                     ' comes from the server, or is left empty if that call fails.
-                    Me.GetCoreSystemsForm().lblUserName.Text = StringTable.GetText57()
-                    Me.GetCoreSystemsForm().lblUserEmail.Text = Me.GetUserLoginForm().txtEmail.Text
-                    Me.GetCoreSystemsForm().lblPartnerName.Text = StringTable.GetText57()
+                    Me.GetCoreSystemsForm().UserValueLabel.Text = StringTable.GetText57()
+                    Me.GetCoreSystemsForm().EmailValueLabel.Text = Me.GetUserLoginForm().tbxUserEmail.Text
+                    Me.GetCoreSystemsForm().AccountValueLabel.Text = StringTable.GetText57()
 
                     Try
 
                         Dim profileOnServer = Await Me.GetUserProfileAsync()
-                        Me.GetCoreSystemsForm().lblUserProfile.Text = profileOnServer.ToString
+                        Me.GetCoreSystemsForm().ProfileValueLabel.Text = profileOnServer.ToString
 
                     Catch ex As Exception
 
-                        Me.GetCoreSystemsForm().lblUserProfile.Text = String.Empty
+                        Me.GetCoreSystemsForm().ProfileValueLabel.Text = String.Empty
 
                     End Try
 
@@ -160,7 +160,7 @@ Partial Public Class MainForm
                 Me.SubscribeHeartBeatConfig(New Action(Of String, Object, FirebaseEventType)(AddressOf Me.OnPortSettingChanged))
                 ' Rows from a previous account are removed before the connection check and the
                 ' subscription that follow.
-                Me.GetCoreSystemsForm().dgvSystems.Rows.Clear()
+                Me.GetCoreSystemsForm().UserCoreSystemsGrid.Rows.Clear()
                 Await Me.CheckConnectionAsync2()
                 Await Me.SubscribeHeartBeatConfig(New Action(Of String, FireBaseClient.System, FirebaseEventType)(AddressOf Me.OnSystemChangedAsync))
 
@@ -169,35 +169,35 @@ Partial Public Class MainForm
 
             Case ConnectionStage.DisplayingSystems
 
-                Me.GetCoreConnectionForm().lblCoreName.Text = Me._connectionInfo.CoreName
-                Me.GetCoreConnectionForm().lblSystemAccount.Text = If(String.IsNullOrEmpty(Me._connectionInfo.SystemAccount), StringTable.GetText57(), Me._connectionInfo.SystemAccount)
-                Me.GetCoreConnectionForm().lblSerialNumber.Text = Me._connectionInfo.SerialNumber
-                Me.GetCoreConnectionForm().lblModel.Text = Me._connectionInfo.Model
+                Me.GetCoreConnectionForm().SystemNameValue.Text = Me._connectionInfo.CoreName
+                Me.GetCoreConnectionForm().SystemAccountValue.Text = If(String.IsNullOrEmpty(Me._connectionInfo.SystemAccount), StringTable.GetText57(), Me._connectionInfo.SystemAccount)
+                Me.GetCoreConnectionForm().SerialNumberValue.Text = Me._connectionInfo.SerialNumber
+                Me.GetCoreConnectionForm().SystemModelValue.Text = Me._connectionInfo.Model
 
                 ' Model and Profile must not be Nothing, because ToLower on Nothing throws.
                 ' Matching ignores case.
                 If Me._connectionInfo.Model.ToLower() = StringTable.GetText466().ToLower() Then
-                    Me.GetCoreConnectionForm().pnlModelOptions.Visible = True
+                    Me.GetCoreConnectionForm().SshGroupBox.Visible = True
                 Else
-                    Me.GetCoreConnectionForm().pnlModelOptions.Visible = False
+                    Me.GetCoreConnectionForm().SshGroupBox.Visible = False
                 End If
 
-                Me.GetCoreConnectionForm().lblProject.Text = Me._connectionInfo.Project
-                Me.GetCoreConnectionForm().lblCountry.Text = Me._connectionInfo.Country
-                Me.GetCoreConnectionForm().lblLocation.Text = Me._connectionInfo.Location
-                Me.GetCoreConnectionForm().lblUser.Text = Me._connectionInfo.User
-                Me.GetCoreConnectionForm().lblUserAccount.Text = If(String.IsNullOrEmpty(Me._connectionInfo.UserAccount), StringTable.GetText57(), Me._connectionInfo.UserAccount)
-                Me.GetCoreConnectionForm().lblProfile.Text = Me._connectionInfo.Profile
+                Me.GetCoreConnectionForm().ProjectValue.Text = Me._connectionInfo.Project
+                Me.GetCoreConnectionForm().CountryValue.Text = Me._connectionInfo.Country
+                Me.GetCoreConnectionForm().LocationValue.Text = Me._connectionInfo.Location
+                Me.GetCoreConnectionForm().UserValue.Text = Me._connectionInfo.User
+                Me.GetCoreConnectionForm().UserAccountValue.Text = If(String.IsNullOrEmpty(Me._connectionInfo.UserAccount), StringTable.GetText57(), Me._connectionInfo.UserAccount)
+                Me.GetCoreConnectionForm().ProfileValue.Text = Me._connectionInfo.Profile
 
                 ' Profile is compared with the lower-cased enum names, so the match ignores case.
                 Dim isManufacturer As Boolean = Me._connectionInfo.Profile.ToLower() = FireBaseClient.UserProfile.Manufacturer.ToString().ToLower()
 
                 If isManufacturer Then
-                    Me.GetCoreConnectionForm().colManufacturer.Visible = True
-                    Me.GetCoreConnectionForm().pnlManufacturer.Visible = True
+                    Me.GetCoreConnectionForm().DiscoverExcludedColumn.Visible = True
+                    Me.GetCoreConnectionForm().DescriptionBottomPanel.Visible = True
                 Else
-                    Me.GetCoreConnectionForm().colManufacturer.Visible = False
-                    Me.GetCoreConnectionForm().pnlManufacturer.Visible = False
+                    Me.GetCoreConnectionForm().DiscoverExcludedColumn.Visible = False
+                    Me.GetCoreConnectionForm().DescriptionBottomPanel.Visible = False
                 End If
 
                 ' These four roles get the Configure button; every other role has it hidden and
@@ -207,11 +207,11 @@ Partial Public Class MainForm
                     Me._connectionInfo.Profile.ToLower() = FireBaseClient.UserProfile.Administrator.ToString().ToLower() OrElse
                     Me._connectionInfo.Profile.ToLower() = FireBaseClient.UserProfile.Installer.ToString().ToLower() Then
 
-                    Me.GetCoreConnectionForm().btnConfigure.Visible = True
-                    Me.GetCoreConnectionForm().btnConfigure.Enabled = True
+                    Me.GetCoreConnectionForm().EvacSettingsWebButton.Visible = True
+                    Me.GetCoreConnectionForm().EvacSettingsWebButton.Enabled = True
                 Else
-                    Me.GetCoreConnectionForm().btnConfigure.Visible = False
-                    Me.GetCoreConnectionForm().btnConfigure.Enabled = False
+                    Me.GetCoreConnectionForm().EvacSettingsWebButton.Visible = False
+                    Me.GetCoreConnectionForm().EvacSettingsWebButton.Enabled = False
                 End If
 
                 ' Runs after the visibility changes above, so it works on the final set of shown
@@ -232,7 +232,7 @@ Partial Public Class MainForm
 
             Case ConnectionStage.FromSystemsToDashboard
 
-                Await Me.SignInAsync()
+                Await Me._EcoreDisconnect()
 
                 Me.HideOverlay()
                 Me.InitializeGrpcClient()

@@ -13,7 +13,7 @@ Partial Public Class MainForm
 #Region "Private Methods"
 
 
-    Private Async Sub HandleStringPairAsync(ByVal thisEmail As String, ByVal thisPassword As String)
+    Private Async Sub HandleStringPairAsync(ByVal thisEmail As String, ByVal thisPassword As String) Handles FrmUserLogin.UserLogin
 
         Log.Information(StringTable.GetText467(), MaskEmail(thisEmail))
         ShowOverlay(StringTable.GetText468())
@@ -30,7 +30,7 @@ Partial Public Class MainForm
             _sessionState.Left = thisEmail
             _sessionState.Right = thisPassword
 
-            GetUserLoginForm().SetUserEmail(thisEmail)
+            GetUserLoginForm().SaveLastEmail(thisEmail)
 
             Dim oUserProfile As UserProfile = Await GetUserProfileAsync()
             Dim oIsParentAllowed As Boolean = True
@@ -66,9 +66,9 @@ Partial Public Class MainForm
                 If oUsers IsNot Nothing AndAlso oUsers.Count > 1 Then
 
                     ' Return the ID for installation selected
-                    Dim uid As String = Await GetCurrentUserIdAsync()
+                    Dim uid As String = Await GetDefaultUserUidAsync()
 
-                    GetAccountSelectForm().LoadUserAccounts(oUsers, uid, thisEmail)
+                    GetAccountSelectForm().LoadAccounts(oUsers, uid, thisEmail)
 
                     Await ProcessDeviceAsync(ConnectionStage.AccountSelect)
 
@@ -103,7 +103,7 @@ Partial Public Class MainForm
                        oUserProfile = UserProfile.Superadmin OrElse
                        oUserProfile = UserProfile.Administrator OrElse oUserProfile = UserProfile.Installer Then
 
-                        GetCoreSystemsForm().btn_Choose_Installation.Text = StringTable.GetText322()
+                        GetCoreSystemsForm().LogOutButton.Text = StringTable.GetText322()
                         Await ProcessDeviceAsync(ConnectionStage.CoreSystems)
 
                     Else
@@ -152,14 +152,14 @@ Partial Public Class MainForm
     End Sub
 
 
-    Private Async Sub HandleUserAuth(ByVal thisUserAuth As UserAuth)
+    Private Async Sub HandleUserAuth(ByVal thisUserAuth As UserAuth) Handles FrmUserAccountSelect.AccountSelected
 
         Dim oUser As User = Nothing
 
         ' Any lookup failure leaves oUser as Nothing and is reported below rather than thrown.
         Try
 
-            oUser = Await GetUserAsync(thisUserAuth.userUid)
+            oUser = Await GetUserByUidAsync(thisUserAuth.userUid)
 
         Catch ex As Exception
 
@@ -189,7 +189,7 @@ Partial Public Class MainForm
 
             Try
 
-                Await SaveUserAsync(_firebaseClient.UserUid, thisUserAuth.userUid)
+                Await UpdateDefaultUserUidAsync(_firebaseClient.UserUid, thisUserAuth.userUid)
 
             Catch ex As Exception
 
@@ -204,7 +204,7 @@ Partial Public Class MainForm
         Application.DoEvents()
 
         ' This button text differs from the one set when the account was picked automatically.
-        GetCoreSystemsForm().btn_Choose_Installation.Text = StringTable.GetText253()
+        GetCoreSystemsForm().LogOutButton.Text = StringTable.GetText253()
 
         Await ProcessDeviceAsync(ConnectionStage.CoreSystems)
 
@@ -213,7 +213,7 @@ Partial Public Class MainForm
     End Sub
 
 
-    Private Async Sub ReloadUserAccounts()
+    Private Async Sub ReloadUserAccounts() Handles FrmUserCoreSystems.LogOut
 
         Log.Information(StringTable.GetText477())
         ShowOverlay(StringTable.GetText478())
@@ -239,9 +239,9 @@ Partial Public Class MainForm
 
             _userAuth = Nothing
 
-            Dim uid As String = Await GetCurrentUserIdAsync()
+            Dim uid As String = Await GetDefaultUserUidAsync()
 
-            GetAccountSelectForm().LoadUserAccounts(oUsers, uid, GetUserLoginForm().edt_Email.Text)
+            GetAccountSelectForm().LoadAccounts(oUsers, uid, GetUserLoginForm().tbxUserEmail.Text)
 
             Await ProcessDeviceAsync(ConnectionStage.AccountSelect)
 
@@ -266,7 +266,7 @@ Partial Public Class MainForm
 
 
     ' Design/Pages
-    Private Async Sub LoadUiTask()
+    Private Async Sub LoadUiTask() Handles FrmUserAccountSelect.GoBackToLogin
 
         ShowOverlay(StringTable.GetText476())
 

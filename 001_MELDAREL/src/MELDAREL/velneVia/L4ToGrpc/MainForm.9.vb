@@ -49,7 +49,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' returned to them. _grpcClient must already exist because it is dereferenced without a
         ''' check.
         ''' </summary>
-        Private Async Sub ConnectAsync(ConnectionInfo As ConnectionInfo)
+        Private Async Sub ConnectAsync(ConnectionInfo As ConnectionInfo) Handles FrmUserCoreSystems.UserCoreConnect
             Serilog.Log.Information(StringTable.GetText479(), ConnectionInfo.SerialNumber, ConnectionInfo.CoreName)
             Dim Results As TConnectionResult
             ' A Nothing or empty serial number ends the call silently, with no overlay and no
@@ -66,18 +66,13 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 If _userAuth IsNot Nothing Then
                     userUid = _userAuth.userUid
                 End If
-                Results = Await _grpcClient.ConnectToCoreService(GetUserLoginForm.GetUi_TxtAppLocation.Text, GetUserLoginForm.GetUi_TxtAppLocalAdmin.Text, userUid, ConnectionInfo.SerialNumber, ConnectionInfo.SystemId, ConnectionInfo.Version, Core.tAppLevel.AppLevel4)
+                Results = Await _grpcClient.ConnectToCoreService(GetUserLoginForm.tbxUserEmail.Text, GetUserLoginForm.tbxUserPass.Text, userUid, ConnectionInfo.SerialNumber, ConnectionInfo.SystemId, ConnectionInfo.Version, Core.tAppLevel.AppLevel4)
                 If Results = TConnectionResult.ConnectionOk Then
                     ' Connected Core Server
                     _connectionInfo = ConnectionInfo
-                    _connectionInfo.User = GetCoreSystemsForm.GetUi_TxtUserName.Text
-                    _connectionInfo.Profile = GetCoreSystemsForm.GetUi_TxtUserProfile.Text
+                    _connectionInfo.User = GetCoreSystemsForm.UserValueLabel.Text
+                    _connectionInfo.Profile = GetCoreSystemsForm.ProfileValueLabel.Text
                     _connectionInfo.Model = _grpcClient.CoreModel
-                    Try
-                        GetCoreConnectionForm.GetUi_EVENT_OUTPUTS_RichTextBox.Text = String.Empty
-                    Catch ex As Exception
-
-                    End Try
                     ' The overlay stays up until the device stage finishes. If ProcessDeviceAsync
                     ' throws, HideOverlay is not reached.
                     Await ProcessDeviceAsync(ConnectionStage.deviceSelectedConnected)
@@ -135,14 +130,14 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 Await Task.Delay(5000)
                 ' Both the location and local admin fields must be non-empty, or only a status
                 ' text is shown.
-                If GetUserLoginForm() IsNot Nothing AndAlso Not String.IsNullOrEmpty(GetUserLoginForm.GetUi_TxtAppLocation.Text) AndAlso Not String.IsNullOrEmpty(GetUserLoginForm.GetUi_TxtAppLocalAdmin.Text) Then
+                If GetUserLoginForm() IsNot Nothing AndAlso Not String.IsNullOrEmpty(GetUserLoginForm.tbxUserEmail.Text) AndAlso Not String.IsNullOrEmpty(GetUserLoginForm.tbxUserPass.Text) Then
                     RefreshStatusText(StringTable.GetText492())
                     If _firebaseClient IsNot Nothing AndAlso _firebaseClient.Logged Then
                         ' The current user-systems subscription is dropped before signing in
                         ' again.
                         _firebaseClient.UnsubscribeToUserSystems()
                     End If
-                    If Await SignInWithCredentialsAsync(GetUserLoginForm.GetUi_TxtAppLocation.Text, GetUserLoginForm.GetUi_TxtAppLocalAdmin.Text) Then
+                    If Await SignInWithCredentialsAsync(GetUserLoginForm.tbxUserEmail.Text, GetUserLoginForm.tbxUserPass.Text) Then
                         If Await SubscribeHeartBeatConfig(AddressOf OnSystemChangedAsync) Then
                             RefreshStatusText(StringTable.GetText493())
                         Else
@@ -337,10 +332,10 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                                                        ' Owner.ProductName and Port equals
                                                        ' Owner.RetryCount.
                                                        If Host = Owner.ProductName AndAlso Port = Owner.RetryCount Then
-                                                           Owner.GetCoreConnectionForm.GetUi_TxtLocalPort.Text = String.Empty
-                                                           Owner.GetCoreConnectionForm.GetUi_LblStreamStatus.Text = StringTable.GetText34()
-                                                           Owner.GetCoreConnectionForm.GetUi_LblStreamStatus.BackColor = Owner._disconnectedColor
-                                                           Owner.GetCoreConnectionForm.GetUi_LblStreamStatus.ForeColor = Color.White
+                                                           Owner.GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
+                                                           Owner.GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText34()
+                                                           Owner.GetCoreConnectionForm.SshConnStatusValue.BackColor = Owner._disconnectedColor
+                                                           Owner.GetCoreConnectionForm.SshConnStatusValue.ForeColor = Color.White
                                                        End If
                                                    End Sub))
                 End Try
@@ -353,7 +348,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 ' On success the main form's local port field shows the StreamId for this
                 ' endpoint.
                 If Host = Owner.ProductName AndAlso Port = Owner.RetryCount Then
-                    Owner.GetCoreConnectionForm.GetUi_TxtLocalPort.Text = StreamId.ToString()
+                    Owner.GetCoreConnectionForm.SshCloudPortValue.Text = StreamId.ToString()
                 End If
             End Sub
 
@@ -361,10 +356,10 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 Owner.RefreshStatusText(String.Format(StringTable.GetText505(), Host, Port))
                 Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
                 If Host = Owner.ProductName AndAlso Port = Owner.RetryCount Then
-                    Owner.GetCoreConnectionForm.GetUi_TxtLocalPort.Text = String.Empty
-                    Owner.GetCoreConnectionForm.GetUi_LblStreamStatus.Text = StringTable.GetText34()
-                    Owner.GetCoreConnectionForm.GetUi_LblStreamStatus.BackColor = Owner._disconnectedColor
-                    Owner.GetCoreConnectionForm.GetUi_LblStreamStatus.ForeColor = Color.White
+                    Owner.GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
+                    Owner.GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText34()
+                    Owner.GetCoreConnectionForm.SshConnStatusValue.BackColor = Owner._disconnectedColor
+                    Owner.GetCoreConnectionForm.SshConnStatusValue.ForeColor = Color.White
                 End If
             End Sub
         End Class

@@ -29,6 +29,19 @@ Partial Public Class MainForm
     Friend ListenPort As UInt16
     Friend Const BatchSize As Integer = 200
     Friend Const AppTitle As String = "EVAC Cloud Connect"
+    ' Keys of the heartbeat config in the cloud database.
+    Friend Const SU_ITEM__CLOUD_CONNECT_PORT As String = "period"
+    Friend Const SU_ITEM__FIREBASE_CAPABILITY_PORT As String = "offset"
+    ' The device grid's action texts and key separator, as the connection form compares them.
+    Friend Shared ReadOnly DEVICE_LIST__UDP_L4_PORT_ACTION_ADD_L4 As String = Localization.StringTable.GetText21()
+    Friend Shared ReadOnly DEVICE_LIST__UDP_L4_PORT_ACTION_REMOVE_L4 As String = Localization.StringTable.GetText20()
+    Friend Shared ReadOnly DEVICE_LIST__UDP_L4_PORT As String = Localization.StringTable.GetText42()
+    Friend Shared ReadOnly CONNECTION_RETRY_KEY_FORMAT As String = Localization.StringTable.GetText44()
+    Friend Const DEVICE_LIST__UDP_STREAM_STATE_DATA_STREAMING As String = "Data streaming"
+    Friend Const DEVICE_LIST__UDP_STREAM_STATE_CONFIG_CHANGE_DETECTED As String = "Config change detected"
+    Friend Const DEVICE_LIST__UDP_LOG_RETRY_LIMIT As String = "[UDP Stream] Retry limit reached for {DeviceAddr}:{DevicePort} after {MaxAttempts} attempts"
+    Friend Const DEVICE_LIST__UDP_LOG_RETRY_ATTEMPT As String = "[UDP Stream] Retry {Attempt}/{MaxAttempts} for {DeviceAddr}:{DevicePort}, {Seconds} s after the last one"
+    Friend Const USER_MESSAGE__STOP_DEVICE_DETECTION As String = "[Discovery] Discovered device list cleared"
 
     'Gestione menu
     Private _formState As ConnectionStage = ConnectionStage.None   ' Variabile di stato corrente
@@ -104,8 +117,51 @@ Partial Public Class MainForm
         InitializeComponent()
     End Sub
 
+    Friend Function GetUserLoginForm() As frmUserLoginClass
+        Return FrmUserLogin
+    End Function
+
+    Private Sub SetUserLoginForm(form As frmUserLoginClass)
+        FrmUserLogin = form
+    End Sub
+
+    Friend Function GetAccountSelectForm() As frmUserAccountSelectClass
+        Return FrmUserAccountSelect
+    End Function
+
+    Private Sub SetAccountSelectForm(form As frmUserAccountSelectClass)
+        FrmUserAccountSelect = form
+    End Sub
+
+    Friend Function GetCoreSystemsForm() As frmUserCoreSystemsClass
+        Return FrmUserCoreSystems
+    End Function
+
+    Private Sub SetCoreSystemsForm(form As frmUserCoreSystemsClass)
+        FrmUserCoreSystems = form
+    End Sub
+
+    Friend Function GetCoreConnectionForm() As frmUserCoreConnectionClass
+        Return FrmUserCoreConnection
+    End Function
+
+    Private Sub SetCoreConnectionForm(form As frmUserCoreConnectionClass)
+        FrmUserCoreConnection = form
+    End Sub
+
+    Friend Function GetWaitDialogForm() As frmWaitingDialogClass
+        Return FrmWaitDialog
+    End Function
+
+    Private Sub SetWaitDialogForm(form As frmWaitingDialogClass)
+        FrmWaitDialog = form
+    End Sub
+
 #Region " Menu "
     Private Sub OnFormClosing(sender As Object, e As CancelEventArgs) Handles MyBase.Closing
+        ' Disabled means the close was already confirmed. Mono's Application.Exit raises Closing
+        ' again, and that second pass must not ask again.
+        If Not Me.Enabled Then Return
         If CustomMessageBox.ShowCustomMessageBox(Localization.StringTable.GetText10(),
                                                  Text,
                                                  CustomMessageBox.CustomMessageBoxButtons.YesNo,
@@ -205,7 +261,7 @@ Partial Public Class MainForm
                 Try
                     ' Unlike the Firebase step, this wait and the dispose wait below have no time
                     ' limit, so closing waits until they complete.
-                    Task.Run(Function() CloudDisconnectFromCoreAsync()).Wait()
+                    Task.Run(Function() DisconnectFromCoreAsync()).Wait()
                 Catch ex As Exception
                     ' Errore disconnessione normale, ignora e procedi  
                 End Try

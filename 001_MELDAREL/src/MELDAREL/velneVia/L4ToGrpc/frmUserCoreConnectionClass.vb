@@ -842,13 +842,13 @@ Public Class frmUserCoreConnectionClass
         Try
 
             ' Check that the discovered devices list exists and has data
-            If baseClass._ul4 Is Nothing OrElse baseClass.ul4.d_sl4_discover_dict Is Nothing OrElse
-                baseClass.ul4.d_sl4_discover_dict.Count <= 0 Then
+            If My.Forms.m_MainForm Is Nothing OrElse My.Forms.MainForm._discoveredDevices Is Nothing OrElse
+                My.Forms.MainForm._discoveredDevices.Count <= 0 Then
                 Return
             End If
 
             ' Save the complete list for future filters
-            _allDiscoveredDevices = baseClass.ul4.d_sl4_discover_dict.Values.ToList()
+            _allDiscoveredDevices = My.Forms.MainForm._discoveredDevices.Values.ToList()
 
             ' Pause the timer while the source list is loaded
             _timerPaused = True
@@ -904,9 +904,9 @@ Public Class frmUserCoreConnectionClass
 
             Try
                 ' Update the data source and reset the bindings
-                If baseClass._ul4 IsNot Nothing AndAlso baseClass.ul4.d_sl4_bdgv_crtl_discover_list IsNot Nothing Then
-                    baseClass.ul4.d_sl4_bdgv_crtl_discover_list.DataSource = filteredList
-                    baseClass.ul4.d_sl4_bdgv_crtl_discover_list.ResetBindings(False)
+                If My.Forms.m_MainForm IsNot Nothing AndAlso My.Forms.MainForm._discoveredBinding IsNot Nothing Then
+                    My.Forms.MainForm._discoveredBinding.DataSource = filteredList
+                    My.Forms.MainForm._discoveredBinding.ResetBindings(False)
                 End If
 
                 ' Update sort glyphs after updating the data
@@ -1165,21 +1165,21 @@ Public Class frmUserCoreConnectionClass
 
         Try
 
-            If baseClass._ul4 Is Nothing OrElse baseClass.ul4.d_sl4_bdgv_crtl_discover_list Is Nothing OrElse
-               baseClass.ul4.d_sl4_bdgv_crtl_discover_list.DataSource Is Nothing Then
+            If My.Forms.m_MainForm Is Nothing OrElse My.Forms.MainForm._discoveredBinding Is Nothing OrElse
+               My.Forms.MainForm._discoveredBinding.DataSource Is Nothing Then
                 Return
             End If
 
             ' Update the original list with new data
-            If baseClass.ul4.d_sl4_discover_dict IsNot Nothing AndAlso
-                baseClass.ul4.d_sl4_discover_dict.Count > 0 Then
+            If My.Forms.MainForm._discoveredDevices IsNot Nothing AndAlso
+                My.Forms.MainForm._discoveredDevices.Count > 0 Then
 
                 ' An empty dictionary leaves the previous _allDiscoveredDevices in place.
-                _allDiscoveredDevices = baseClass.ul4.d_sl4_discover_dict.Values.ToList()
+                _allDiscoveredDevices = My.Forms.MainForm._discoveredDevices.Values.ToList()
             End If
 
             ' Get the current data from the grid
-            Dim deviceList As IEnumerable(Of CoreDiscoveredDeviceV1) = DirectCast(baseClass.ul4.d_sl4_bdgv_crtl_discover_list.DataSource, IEnumerable(Of CoreDiscoveredDeviceV1))
+            Dim deviceList As IEnumerable(Of CoreDiscoveredDeviceV1) = DirectCast(My.Forms.MainForm._discoveredBinding.DataSource, IEnumerable(Of CoreDiscoveredDeviceV1))
 
             ' If there is no sort, no need to go any further
             If String.IsNullOrEmpty(_sortColumn) Then
@@ -1216,8 +1216,8 @@ Public Class frmUserCoreConnectionClass
             Try
 
                 ' Assign the sorted list to the DataGridView
-                baseClass.ul4.d_sl4_bdgv_crtl_discover_list.DataSource = sortedList
-                baseClass.ul4.d_sl4_bdgv_crtl_discover_list.ResetBindings(False)
+                My.Forms.MainForm._discoveredBinding.DataSource = sortedList
+                My.Forms.MainForm._discoveredBinding.ResetBindings(False)
                 UpdateColumnHeaderSortGlyph()
 
                 ' Reselect the device if it existed
@@ -1380,7 +1380,7 @@ Public Class frmUserCoreConnectionClass
     Private Sub UpdateSorting()
         Try
 
-            If baseClass._ul4 Is Nothing OrElse baseClass.ul4.d_sl4_bdgv_crtl_discover_list.DataSource Is Nothing Then Return
+            If My.Forms.m_MainForm Is Nothing OrElse My.Forms.MainForm._discoveredBinding.DataSource Is Nothing Then Return
 
 
             ' Gets the information about the selected device to reselect it later
@@ -1399,7 +1399,7 @@ Public Class frmUserCoreConnectionClass
             End If
 
             ' Gets the current data as objects
-            Dim deviceList As IEnumerable(Of CoreDiscoveredDeviceV1) = DirectCast(baseClass.ul4.d_sl4_bdgv_crtl_discover_list.DataSource, IEnumerable(Of CoreDiscoveredDeviceV1))
+            Dim deviceList As IEnumerable(Of CoreDiscoveredDeviceV1) = DirectCast(My.Forms.MainForm._discoveredBinding.DataSource, IEnumerable(Of CoreDiscoveredDeviceV1))
 
             ' Sort based on the selected column
             Dim sortedList As List(Of CoreDiscoveredDeviceV1)
@@ -1419,10 +1419,10 @@ Public Class frmUserCoreConnectionClass
 
             Try
                 ' Update data
-                If baseClass._ul4 IsNot Nothing Then
+                If My.Forms.m_MainForm IsNot Nothing Then
 
-                    baseClass.ul4.d_sl4_bdgv_crtl_discover_list.DataSource = sortedList
-                    baseClass.ul4.d_sl4_bdgv_crtl_discover_list.ResetBindings(False)
+                    My.Forms.MainForm._discoveredBinding.DataSource = sortedList
+                    My.Forms.MainForm._discoveredBinding.ResetBindings(False)
                 End If
 
                 ' Update sort glyphs

@@ -54,12 +54,12 @@ Public Class frmUserCoreSystemsClass
         ' no-filter case. If the metadata is empty, the previous backing list is kept.
         Try
             ' First, ensure we have the complete dataset
-            If MELDAREL1.gAppEngine.dl IsNot Nothing AndAlso
-               MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems IsNot Nothing AndAlso
-               MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems.Count > 0 Then
+            If My.Forms.m_MainForm IsNot Nothing AndAlso
+               My.Forms.MainForm.userCoreSystems IsNot Nothing AndAlso
+               My.Forms.MainForm.userCoreSystems.Count > 0 Then
 
                 ' Rebuild the full dataset from current metadata
-                allUserCoreSystems = MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems.Values.ToList()
+                allUserCoreSystems = My.Forms.MainForm.userCoreSystems.Values.ToList()
             End If
 
             ' Use a sort column if we have one stored
@@ -93,10 +93,10 @@ Public Class frmUserCoreSystemsClass
             End If
 
             ' Update the data source with our sorted data
-            If MELDAREL1.gAppEngine.dl IsNot Nothing Then
+            If My.Forms.m_MainForm IsNot Nothing Then
                 ' Assigning DataSource raises DataBindingComplete synchronously. Any default
                 ' selection it posts runs before the restore posted below, so the restore wins.
-                MELDAREL1.gAppEngine.userMetaInfo.userCoreSystemsBinding.DataSource = sortedList
+                My.Forms.MainForm.userCoreSystemsBinding.DataSource = sortedList
             End If
 
             ' Update UI to show sort direction
@@ -369,6 +369,10 @@ Public Class frmUserCoreSystemsClass
         End If
     End Sub
 
+    Friend Sub ShowUserNotificationBox(message As String)
+        CustomMessageBox.ShowCustomMessageBox(message, Text, CustomMessageBox.CustomMessageBoxButtons.OK, CustomMessageBox.CustomMessageBoxIcon.Warning, Me, CustomMessageBox.CustomMessageBoxDefaultButton.Button1)
+    End Sub
+
     ' --- Common connection logic, called by button click or Enter key ---
     Private Sub DoConnectAction(selectedRow As DataGridViewRow)
         ' The checks run in order: a busy form shows a message and stops; a row not marked
@@ -380,7 +384,7 @@ Public Class frmUserCoreSystemsClass
             ' The message follows the first true condition: filtering, then data source update,
             ' then a pending debounce.
             If isFilteringInProgress Or isUpdatingDataSource Or isTimerActive Then
-                If MELDAREL1.gAppEngine.dl IsNot Nothing Then
+                If My.Forms.m_MainForm IsNot Nothing Then
                     Dim message As String
                     If isFilteringInProgress Then
                         message = StringTable.GetText305()
@@ -391,10 +395,10 @@ Public Class frmUserCoreSystemsClass
                     End If
                     CustomMessageBox.ShowCustomMessageBox(
                         message,
-                        MELDAREL1.gAppEngine.UserCoreSystemsForm.Text,
+                        My.Forms.MainForm.GetCoreSystemsForm().Text,
                         CustomMessageBox.CustomMessageBoxButtons.OK,
                         CustomMessageBox.CustomMessageBoxIcon.Information,
-                        MELDAREL1.gAppEngine.UserCoreSystemsForm,
+                        My.Forms.MainForm.GetCoreSystemsForm(),
                         CustomMessageBox.CustomMessageBoxDefaultButton.Button1)
                 End If
                 Return ' Exit early if an operation is in progress
@@ -411,14 +415,14 @@ Public Class frmUserCoreSystemsClass
             End If
 
             If isConnected = False Then
-                If MELDAREL1.gAppEngine.dl IsNot Nothing Then
+                If My.Forms.m_MainForm IsNot Nothing Then
                     Dim result As CustomMessageBox.CustomMessageBoxResult =
                         CustomMessageBox.ShowCustomMessageBox(
                             StringTable.GetText308(),
-                            MELDAREL1.gAppEngine.UserCoreSystemsForm.Text,
+                            My.Forms.MainForm.GetCoreSystemsForm().Text,
                             CustomMessageBox.CustomMessageBoxButtons.YesNo,
                             CustomMessageBox.CustomMessageBoxIcon.Question,
-                            MELDAREL1.gAppEngine.UserCoreSystemsForm,
+                            My.Forms.MainForm.GetCoreSystemsForm(),
                             CustomMessageBox.CustomMessageBoxDefaultButton.Button1)
                     ' Any answer other than Yes, including closing the box, cancels the connect.
                     If result <> CustomMessageBox.CustomMessageBoxResult.Yes Then Return
@@ -448,10 +452,10 @@ Public Class frmUserCoreSystemsClass
                 RaiseEvent UserCoreConnect(connectionData)
             End If
         Catch ex As Exception
-            If MELDAREL1.gAppEngine.dl IsNot Nothing Then
+            If My.Forms.m_MainForm IsNot Nothing Then
                 ' Any exception while building the connection data is reported with its message
                 ' appended; no event is raised.
-                MELDAREL1.gAppEngine.UserCoreSystemsForm.ShowUserNotificationBox(StringTable.GetText309() & ex.Message)
+                My.Forms.MainForm.GetCoreSystemsForm().ShowUserNotificationBox(StringTable.GetText309() & ex.Message)
             End If
         End Try
     End Sub
@@ -486,7 +490,7 @@ Public Class frmUserCoreSystemsClass
 
         If UserCoreSystemsGrid.DataSource Is Nothing OrElse UserCoreSystemsGrid.Rows.Count = 0 Then Return
         Try
-            If MELDAREL1.gAppEngine.dl IsNot Nothing AndAlso MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems IsNot Nothing Then
+            If My.Forms.m_MainForm IsNot Nothing AndAlso My.Forms.MainForm.userCoreSystems IsNot Nothing Then
                 ' With isActive True, every row is refreshed from metadata. With False, only the
                 ' row whose uid equals activeUid is refreshed, and an empty activeUid changes
                 ' nothing.
@@ -496,8 +500,8 @@ Public Class frmUserCoreSystemsClass
                         If row.Cells(CoreUidColumn.Index).Value IsNot Nothing Then
                             Dim uidInGrid As String = row.Cells(CoreUidColumn.Index).Value.ToString()
                             ' Ensure UID exists in our latest data
-                            If MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems.ContainsKey(uidInGrid) Then
-                                Dim userCoreSystem = MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems(uidInGrid)
+                            If My.Forms.MainForm.userCoreSystems.ContainsKey(uidInGrid) Then
+                                Dim userCoreSystem = My.Forms.MainForm.userCoreSystems(uidInGrid)
                                 Dim isConnected As Boolean = userCoreSystem.connected
 
                                 ' Get the checkbox column index
@@ -524,12 +528,12 @@ Public Class frmUserCoreSystemsClass
                                 ' We found the system that is no longer active
 
                                 ' Check if the system actually exists in metadata
-                                If Not MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems.ContainsKey(activeUid) Then
+                                If Not My.Forms.MainForm.userCoreSystems.ContainsKey(activeUid) Then
                                     ' A uid missing from metadata leaves its row as it is.
                                     Exit For
                                 End If
 
-                                Dim isConnected As Boolean = MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems(activeUid).connected
+                                Dim isConnected As Boolean = My.Forms.MainForm.userCoreSystems(activeUid).connected
                                 Dim currentCellState As Boolean = Convert.ToBoolean(row.Cells(checkBoxColumnIndex).Value)
 
                                 ' Only update the cell if the value is different
@@ -560,14 +564,14 @@ Public Class frmUserCoreSystemsClass
         Try
             Me.BeginInvoke(New Action(Sub()
                                           Try
-                                              If MELDAREL1.gAppEngine.dl IsNot Nothing AndAlso MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems IsNot Nothing Then
+                                              If My.Forms.m_MainForm IsNot Nothing AndAlso My.Forms.MainForm.userCoreSystems IsNot Nothing Then
                                                   ' Update the status for all rows based on current metadata
                                                   For Each row As DataGridViewRow In UserCoreSystemsGrid.Rows
                                                       If row.Cells(CoreUidColumn.Index).Value IsNot Nothing Then
                                                           Dim uidInGrid As String = row.Cells(CoreUidColumn.Index).Value.ToString()
                                                           ' Ensure UID exists in our latest data
-                                                          If MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems.ContainsKey(uidInGrid) Then
-                                                              Dim userCoreSystem = MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems(uidInGrid)
+                                                          If My.Forms.MainForm.userCoreSystems.ContainsKey(uidInGrid) Then
+                                                              Dim userCoreSystem = My.Forms.MainForm.userCoreSystems(uidInGrid)
                                                               Dim isConnected As Boolean = userCoreSystem.connected
 
                                                               ' Get the checkbox column index
@@ -654,10 +658,10 @@ Public Class frmUserCoreSystemsClass
         ' empty dictionary, the grid keeps its current rows.
         Try
             ' --- Populate backing field ---
-            If MELDAREL1.gAppEngine.dl IsNot Nothing AndAlso
-               MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems IsNot Nothing AndAlso
-               MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems.Count > 0 Then
-                allUserCoreSystems = MELDAREL1.gAppEngine.userMetaInfo.userCoreSystems.Values.ToList()
+            If My.Forms.m_MainForm IsNot Nothing AndAlso
+               My.Forms.MainForm.userCoreSystems IsNot Nothing AndAlso
+               My.Forms.MainForm.userCoreSystems.Count > 0 Then
+                allUserCoreSystems = My.Forms.MainForm.userCoreSystems.Values.ToList()
             Else
 
                 Return ' Don't filter if we have no data
@@ -708,11 +712,11 @@ Public Class frmUserCoreSystemsClass
                 End If
             End If
 
-            If MELDAREL1.gAppEngine.dl IsNot Nothing Then
+            If My.Forms.m_MainForm IsNot Nothing Then
                 ' Assigning DataSource rebinds the grid and raises DataBindingComplete at once.
                 ' Because isFilteringInProgress is still True here, that handler returns early, so
                 ' it neither resets the sort state nor selects the first row.
-                MELDAREL1.gAppEngine.userMetaInfo.userCoreSystemsBinding.DataSource = filteredData
+                My.Forms.MainForm.userCoreSystemsBinding.DataSource = filteredData
             End If
 
             ' --- Update sort indicators after refreshing the data ---
@@ -816,7 +820,7 @@ Public Class frmUserCoreSystemsClass
         ' A header click therefore keeps the active filter.
         Try
             ' Skip if no data
-            If MELDAREL1.gAppEngine.dl Is Nothing OrElse MELDAREL1.gAppEngine.userMetaInfo.userCoreSystemsBinding.DataSource Is Nothing Then
+            If My.Forms.m_MainForm Is Nothing OrElse My.Forms.MainForm.userCoreSystemsBinding.DataSource Is Nothing Then
                 ' The sort state was already changed by the caller, so returning here leaves the
                 ' stored column and direction set while the grid and glyphs stay as they were.
                 Return
@@ -847,7 +851,7 @@ Public Class frmUserCoreSystemsClass
             Next
 
             ' Get the data source
-            Dim dataSource As IEnumerable(Of UserCoreSystem) = CType(MELDAREL1.gAppEngine.userMetaInfo.userCoreSystemsBinding.DataSource, IEnumerable(Of UserCoreSystem))
+            Dim dataSource As IEnumerable(Of UserCoreSystem) = CType(My.Forms.MainForm.userCoreSystemsBinding.DataSource, IEnumerable(Of UserCoreSystem))
 
             ' Create a sorted list based on current sort state
             Dim sortedList As List(Of UserCoreSystem)
@@ -862,8 +866,8 @@ Public Class frmUserCoreSystemsClass
             End If
 
             ' Update the data source with the sorted list
-            If MELDAREL1.gAppEngine.dl IsNot Nothing Then
-                MELDAREL1.gAppEngine.userMetaInfo.userCoreSystemsBinding.DataSource = sortedList
+            If My.Forms.m_MainForm IsNot Nothing Then
+                My.Forms.MainForm.userCoreSystemsBinding.DataSource = sortedList
             End If
 
             ' Re-apply checkbox states after sorting

@@ -137,7 +137,7 @@ Partial Class frmUserLoginClass
         'pbxCompany
         '
         Me.pbxCompany.Anchor = System.Windows.Forms.AnchorStyles.None
-        Me.pbxCompany.Image = Global.ExceptionHandling.ImageResources.CompanyLogo
+        Me.pbxCompany.Image = Global.My.Resources.CompanyLogo
         Me.pbxCompany.Location = New System.Drawing.Point(318, 24)
         Me.pbxCompany.Name = Global.Localization.StringTable.GetText343()
         Me.pbxCompany.Size = New System.Drawing.Size(164, 55)
@@ -148,7 +148,7 @@ Partial Class frmUserLoginClass
         'pbxCloud
         '
         Me.pbxCloud.Anchor = System.Windows.Forms.AnchorStyles.Bottom
-        Me.pbxCloud.Image = Global.ExceptionHandling.ImageResources.CloudLogo
+        Me.pbxCloud.Image = Global.My.Resources.CloudLogo
         Me.pbxCloud.Location = New System.Drawing.Point(347, 86)
         Me.pbxCloud.Name = Global.Localization.StringTable.GetText344()
         Me.pbxCloud.Size = New System.Drawing.Size(106, 60)

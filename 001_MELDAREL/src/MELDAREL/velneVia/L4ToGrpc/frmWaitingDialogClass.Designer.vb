@@ -54,7 +54,7 @@ Partial Class frmWaitingDialogClass
         '
         'pbxDialogType
         '
-        Me.pbxDialogType.Image = Global.ExceptionHandling.ImageResources.Waiting
+        Me.pbxDialogType.Image = Global.My.Resources.Waiting
         Me.pbxDialogType.Location = New System.Drawing.Point(124, 74)
         Me.pbxDialogType.Margin = New System.Windows.Forms.Padding(4, 3, 4, 3)
         Me.pbxDialogType.Name = "pbxDialogType"

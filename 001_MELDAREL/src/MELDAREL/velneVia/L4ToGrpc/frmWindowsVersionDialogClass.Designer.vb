@@ -78,7 +78,7 @@ Partial Class frmWindowsVersionDialogClass
         'CloudPictureBox
         '
         Me.CloudPictureBox.Anchor = System.Windows.Forms.AnchorStyles.Bottom
-        Me.CloudPictureBox.Image = CType(ExceptionHandling.ImageResources.CloudLogo, System.Drawing.Image)
+        Me.CloudPictureBox.Image = CType(My.Resources.CloudLogo, System.Drawing.Image)
         Me.CloudPictureBox.Location = New System.Drawing.Point(347, 86)
         Me.CloudPictureBox.Name = "pbxCloud"
         Me.CloudPictureBox.Size = New System.Drawing.Size(106, 60)
@@ -176,7 +176,7 @@ Partial Class frmWindowsVersionDialogClass
         'CompanyPictureBox
         '
         Me.CompanyPictureBox.Anchor = System.Windows.Forms.AnchorStyles.None
-        Me.CompanyPictureBox.Image = CType(ExceptionHandling.ImageResources.CompanyLogo, System.Drawing.Image)
+        Me.CompanyPictureBox.Image = CType(My.Resources.CompanyLogo, System.Drawing.Image)
         Me.CompanyPictureBox.Location = New System.Drawing.Point(318, 24)
         Me.CompanyPictureBox.Name = "pbxCompany"
         Me.CompanyPictureBox.Size = New System.Drawing.Size(164, 55)

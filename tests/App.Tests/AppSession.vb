@@ -1,0 +1,143 @@
+Imports System.Collections.Concurrent
+Imports System.Threading
+Imports MELDAREL.velneVia.L4ToGrpc
+
+''' <summary>
+''' Runs the program the way it starts itself, through its My application framework (its startup
+''' form and its Startup event), on a UI thread, and lets a test act on its windows from outside.
+''' </summary>
+Public NotInheritable Class AppSession
+    Implements IDisposable
+
+    ''' <summary>
+    ''' Mono binds WinForms' synchronization context to the first UI thread of the process, so
+    ''' every session runs on this one thread, one after the other.
+    ''' </summary>
+    Private Shared ReadOnly _sessions As New BlockingCollection(Of AppSession)
+    Private Shared ReadOnly _uiThread As Thread = StartUiThread()
+    Private ReadOnly _ended As New ManualResetEventSlim(False)
+    Private ReadOnly _earlier As New List(Of MainForm)
+    Public ReadOnly Property MainWindow As MainForm
+    Public Property RunError As Exception
+
+    Private Sub New()
+        _earlier.AddRange(Application.OpenForms.OfType(Of MainForm)())
+        _sessions.Add(Me)
+        MainWindow = WaitFor(Function() Application.OpenForms.OfType(Of MainForm)().FirstOrDefault(Function(f) Not _earlier.Contains(f)), 60)
+    End Sub
+
+    Public Shared Function Start() As AppSession
+        Return New AppSession()
+    End Function
+
+    Private Shared Function StartUiThread() As Thread
+        Dim thread As New Thread(Sub()
+                                     For Each session In _sessions.GetConsumingEnumerable()
+                                         session.RunProgram()
+                                     Next
+                                 End Sub) With {.IsBackground = True}
+        thread.SetApartmentState(ApartmentState.STA)
+        thread.Start()
+        Return thread
+    End Function
+
+    Private Sub RunProgram()
+        Try
+            Dim program = Activator.CreateInstance(GetType(MainForm).Assembly.GetType("My.MyApplication"), nonPublic:=True)
+            CallByName(program, "Run", CallType.Method, New Object() {New String() {}})
+        Catch ex As Exception
+            RunError = ex
+        Finally
+            _ended.Set()
+        End Try
+    End Sub
+
+    Public ReadOnly Property Ended As Boolean
+        Get
+            Return _ended.IsSet
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Runs on the program's UI thread and waits for the result.
+    ''' </summary>
+    Public Function OnUi(Of T)(work As Func(Of T)) As T
+        Return DirectCast(MainWindow.Invoke(work), T)
+    End Function
+
+    Public Sub OnUi(work As Action)
+        MainWindow.Invoke(work)
+    End Sub
+
+    ''' <summary>
+    ''' Queues work on the UI thread without waiting, for actions that open a modal box.
+    ''' </summary>
+    Public Sub Post(work As Action)
+        MainWindow.BeginInvoke(work)
+    End Sub
+
+    Public Shared Function WaitFor(Of T As Class)(probe As Func(Of T), seconds As Integer) As T
+        Dim deadline = DateTime.UtcNow.AddSeconds(seconds)
+        Do
+            Dim found As T = Nothing
+            Try
+                found = probe()
+            Catch
+            End Try
+            If found IsNot Nothing Then Return found
+            If DateTime.UtcNow > deadline Then Throw New TimeoutException("The program did not reach the expected state.")
+            Thread.Sleep(100)
+        Loop
+    End Function
+
+    Public Sub WaitUntil(condition As Func(Of Boolean), Optional seconds As Integer = 30)
+        WaitFor(Function() If(OnUi(condition), "", Nothing), seconds)
+    End Sub
+
+    ''' <summary>
+    ''' The open message box (a modal form other than the main window), or Nothing.
+    ''' </summary>
+    Public Function MessageBoxForm() As Form
+        Return OnUi(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot MainWindow AndAlso f.Modal))
+    End Function
+
+    ''' <summary>
+    ''' Waits for a message box and answers it with the given button: the program's own box, or
+    ''' the plain box it falls back to where its own cannot be built (under Mono). Returns the
+    ''' caption and the texts of the box's controls.
+    ''' </summary>
+    Public Function Answer(button As DialogResult, Optional seconds As Integer = 30) As String
+        Dim names As New Dictionary(Of DialogResult, String()) From {
+            {DialogResult.OK, {Localization.StringTable.GetText73(), "OK"}},
+            {DialogResult.No, {Localization.StringTable.GetText74(), "No"}},
+            {DialogResult.Yes, {Localization.StringTable.GetText75(), "Yes"}}}
+        Dim box = WaitFor(Function() MessageBoxForm(), seconds)
+        Return OnUi(Function()
+                        Dim message = box.Text & " " & String.Join(" ", AllControls(box).Select(Function(c) c.Text))
+                        AllControls(box).OfType(Of Button)().First(Function(b) names(button).Contains(b.Text.Replace("&", ""))).PerformClick()
+                        Return message
+                    End Function)
+    End Function
+
+    Public Shared Iterator Function AllControls(parent As Control) As IEnumerable(Of Control)
+        For Each child As Control In parent.Controls
+            Yield child
+            For Each grandChild In AllControls(child)
+                Yield grandChild
+            Next
+        Next
+    End Function
+
+    ''' <summary>
+    ''' Closes the window and answers Yes, so the program releases its resources and ends.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Ended Then Return
+        Try
+            Post(Sub() MainWindow.Close())
+            Answer(DialogResult.Yes, 10)
+        Catch
+        End Try
+        _ended.Wait(TimeSpan.FromSeconds(30))
+    End Sub
+End Class
