@@ -113,11 +113,20 @@ Public NotInheritable Class AppSession
             {DialogResult.Yes, {Localization.StringTable.GetText75(), "Yes"}}}
         Dim box = WaitFor(Function() MessageBoxForm(), seconds)
         Return OnUi(Function()
-                        Dim message = box.Text & " " & String.Join(" ", AllControls(box).Select(Function(c) c.Text))
+                        ' The plain box draws its text itself and keeps it in a field of its own.
+                        Dim fields = box.GetType().GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Where(Function(f) f.FieldType Is GetType(String)).Select(Function(f) CStr(f.GetValue(box)))
+                        Dim message = box.Text & " " & String.Join(" ", AllControls(box).Select(Function(c) c.Text).Concat(fields))
                         AllControls(box).OfType(Of Button)().First(Function(b) names(button).Contains(b.Text.Replace("&", ""))).PerformClick()
                         Return message
                     End Function)
     End Function
+
+    ''' <summary>
+    ''' Raises one of a control's events the way Windows Forms does, through its On… method.
+    ''' </summary>
+    Public Sub Raise(control As Control, onMethod As String, args As EventArgs)
+        OnUi(Sub() control.GetType().GetMethod(onMethod, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public, Nothing, {args.GetType()}, Nothing).Invoke(control, {args}))
+    End Sub
 
     Public Shared Iterator Function AllControls(parent As Control) As IEnumerable(Of Control)
         For Each child As Control In parent.Controls

@@ -100,12 +100,14 @@ Partial Public Class MainForm
         ' their designer columns.
         GetCoreConnectionForm().DiscoverDeviceGrid().AutoGenerateColumns = False
 
-        userCoreSystemsBinding = New BindingSource
+        ' Each binding starts with an empty list of its item type, so a grid that binds its columns
+        ' only once (Mono's does) finds the properties its columns name.
+        userCoreSystemsBinding = New BindingSource(New List(Of UserCoreSystem), String.Empty)
         ScheduleRefresh()
         GetCoreSystemsForm().UserCoreSystemsGrid().DataSource = userCoreSystemsBinding
 
         'Discovered devices grid
-        _discoveredBinding = New BindingSource
+        _discoveredBinding = New BindingSource(New List(Of CoreDiscoveredDeviceV1), String.Empty)
         RequestRefresh()
         GetCoreConnectionForm().DiscoverDeviceGrid().DataSource = _discoveredBinding
 
