@@ -1179,10 +1179,12 @@ if (!_tcpClients.TryGetValue(cliKey, out tcpClient) || !tcpClient.Connected)
                         break;
                     }
                 }
-                catch (RpcException ex)
+                catch (RpcException ex) when (!cancelTkn.IsCancellationRequested)
                 {
-                    // Stop runs on this loop's own thread and cancels the token the loop checks,
-                    // so the while condition ends the loop after the event is raised.
+                    // A call cancelled by Stop is not a lost connection: it ends the loop through
+                    // the catch below. Stop runs on this loop's own thread and cancels the token
+                    // the loop checks, so the while condition ends the loop after the event is
+                    // raised.
                     _tcpDataStreamUp = false;
                     Stop();
                     // Raised after Stop, so subscribers see the session already torn down;

@@ -265,7 +265,9 @@ namespace MELDAREL.velneVia.L4ToGrpc
             _activeStream = true;
             _consecutiveRpcErrors = 0;
 
-            // Configurar Socket
+            // Configurar Socket: Stop closed the previous one, so a restart binds the same local
+            // port again.
+            _udpClient ??= new UdpClient(_localPort, AddressFamily.InterNetwork);
             _udpClient.Client.ReceiveBufferSize = 262144;
             _udpClient.Client.SendBufferSize = 262144;
 
@@ -303,7 +305,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
         /// <summary>
         /// Returns true unless an exception escapes the steps below. It does not dispose the duplex
         /// call; Dispose or the next Start does that. It leaves _udpClient null, so the instance
-        /// has no socket afterwards.
+        /// has no socket until the next Start binds its local port again.
         /// </summary>
         public bool Stop()
         {

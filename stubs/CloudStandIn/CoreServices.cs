@@ -60,9 +60,13 @@ public static class CoreCall
     public static JsonObject? SystemRecord(Database db, string systemUid) =>
         (db.Get(["systems"]) as JsonObject)?.Select(account => account.Value?[systemUid]).OfType<JsonObject>().FirstOrDefault();
 
-    /// <summary>Cancelled when the call ends or its session is released.</summary>
+    /// <summary>
+    /// Cancelled when the call ends, its session is released or the stand-in stops (so that long
+    /// streams do not hold up shutdown).
+    /// </summary>
     public static CancellationTokenSource Lifetime(ServerCallContext context) =>
-        CancellationTokenSource.CreateLinkedTokenSource(context.CancellationToken, Grant(context).Session.EndedToken);
+        CancellationTokenSource.CreateLinkedTokenSource(context.CancellationToken, Grant(context).Session.EndedToken,
+            context.GetHttpContext().RequestServices.GetRequiredService<IHostApplicationLifetime>().ApplicationStopping);
 
     /// <summary>The devices on the network of the session's Core (devices/{systemUid}) as the data has them.</summary>
     public static IEnumerable<JsonObject> Devices(Database db, ServerCallContext context) =>
@@ -212,9 +216,9 @@ public sealed class L4ToGrpcServiceImpl(DeviceNetwork network) : L4ToGrpcService
         {
             throw new RpcException(new Status(StatusCode.Unauthenticated, "The session has ended"));
         }
-        catch (Exception) when (context.CancellationToken.IsCancellationRequested)
+        catch (Exception) when (lifetime.IsCancellationRequested)
         {
-            // The client ended the call.
+            // The client ended the call, or the stand-in stops.
         }
     }
 

@@ -1,7 +1,7 @@
 /*
- * The devices on the network of each Core, as its discovery sees them. A system's devices are
- * read from the data (devices/{systemUid}) the first time the system is used and then live in
- * memory, per system: DiscoverDeviceChangeIp changes a device's address, DiscoverDeviceIdentify
+ * The devices on the network of each Core, as its discovery sees them: those the data lists now
+ * (devices/{systemUid}, so a device written there appears and one removed goes), with changes
+ * kept in memory, per system: DiscoverDeviceChangeIp changes a device's address, DiscoverDeviceIdentify
  * counts how often a device was asked to identify itself, DiscoverDeviceFactoryReset puts back
  * the device's values from the data. Nothing is written back to the data.
  *
@@ -95,13 +95,26 @@ public sealed class DeviceNetwork(Database db)
         }
     }
 
-    private List<Device> Of(string systemUid) =>
-        _systems.GetOrAdd(systemUid, uid => (db.Get(["devices", uid]) switch
+    /// <summary>
+    /// The system's devices as the data lists them now (a device written to or removed from
+    /// devices/{systemUid} appears or goes), each keeping its in-memory changes by MAC.
+    /// </summary>
+    private List<Device> Of(string systemUid)
+    {
+        var listed = (db.Get(["devices", systemUid]) switch
         {
             JsonArray list => list.OfType<JsonObject>(),
             JsonObject map => map.Select(d => d.Value).OfType<JsonObject>(),
             _ => []
-        }).Select(d => new Device(FromData(d))).ToList());
+        }).Select(FromData).ToList();
+        var devices = _systems.GetOrAdd(systemUid, _ => []);
+        lock (devices)
+        {
+            devices.RemoveAll(d => !listed.Any(l => l.Equals(d.Original)));
+            devices.AddRange(listed.Where(l => !devices.Any(d => d.Original.Equals(l))).Select(l => new Device(l)));
+        }
+        return devices;
+    }
 
     private static DiscoveredPlusDevice FromData(JsonObject d) => new()
     {

@@ -13,14 +13,15 @@
  *    forward nothing; they keep the device connection alive, and the first one of an endpoint
  *    that has sent no data yet opens the device connection, so a device that speaks first
  *    (a banner) is heard;
- *  - when the device closes its side (or cannot be reached), one message with empty data goes
- *    back: DeviceTcpStream takes that as "remote connection closed";
+ *  - when the device closes its side, one message with empty data goes back: DeviceTcpStream
+ *    takes that as "remote connection closed"; a device that cannot be reached ends the call
+ *    with Unavailable;
  *  - DeviceTcpStream sends nothing when the application closes its socket: its keep-alives stop,
  *    and a device connection that hears nothing for TcpIdle is closed. An empty non-dummy
  *    message closes it at once;
  *  - data from an endpoint whose device connection was closed opens a new one.
  * UDP, as DeviceUdpStream handles it: dummies carry no application endpoint and are dropped; one
- * UdpClient per application endpoint, dropped after UdpIdle without traffic.
+ * UdpClient per application endpoint, dropped after UdpIdle without a message from it.
  *
  * Both: the relay itself sends a dummy (no addresses, no data) every KeepAlive. Both streams
  * drop it, but DeviceTcpStream reads replies with a 30 s timeout whose cancellation ends the whole
@@ -61,6 +62,7 @@ public sealed class DeviceRelay(bool tcp, Func<string, IPAddress?> dialAddress, 
         public TimeSpan Idle => DateTime.UtcNow - new DateTime(Interlocked.Read(ref LastSeenTicks), DateTimeKind.Utc);
     }
 
+    /// <summary>Only messages from the program touch a link: a device that keeps sending to an application that has gone does not keep it.</summary>
     private readonly ConcurrentDictionary<string, Link> _links = new();
     /// <summary>Endpoints that had a device connection (or tried one); their dummies open no new one.</summary>
     private readonly HashSet<string> _seen = [];
@@ -80,6 +82,10 @@ public sealed class DeviceRelay(bool tcp, Func<string, IPAddress?> dialAddress, 
         {
             while (await requests.MoveNext(_stop))
                 await HandleAsync(requests.Current);
+        }
+        catch (RpcException e) when (e.StatusCode == StatusCode.Unavailable && !_stop.IsCancellationRequested)
+        {
+            throw;
         }
         catch (Exception e) when (e is OperationCanceledException or IOException or RpcException or InvalidOperationException)
         {
@@ -180,6 +186,10 @@ public sealed class DeviceRelay(bool tcp, Func<string, IPAddress?> dialAddress, 
             if (_stop.IsCancellationRequested)
                 return null;
             Console.WriteLine($"[Core] {name} {Kind} {key}: cannot reach device {target} ({address}:{port}): {e.Message}");
+            // A TCP device that cannot be reached ends the whole tunnel call, as a lost device
+            // link does on a Core; the program rebuilds the tunnel.
+            if (tcp)
+                throw new RpcException(new Status(StatusCode.Unavailable, $"device {target} unreachable"));
             await SendClosedAsync(head);
             return null;
         }
@@ -199,7 +209,6 @@ public sealed class DeviceRelay(bool tcp, Func<string, IPAddress?> dialAddress, 
             int n;
             while ((n = await link.Stream!.ReadAsync(buffer, link.Cts.Token)) > 0)
             {
-                link.Touch();
                 await _replies.Writer.WriteAsync(Reply(link, buffer, n), link.Cts.Token);
             }
         }
@@ -219,7 +228,6 @@ public sealed class DeviceRelay(bool tcp, Func<string, IPAddress?> dialAddress, 
             try
             {
                 var datagram = await link.Udp!.ReceiveAsync(link.Cts.Token);
-                link.Touch();
                 await _replies.Writer.WriteAsync(Reply(link, datagram.Buffer, datagram.Buffer.Length), link.Cts.Token);
             }
             catch (SocketException) when (!link.Cts.IsCancellationRequested)

@@ -197,11 +197,15 @@ public sealed class FirebaseApi(Database db, FirebaseAuth auth, CoreSessions ses
         await Reply(ctx, 200, new JsonObject { ["result"] = function(uid, data) });
     }
 
-    /// <summary>A session to the Core of a system that one of the accounts of the login can see.</summary>
+    /// <summary>
+    /// A session to the Core of a system that one of the accounts of the login can see; a disabled
+    /// or expired system gets none.
+    /// </summary>
     private JsonObject GetEndPoint(string loginUid, JsonObject data)
     {
         var coreId = (string?)data["coreId"];
-        if (string.IsNullOrEmpty(coreId) || !AccountsOf(loginUid).Any(account => db.Get(["systems", account, coreId]) is JsonObject))
+        var system = string.IsNullOrEmpty(coreId) ? null : AccountsOf(loginUid).Select(account => db.Get(["systems", account, coreId]) as JsonObject).FirstOrDefault(s => s != null);
+        if (system == null || (bool?)system["disabled"] == true || (bool?)system["expired"] == true)
             return new JsonObject { ["success"] = false };
         var session = sessions.Open(coreId, loginUid);
         return new JsonObject { ["success"] = true, ["url"] = core.Url, ["token"] = session.Token };

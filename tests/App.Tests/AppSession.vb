@@ -138,13 +138,25 @@ Public NotInheritable Class AppSession
     End Function
 
     ''' <summary>
-    ''' Closes the window and answers Yes, so the program releases its resources and ends.
+    ''' Closes the window and answers Yes, so the program releases its resources and ends; a box a
+    ''' failed test left open is answered first, and a program that does not end is made to.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         If Ended Then Return
         Try
+            For Each leftover In Enumerable.Range(0, 5)
+                Dim box = MessageBoxForm()
+                If box Is Nothing Then Exit For
+                OnUi(Sub() AllControls(box).OfType(Of Button)().First().PerformClick())
+                Thread.Sleep(200)
+            Next
             Post(Sub() MainWindow.Close())
             Answer(DialogResult.Yes, 10)
+        Catch
+        End Try
+        If _ended.Wait(TimeSpan.FromSeconds(30)) Then Return
+        Try
+            OnUi(Sub() Application.Exit())
         Catch
         End Try
         _ended.Wait(TimeSpan.FromSeconds(30))

@@ -28,3 +28,20 @@ Public Module Cloud
     End Function
 
 End Module
+
+Public Module CloudFunctions
+
+    ''' <summary>
+    ''' Calls the releaseEndPoint function as a client signed in with the given token would, and
+    ''' returns its success flag.
+    ''' </summary>
+    Public Function ReleaseEndPoint(coreId As String, session As String, token As String) As Boolean
+        Using http As New Net.Http.HttpClient()
+            Dim request As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Post, $"http://127.0.0.1:{StandIn.FirebasePort}/functions/releaseEndPoint")
+            request.Headers.Authorization = New Net.Http.Headers.AuthenticationHeaderValue("Bearer", token)
+            request.Content = New Net.Http.StringContent($"{{""data"":{{""coreId"":""{coreId}"",""token"":""{session}""}}}}", Text.Encoding.UTF8, "application/json")
+            Return http.SendAsync(request).Result.Content.ReadAsStringAsync().Result.Replace(" ", "").Contains("""success"":true")
+        End Using
+    End Function
+
+End Module

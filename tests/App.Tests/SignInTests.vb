@@ -6,13 +6,24 @@ Public Class SignInTests
     Implements IClassFixture(Of StandIn)
 
     Public Shared Sub SignIn(session As AppSession, email As String, password As String)
-        session.WaitUntil(Function() If(session.MainWindow.GetUserLoginForm()?.Visible, False))
-        Dim login = session.MainWindow.GetUserLoginForm()
-        session.OnUi(Sub()
-                         login.tbxUserEmail.Text = email
-                         login.tbxUserPass.Text = password
-                     End Sub)
-        session.Post(Sub() login.btnUserLogIn.PerformClick())
+        ' The form's Load fills in the remembered e-mail and clears the password, and it may come
+        ' after the form shows, so the fields are filled and the button pressed again until the
+        ' sign-in has begun (the login screen is left, or a box tells why not).
+        Dim login As frmUserLoginClass = Nothing
+        AppSession.WaitFor(Function()
+                               login = session.OnUi(Function() session.MainWindow.GetUserLoginForm())
+                               If login Is Nothing OrElse Not session.OnUi(Function() login.Visible) Then Return Nothing
+                               session.OnUi(Sub()
+                                                login.tbxUserEmail.Text = email
+                                                login.tbxUserPass.Text = password
+                                            End Sub)
+                               session.Post(Sub() login.btnUserLogIn.PerformClick())
+                               For Each wait In Enumerable.Range(0, 30)
+                                   If session.MessageBoxForm() IsNot Nothing OrElse Not session.OnUi(Function() login.Visible) OrElse session.OnUi(Function() session.MainWindow.GetWaitDialogForm().Visible) Then Return login
+                                   Threading.Thread.Sleep(100)
+                               Next
+                               Return Nothing
+                           End Function, 60)
     End Sub
 
     Public Shared Function Cell(grid As DataGridView, row As Integer, propertyName As String) As Object

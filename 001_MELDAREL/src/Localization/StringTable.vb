@@ -858,7 +858,7 @@ Namespace Localization
         End Function
 
         Public Shared Function GetText233() As String
-            Return Placeholder(233)
+            Return "{0}:{1}:{2}"
         End Function
 
         Public Shared Function GetText234() As String

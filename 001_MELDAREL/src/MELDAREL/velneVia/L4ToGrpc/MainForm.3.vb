@@ -218,13 +218,10 @@ Partial Public Class MainForm
 
             End If
 
-            ' Entries are keyed by MAC, or by IP when MAC is empty. A later report for the same
-            ' key replaces the earlier one.
-            If lTempDevice.MAC = String.Empty Then
-                vIPMAC = lTempDevice.IP
-            Else
-                vIPMAC = lTempDevice.MAC
-            End If
+            ' Entries are keyed by MAC (or IP when MAC is empty), port and protocol, the key
+            ' SyncDiscoveredDevices compares with. A later report for the same key replaces the
+            ' earlier one.
+            vIPMAC = BuildDeviceKey(lTempDevice)
 
             _discoveredDevices.AddOrUpdate(vIPMAC, lTempDevice, Function(ByVal key As String, ByVal oldValue As CoreDiscoveredDeviceV1) lTempDevice)
             RequestRefresh()

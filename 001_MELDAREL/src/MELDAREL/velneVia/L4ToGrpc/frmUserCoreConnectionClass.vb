@@ -425,6 +425,11 @@ Public Class frmUserCoreConnectionClass
     End Sub
 
     ''' <summary>
+    ''' The control CopyContextMenu was last shown for.
+    ''' </summary>
+    Private _copyMenuSource As Control
+
+    ''' <summary>
     ''' Handles the MouseClick event of the DiscoverDeviceGrid DataGridView.
     ''' </summary>
     ''' <param name="sender">The object that raised the event.</param>
@@ -461,6 +466,7 @@ Public Class frmUserCoreConnectionClass
                 End If
 
                 ' Show the context menu at the clicked point
+                _copyMenuSource = DiscoverDeviceGrid
                 CopyContextMenu.Show(DiscoverDeviceGrid, e.Location)
             End If
         End If
@@ -484,6 +490,7 @@ Public Class frmUserCoreConnectionClass
         ' The shared menu opens here only while a port is shown. Menu_Click reads this label's
         ' text directly instead of the tags.
         If e.Button = MouseButtons.Right AndAlso SshCloudPortValue.Text <> String.Empty Then
+            _copyMenuSource = SshCloudPortValue
             CopyContextMenu.Show(SshCloudPortValue, e.Location)
         End If
     End Sub
@@ -495,19 +502,22 @@ Public Class frmUserCoreConnectionClass
     ''' <param name="e">The event data.</param>
     Private Sub Menu_Click(ByVal sender As Object, ByVal e As EventArgs) Handles CopyConnectionPortItem.Click, CopyConnectionEndpointItem.Click
         ' SourceControl tells which control opened the shared menu, the SSH label or the grid.
+        ' Mono's Show(control, point) leaves it unset, so the control the menu was shown for
+        ' stands in for it there.
+        Dim source As Control = If(CopyContextMenu.SourceControl, _copyMenuSource)
         Try
             If sender.Equals(CopyConnectionPortItem) Then
 
-                If CopyContextMenu.SourceControl.Equals(SshCloudPortValue) Then
+                If source.Equals(SshCloudPortValue) Then
                     Clipboard.SetText(SshCloudPortValue.Text)
-                ElseIf CopyContextMenu.SourceControl.Equals(DiscoverDeviceGrid) Then
+                ElseIf source.Equals(DiscoverDeviceGrid) Then
                     Clipboard.SetText(CopyConnectionPortItem.Tag)
                 End If
 
             ElseIf sender.Equals(CopyConnectionEndpointItem) Then
-                If CopyContextMenu.SourceControl.Equals(SshCloudPortValue) Then
+                If source.Equals(SshCloudPortValue) Then
                     Clipboard.SetText(StringTable.GetText235() & SshCloudPortValue.Text)
-                ElseIf CopyContextMenu.SourceControl.Equals(DiscoverDeviceGrid) Then
+                ElseIf source.Equals(DiscoverDeviceGrid) Then
                     If CopyConnectionEndpointItem.Tag Is Nothing OrElse CopyConnectionEndpointItem.Tag = String.Empty Then
                         Clipboard.SetText(StringTable.GetText235() + CopyConnectionPortItem.Tag)
                     Else
