@@ -74,4 +74,19 @@ Public Class SystemsListTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AManufacturerSeesThePartnerAndAccountOfEachSystem()
+        ' Beside the system of the top account, one of a sub-account and one of a partner.
+        Dim token = Cloud.IdToken("manufacturer@cloud.test", "manufacturer-pw")
+        Cloud.Write("PUT", "systems/uManufacturer/sysSub", "{""serialNumber"":""CC-SUB"",""name"":""Sub Site"",""parentUid"":""subMadrid"",""parentName"":""Madrid Installations"",""coreSoftwareVersion"":""1.2.0.0""}", token)
+        Cloud.Write("PUT", "systems/uManufacturer/sysPtn", "{""serialNumber"":""CC-PTN"",""name"":""Partner Site"",""parentUid"":""ptnNordic"",""parentName"":""Nordic Safety"",""coreSoftwareVersion"":""1.2.0.0""}", token)
+        Using session = AppSession.Start()
+            SignInTests.SignIn(session, "manufacturer@cloud.test", "manufacturer-pw")
+            Dim systems = session.MainWindow.GetCoreSystemsForm()
+            Dim expected = {"Factory Test Rack|Cloud Top Account|", "Partner Site|Nordic Safety|", "Sub Site|Iberia Fire Systems|Madrid Installations"}
+            session.WaitUntil(Function() systems.Visible AndAlso systems.CoreAccountColumn.Visible AndAlso
+                                  systems.UserCoreSystemsGrid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) $"{SignInTests.Cell(systems.UserCoreSystemsGrid, r.Index, "name")}|{SignInTests.Cell(systems.UserCoreSystemsGrid, r.Index, "partnerDisplay")}|{SignInTests.Cell(systems.UserCoreSystemsGrid, r.Index, "accountDisplay")}").OrderBy(Function(x) x).SequenceEqual(expected))
+        End Using
+    End Sub
+
 End Class

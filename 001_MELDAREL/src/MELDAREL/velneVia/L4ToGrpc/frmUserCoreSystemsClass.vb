@@ -1080,6 +1080,11 @@ Public Class frmUserCoreSystemsClass
                 CorePartnerColumn.DataPropertyName = StringTable.GetText255()
                 CoreAccountColumn.Visible = False
             End If
+            ' Binding the grid again makes a grid that binds its columns only once (Mono's does)
+            ' read the properties they name now.
+            Dim source As Object = UserCoreSystemsGrid.DataSource
+            UserCoreSystemsGrid.DataSource = Nothing
+            UserCoreSystemsGrid.DataSource = source
         Catch ex As Exception
             ' Ignore errors when accessing UI elements
         End Try
