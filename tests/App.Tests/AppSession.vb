@@ -122,6 +122,22 @@ Public NotInheritable Class AppSession
     End Function
 
     ''' <summary>
+    ''' Answers every box that is open or opens within a second.
+    ''' </summary>
+    Public Sub AnswerAll()
+        Do
+            Dim box As Form = Nothing
+            For Each wait In Enumerable.Range(0, 10)
+                box = MessageBoxForm()
+                If box IsNot Nothing Then Exit For
+                Thread.Sleep(100)
+            Next
+            If box Is Nothing Then Return
+            OnUi(Sub() AllControls(box).OfType(Of Button)().First().PerformClick())
+        Loop
+    End Sub
+
+    ''' <summary>
     ''' Raises one of a control's events the way Windows Forms does, through its On… method.
     ''' </summary>
     Public Sub Raise(control As Control, onMethod As String, args As EventArgs)
@@ -144,12 +160,7 @@ Public NotInheritable Class AppSession
     Public Sub Dispose() Implements IDisposable.Dispose
         If Ended Then Return
         Try
-            For Each leftover In Enumerable.Range(0, 5)
-                Dim box = MessageBoxForm()
-                If box Is Nothing Then Exit For
-                OnUi(Sub() AllControls(box).OfType(Of Button)().First().PerformClick())
-                Thread.Sleep(200)
-            Next
+            AnswerAll()
             Post(Sub() MainWindow.Close())
             Answer(DialogResult.Yes, 10)
         Catch

@@ -59,6 +59,9 @@ Public Class StartTests
                              login.Invalidate()
                          End Sub)
             Dim message = session.Answer(DialogResult.OK)
+            ' Mono keeps every earlier session's handler on its process-wide ThreadException event,
+            ' and each shows its own box.
+            session.AnswerAll()
             ' The warning box's caption, not the fatal one's.
             Assert.Contains(Localization.StringTable.GetText84(), message)
             Assert.False(session.Ended)
