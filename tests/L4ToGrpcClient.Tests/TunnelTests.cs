@@ -177,13 +177,18 @@ public class TunnelTests : IClassFixture<StandIn>, IClassFixture<EchoDevices>, I
         Assert.Equal(sent, back);
     }
 
+    /// <summary>UDP may lose a datagram (a restarted tunnel's old loop can take one), so up to three are sent.</summary>
     private static void AssertUdpEcho(int localPort)
     {
         using var app = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0));
-        app.Client.ReceiveTimeout = 10000;
+        app.Client.ReceiveTimeout = 4000;
         var sent = Encoding.ASCII.GetBytes("amplifier status?" + Guid.NewGuid());
-        app.Send(sent, sent.Length, new IPEndPoint(IPAddress.Loopback, localPort));
-        IPEndPoint from = null;
-        Assert.Equal(sent, app.Receive(ref from));
+        for (int attempt = 1; ; attempt++)
+        {
+            app.Send(sent, sent.Length, new IPEndPoint(IPAddress.Loopback, localPort));
+            IPEndPoint from = null;
+            try { Assert.Equal(sent, app.Receive(ref from)); return; }
+            catch (SocketException) when (attempt < 3) { }
+        }
     }
 }
