@@ -1,3 +1,4 @@
+Imports System.Drawing
 Imports Microsoft.Win32
 Imports MELDAREL.velneVia.L4ToGrpc
 Imports Localization
@@ -39,6 +40,15 @@ Public Class SignInTests
             Dim connected = session.OnUi(Function() Enumerable.Range(0, 2).ToDictionary(Function(i) CStr(Cell(systems.UserCoreSystemsGrid, i, "uid")), Function(i) CBool(Cell(systems.UserCoreSystemsGrid, i, "connected"))))
             Assert.True(connected("sysIns1"))
             Assert.False(connected("sysIns2"))
+            ' The grid draws the text of its cells: dark pixels inside the unselected row's name cell.
+            Assert.True(session.OnUi(Function()
+                                         Dim grid = systems.UserCoreSystemsGrid
+                                         Using picture As New Bitmap(grid.Width, grid.Height)
+                                             grid.DrawToBitmap(picture, New Rectangle(Point.Empty, grid.Size))
+                                             Dim cell = grid.GetCellDisplayRectangle(systems.CoreNameColumn.Index, 1, True)
+                                             Return Enumerable.Range(cell.Left, cell.Width).Any(Function(x) Enumerable.Range(cell.Top, cell.Height).Any(Function(y) picture.GetPixel(x, y).GetBrightness() < 0.5))
+                                         End Using
+                                     End Function))
             Assert.Equal("installer@cloud.test", session.OnUi(Function() systems.EmailValueLabel.Text))
             Assert.Equal("installer@cloud.test", Registry.CurrentUser.OpenSubKey("Software\AlbeLia\EvacCloudConnect").GetValue("LastUserEmail"))
         End Using

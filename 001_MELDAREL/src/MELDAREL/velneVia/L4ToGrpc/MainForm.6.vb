@@ -65,6 +65,15 @@ Partial Public Class MainForm
         ControlEnableDoubleBuffered(GetCoreConnectionForm().DiscoverDeviceGrid())
         ControlEnableDoubleBuffered(GetAccountSelectForm().dgvAccounts)
 
+        ' Mono's grid sizes its rows without the cells' padding and draws no text in a row too low
+        ' for the text, the padding and its own border and text insets (5 px beyond the font's
+        ' height), so there each row is made at least that high.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then
+            For Each grid In {GetCoreSystemsForm().UserCoreSystemsGrid, GetCoreConnectionForm().DiscoverDeviceGrid, GetAccountSelectForm().dgvAccounts}
+                grid.RowTemplate.MinimumHeight = grid.RowTemplate.DefaultCellStyle.Font.Height + grid.RowTemplate.DefaultCellStyle.Padding.Vertical + 5
+            Next
+        End If
+
         GetAccountSelectForm().dgvAccounts.AutoGenerateColumns = False
 
         GetCoreSystemsForm().UserCoreSystemsGrid().AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None  'this is the critial setting. the designer does not set this value and the ntire autosize just chops a column attribute out for no apparent reason
