@@ -2,7 +2,7 @@
  * Stand-in for the Core's gRPC services (Core.proto) on the Core port. AuthService logs a user in
  * with the session token that getEndPoint handed out and issues access and refresh tokens; every
  * other call needs "Authorization: Bearer {access token}" (AccessTokenInterceptor), and finds its
- * session, system and devices through CoreCall. L4ToGrpcService answers for the devices of the
+ * session and system through CoreCall. L4ToGrpcService answers for the devices of the
  * session's system (DeviceNetwork) and relays its tunnels to them (DeviceRelay).
  */
 using System.Text.Json.Nodes;
@@ -67,15 +67,6 @@ public static class CoreCall
     public static CancellationTokenSource Lifetime(ServerCallContext context) =>
         CancellationTokenSource.CreateLinkedTokenSource(context.CancellationToken, Grant(context).Session.EndedToken,
             context.GetHttpContext().RequestServices.GetRequiredService<IHostApplicationLifetime>().ApplicationStopping);
-
-    /// <summary>The devices on the network of the session's Core (devices/{systemUid}) as the data has them.</summary>
-    public static IEnumerable<JsonObject> Devices(Database db, ServerCallContext context) =>
-        db.Get(["devices", Grant(context).Session.SystemUid]) switch
-        {
-            JsonArray list => list.OfType<JsonObject>(),
-            JsonObject map => map.Select(d => d.Value).OfType<JsonObject>(),
-            _ => []
-        };
 }
 
 public sealed class AuthServiceImpl(Database db, CoreSessions sessions, StandInData data) : AuthService.AuthServiceBase

@@ -207,7 +207,7 @@ public sealed class FirebaseApi(Database db, FirebaseAuth auth, CoreSessions ses
         var system = string.IsNullOrEmpty(coreId) ? null : AccountsOf(loginUid).Select(account => db.Get(["systems", account, coreId]) as JsonObject).FirstOrDefault(s => s != null);
         if (system == null || (bool?)system["disabled"] == true || (bool?)system["expired"] == true)
             return new JsonObject { ["success"] = false };
-        var session = sessions.Open(coreId, loginUid);
+        var session = sessions.Open(coreId!, loginUid);
         return new JsonObject { ["success"] = true, ["url"] = core.Url, ["token"] = session.Token };
     }
 

@@ -657,10 +657,15 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
         ''' <summary>
         ''' OnConnectClick restarts a stopped tunnel only, so the SSH tunnel to the Core itself is
-        ''' added through the same context as a device tunnel.
+        ''' added through the same context as a device tunnel; OnConnectClick runs only for a
+        ''' tunnel that exists, as a restart of a running one would move it to another local port.
+        ''' The context also reports the local port.
         ''' </summary>
         Private Sub OnStartSshConnection() Handles FrmUserCoreConnection.StartSshConnection
-            OnConnectClick()
+            Dim active As Boolean
+            If _grpcClient IsNot Nothing AndAlso _grpcClient.GetTcpDataStreamActive(ProductName, RetryCount, active) Then
+                OnConnectClick()
+            End If
             Dim context As New StreamStartContext With {.Host = ProductName, .Port = RetryCount, .DeviceId = L4ToGrpcClient.cPROT_L4_TCP_LOWER, .Owner = Me}
             Task.Run(AddressOf context.Run)
         End Sub
