@@ -546,8 +546,9 @@ namespace MELDAREL.velneVia.L4ToGrpc
         /// Reads device replies in order from the response stream. Each message without Dummy set
         /// is forwarded as one datagram from the bound socket to the endpoint in Appaddr and
         /// Appport. A clean end of the response stream, any exception, or an RPC code other than
-        /// Unavailable or Internal ends the loop with _udpDataStreamUp false. The monitor turns
-        /// that into a full shutdown.
+        /// Unavailable or Internal ends the loop with _udpDataStreamUp false, except that a
+        /// cancelled session's Cancelled or ObjectDisposedException leaves the flag to the next
+        /// session. The monitor turns a false flag into a full shutdown.
         /// </summary>
         private async Task StreamDataReceive(CancellationToken cancelTkn)
         {
@@ -605,9 +606,10 @@ namespace MELDAREL.velneVia.L4ToGrpc
                 }
                 catch (RpcException rpcEx) when (rpcEx.StatusCode == StatusCode.Cancelled)
                 {
-                    // Unlike the send loop, Cancelled here also clears _udpDataStreamUp.
+                    // Cancelled clears _udpDataStreamUp only while this session runs: a session
+                    // that Stop or the next Start cancelled leaves the flag to the one after it.
                     exitReason = "RPC Cancelled";
-                    _udpDataStreamUp = false;
+                    if (!cancelTkn.IsCancellationRequested) { _udpDataStreamUp = false; }
                     Utils.DebugWrLn($"StreamDataReceive :: RPC Cancelled for {_deviceAddr}:{_devicePort}");
                     break;
                 }
@@ -659,7 +661,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
                 catch (ObjectDisposedException disposeEx)
                 {
                     exitReason = "ObjectDisposedException";
-                    _udpDataStreamUp = false;
+                    if (!cancelTkn.IsCancellationRequested) { _udpDataStreamUp = false; }
                     Utils.DebugWrLn($"StreamDataReceive :: Object Disposed: {disposeEx.Message}");
                     break;
                 }
