@@ -47,12 +47,15 @@ Public Class ConnectTests
     <Fact>
     Public Sub AnOfflineSystemAsksFirstAndARefusedEndpointWarnsOnTheList()
         Using session = AppSession.Start()
-            SignInTests.SignIn(session, "installer@cloud.test", "installer-pw")
-            session.WaitUntil(Function() session.MainWindow.GetCoreSystemsForm().Visible)
-            Cloud.Write("PATCH", "systems/uInstaller/sysIns2", "{""disabled"":true}", Cloud.IdToken("installer@cloud.test", "installer-pw"))
             ConnectTo(session, "sysIns2")
             Assert.Contains(StringTable.GetText308(), session.Answer(DialogResult.No))
             ConnectTo(session, "sysIns2")
+            AppSession.WaitFor(Function() session.MessageBoxForm(), 30)
+            ' The system is disabled while the prompt is open: the list is rebound and the prompted
+            ' row leaves the grid.
+            Dim prompted = session.OnUi(Function() session.MainWindow.GetCoreSystemsForm().UserCoreSystemsGrid.SelectedRows(0))
+            Cloud.Write("PATCH", "systems/uInstaller/sysIns2", "{""disabled"":true}", Cloud.IdToken("installer@cloud.test", "installer-pw"))
+            session.WaitUntil(Function() prompted.DataGridView Is Nothing)
             session.Answer(DialogResult.Yes)
             Assert.Contains(StringTable.GetText482(), session.Answer(DialogResult.OK, 60))
             Assert.True(session.OnUi(Function() session.MainWindow.GetCoreSystemsForm().Visible AndAlso Not session.MainWindow.GetCoreConnectionForm().Visible))

@@ -416,6 +416,9 @@ Public Class frmUserCoreSystemsClass
 
             If isConnected = False Then
                 If My.Forms.m_MainForm IsNot Nothing Then
+                    ' A live update may rebind the list while the prompt is open, which detaches
+                    ' this row, so after Yes the row is found again by its uid.
+                    Dim systemUid As String = CStr(selectedRow.Cells(CoreUidColumn.Index).Value)
                     Dim result As CustomMessageBox.CustomMessageBoxResult =
                         CustomMessageBox.ShowCustomMessageBox(
                             StringTable.GetText308(),
@@ -426,6 +429,8 @@ Public Class frmUserCoreSystemsClass
                             CustomMessageBox.CustomMessageBoxDefaultButton.Button1)
                     ' Any answer other than Yes, including closing the box, cancels the connect.
                     If result <> CustomMessageBox.CustomMessageBoxResult.Yes Then Return
+                    selectedRow = UserCoreSystemsGrid.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(r) CStr(r.Cells(CoreUidColumn.Index).Value) = systemUid)
+                    If selectedRow Is Nothing Then Return
                 End If
             End If
 
