@@ -23,7 +23,8 @@ Public NotInheritable Class AppSession
     Private Sub New()
         _earlier.AddRange(Application.OpenForms.OfType(Of MainForm)())
         _sessions.Add(Me)
-        MainWindow = WaitFor(Function() Application.OpenForms.OfType(Of MainForm)().FirstOrDefault(Function(f) Not _earlier.Contains(f)), 60)
+        ' Until the window is shown, Mono's Invoke from another thread runs the work on that thread.
+        MainWindow = WaitFor(Function() Application.OpenForms.OfType(Of MainForm)().FirstOrDefault(Function(f) Not _earlier.Contains(f) AndAlso f.InvokeRequired), 60)
     End Sub
 
     Public Shared Function Start() As AppSession

@@ -93,6 +93,20 @@ Public Class ConnectTests
         End Using
     End Sub
 
+    ' With the data file's Core tokens no renewal falls between the release and the watchdog's
+    ' next look (a refused renewal reads as a lost connection).
+    <Fact>
+    Public Sub ASessionEndedByTheCloudPromptsAndShowsTheLoginScreen()
+        Using session = AppSession.Start()
+            ConnectTo(session, "sysIns1")
+            Connected(session)
+            Dim endpointSession = Library(session).CoreUrl.Split("="c).Last()
+            Assert.True(CloudFunctions.ReleaseEndPoint("sysIns1", endpointSession, Cloud.IdToken("installer@cloud.test", "installer-pw")))
+            Assert.Contains(StringTable.GetText452(), session.Answer(DialogResult.OK, 30))
+            session.WaitUntil(Function() session.MainWindow.GetUserLoginForm().Visible AndAlso Not session.MainWindow.GetCoreConnectionForm().Visible, 60)
+        End Using
+    End Sub
+
 End Class
 
 Public Class ConnectionWatchdogTests
@@ -113,18 +127,6 @@ Public Class ConnectionWatchdogTests
             Assert.True(ConnectTests.Library(session).Connected AndAlso ConnectTests.Library(session).AuthorizedUser)
             Assert.Null(session.MessageBoxForm())
             Assert.Equal(StringTable.GetText58(), session.OnUi(Function() connection.CoreConnectionStatusShow.Text))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub ASessionEndedByTheCloudPromptsAndShowsTheLoginScreen()
-        Using session = AppSession.Start()
-            ConnectTests.ConnectTo(session, "sysIns1")
-            ConnectTests.Connected(session)
-            Dim endpointSession = ConnectTests.Library(session).CoreUrl.Split("="c).Last()
-            Assert.True(CloudFunctions.ReleaseEndPoint("sysIns1", endpointSession, Cloud.IdToken("installer@cloud.test", "installer-pw")))
-            Assert.Contains(StringTable.GetText452(), session.Answer(DialogResult.OK, 30))
-            session.WaitUntil(Function() session.MainWindow.GetUserLoginForm().Visible AndAlso Not session.MainWindow.GetCoreConnectionForm().Visible, 60)
         End Using
     End Sub
 

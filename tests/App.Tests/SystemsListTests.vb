@@ -52,13 +52,14 @@ Public Class SystemsListTests
             session.Raise(systems.UserCoreSystemsGrid, "OnColumnHeaderMouseClick", New DataGridViewCellMouseEventArgs(nameColumn, -1, 0, 0, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)))
             session.WaitUntil(Function() Column(session, systems, "name").SequenceEqual({"School Campus East", "Library Annex"}))
 
-            ' Down in the filter box moves the selection and wraps at the end.
-            session.OnUi(Sub()
-                             systems.UserCoreSystemsGrid.ClearSelection()
-                             systems.UserCoreSystemsGrid.Rows(1).Selected = True
-                         End Sub)
-            session.Raise(systems.FilterTextBox, "OnKeyDown", New KeyEventArgs(Keys.Down))
-            Assert.Equal(0, session.OnUi(Function() systems.UserCoreSystemsGrid.SelectedRows(0).Index))
+            ' Down in the filter box moves the selection and wraps at the end. The steps run as one
+            ' piece of UI work, so a live refresh cannot restore the earlier selection after the key.
+            Assert.Equal(0, session.OnUi(Function()
+                                             systems.UserCoreSystemsGrid.ClearSelection()
+                                             systems.UserCoreSystemsGrid.Rows(1).Selected = True
+                                             session.Raise(systems.FilterTextBox, "OnKeyDown", New KeyEventArgs(Keys.Down))
+                                             Return systems.UserCoreSystemsGrid.SelectedRows(0).Index
+                                         End Function))
         End Using
     End Sub
 
