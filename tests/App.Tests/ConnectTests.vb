@@ -11,12 +11,14 @@ Public Class ConnectTests
         If Not session.OnUi(Function() If(session.MainWindow.GetCoreSystemsForm()?.Visible, False)) Then SignInTests.SignIn(session, "installer@cloud.test", "installer-pw")
         Dim systems = session.MainWindow.GetCoreSystemsForm()
         session.WaitUntil(Function() systems.Visible AndAlso systems.UserCoreSystemsGrid.Rows.Count = 2 AndAlso systems.ConnectButton.Enabled)
-        session.OnUi(Sub()
+        ' Selecting and clicking are one piece of UI work, so a live refresh cannot restore the
+        ' earlier selection between them; it is posted because the click may open a modal box.
+        session.Post(Sub()
                          Dim row = systems.UserCoreSystemsGrid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(SignInTests.Cell(systems.UserCoreSystemsGrid, r.Index, "uid")) = systemUid)
                          systems.UserCoreSystemsGrid.ClearSelection()
                          row.Selected = True
+                         systems.ConnectButton.PerformClick()
                      End Sub)
-        session.Post(Sub() systems.ConnectButton.PerformClick())
     End Sub
 
     Public Shared Function Connected(session As AppSession) As frmUserCoreConnectionClass
