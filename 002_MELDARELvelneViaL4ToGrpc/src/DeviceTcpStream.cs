@@ -327,9 +327,9 @@ namespace MELDAREL.velneVia.L4ToGrpc
             // Ensure TCP listener is available
             if (_tcpListener == null)
             {
-                // After Stop the listener is null, so a restart binds a new OS-chosen loopback
-                // port and LocalPort changes. Callers must read LocalPort again after Start.
-                _tcpListener = new TcpListener(new IPEndPoint(IPAddress.Loopback, 0));
+                // After Stop the listener is null, so a restart binds the same loopback port
+                // again and LocalPort stays what it was.
+                _tcpListener = new TcpListener(new IPEndPoint(IPAddress.Loopback, _localPort));
                 _tcpListener.Start();
                 _localPort = ((IPEndPoint)_tcpListener.LocalEndpoint).Port;
             }

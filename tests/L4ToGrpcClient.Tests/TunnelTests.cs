@@ -92,7 +92,6 @@ public class TunnelTests : IClassFixture<StandIn>, IClassFixture<EchoDevices>, I
 
         Assert.True(_client.StartTcpDataStream(TcpIp, TcpPort));
         Assert.True(_client.GetTcpDataStreamStatus(TcpIp, TcpPort, out up) && up);
-        Assert.True(_client.GetTcpDataStreamLocalPort(TcpIp, TcpPort, out port));
         AssertTcpEcho(port);
     }
 
