@@ -331,7 +331,6 @@ namespace MELDAREL.velneVia.L4ToGrpc
                 // again and LocalPort stays what it was.
                 _tcpListener = new TcpListener(new IPEndPoint(IPAddress.Loopback, _localPort));
                 _tcpListener.Start();
-                _localPort = ((IPEndPoint)_tcpListener.LocalEndpoint).Port;
             }
 
             // System-level optimizations for streaming
