@@ -431,12 +431,13 @@ namespace MELDAREL.velneVia.L4ToGrpc
             // Clean up all TCP client connections
             var clientKeys = _tcpClients.Keys.ToList();
             // Iterates over a snapshot of the keys so the dictionary can change while the loop
-            // runs.
+            // runs. Each cleanup is waited for (it bounds its own wait at 100 ms), so it closes
+            // the client's socket before the collections below are cleared.
             foreach (var clientKey in clientKeys)
             {
                 try
                 {
-                    CleanupClientResourcesAsync(clientKey);
+                    CleanupClientResourcesAsync(clientKey).Wait();
                 }
                 catch (Exception ex)
                 {
@@ -937,7 +938,7 @@ if (!_tcpClients.TryGetValue(cliKey, out tcpClient) || !tcpClient.Connected)
                         break;
                     }
                     
-                    double timeSinceLastSend = DateTime.UtcNow.Subtract(lastSend).Seconds;
+                    double timeSinceLastSend = DateTime.UtcNow.Subtract(lastSend).TotalSeconds;
                     
                     if (timeSinceLastSend >= TCP_DUMMY_SEND_PERIOD)
                     {

@@ -182,7 +182,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
         /// <summary>
         /// Returns false only when dataStream is null; every other path returns true after the
         /// loops are launched. Calling it on a running instance first tears the previous session
-        /// down, then starts a new one on the same socket.
+        /// down, then starts a new one on a new socket bound to the same local port.
         /// </summary>
         public bool Start(AsyncDuplexStreamingCall<Core.L4DataStream, Core.L4DataStream> dataStream)
         {
@@ -223,6 +223,12 @@ namespace MELDAREL.velneVia.L4ToGrpc
                         }
                         catch (AggregateException) { /* Ignorar excepciones de cancelación */ }
                     }
+
+                    // The old receive loop still waits on the socket: closing it ends that wait,
+                    // so the loop cannot take a datagram meant for the new session, and a new
+                    // socket is bound to the same port below.
+                    _udpClient?.Close();
+                    _udpClient = null;
 
                     // Limpiar referencias antiguas
                     _taskUdpStreamDataReceive = null;
@@ -265,8 +271,8 @@ namespace MELDAREL.velneVia.L4ToGrpc
             _activeStream = true;
             _consecutiveRpcErrors = 0;
 
-            // Configurar Socket: Stop closed the previous one, so a restart binds the same local
-            // port again.
+            // Configurar Socket: Stop or the teardown above closed the previous one, so a restart
+            // binds the same local port again.
             _udpClient ??= new UdpClient(_localPort, AddressFamily.InterNetwork);
             _udpClient.Client.ReceiveBufferSize = 262144;
             _udpClient.Client.SendBufferSize = 262144;
@@ -317,7 +323,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
             try
             {
                 // 1. Enviar señal de cancelación primero
-                if (_tasksCancelSrc.IsCancellationRequested == false) { _tasksCancelSrc.Cancel(); }
+                if (_tasksCancelSrc?.IsCancellationRequested == false) { _tasksCancelSrc.Cancel(); }
 
                 // 2. Marcar como inactivo
                 _activeStream = false;

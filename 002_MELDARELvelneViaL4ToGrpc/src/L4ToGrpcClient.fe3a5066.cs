@@ -414,13 +414,18 @@ namespace MELDAREL.velneVia.L4ToGrpc
         public async Task<List<FireBaseClient.System>> RemoteFirebaseGetSystemsAsync(string userEmail, string license)
         {
             FireBaseRealTimeDataBase db = new();
-            await db.LoginAsyncUser(userEmail, license).ConfigureAwait(true);
+            try
+            {
+                await db.LoginAsyncUser(userEmail, license).ConfigureAwait(true);
 
-            var systems = await db.GetSystemsAsync().ConfigureAwait(true);
-            
-            db.Dispose();
+                var systems = await db.GetSystemsAsync().ConfigureAwait(true);
 
-            return systems;
+                return systems;
+            }
+            finally
+            {
+                db.Dispose();
+            }
         }
 
         #endregion
@@ -979,8 +984,9 @@ namespace MELDAREL.velneVia.L4ToGrpc
             _tasksCancelSrc = new CancellationTokenSource();
             _tasksCancelTkn = _tasksCancelSrc.Token;
 
-            // A handler left from an earlier connection is disposed before the new one takes its
-            // place.
+            // A channel and handler left from an earlier connection are disposed before the new
+            // ones take their place.
+            _channel?.Dispose();
             _httpClientHandler?.Dispose();
 
             // Receive and send timeouts of 30 minutes and a headers timeout of 5 minutes let
@@ -1873,8 +1879,8 @@ namespace MELDAREL.velneVia.L4ToGrpc
         }
 
         /// <summary>
-        /// Restarts an existing tunnel with a new SendUdpData call; an unparsable IP or an unknown
-        /// key returns false, and the tunnel keeps its local port.
+        /// Restarts an existing tunnel with a new SendUdpData call; an unparsable IP, an unknown
+        /// key or a failed start returns false, and the tunnel keeps its local port.
         /// </summary>
         public bool StartUdpDataStream(string remoteIp, int remotePort)
         {
@@ -1904,7 +1910,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
                 }
             }
             catch (Exception ex) 
-            { Utils.DebugWrLn($"StartUdpDataStream :: EXCEPTION: {ex.Message}", []); }
+            { Utils.DebugWrLn($"StartUdpDataStream :: EXCEPTION: {ex.Message}", []); return false; }
 
             return true;
         }
@@ -2316,8 +2322,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
                     return false; 
                 }
 
-                // The result of Start is passed back, so unlike StartUdpDataStream a failed start
-                // returns false.
+                // The result of Start is passed back, so a failed start returns false.
                 if (_deviceTcpStreams.TryGetValue(key, out DeviceTcpStream stream))
                     r = stream.Start(_client.SendTcpData(_userInfo.token, null, default));
                 else
@@ -2890,8 +2895,8 @@ namespace MELDAREL.velneVia.L4ToGrpc
         private bool ValidateConnectionState(string remoteIp, int remotePort)
         {
             // Checks run in this order: client and token present, tunnel count below
-            // MaxConcurrentConnections, address parseable, port between 1 and 65535, and no
-            // stopped tunnel under the key. Any failure or exception returns false.
+            // MaxConcurrentConnections, address parseable and port between 1 and 65535. Any
+            // failure or exception returns false.
             try
             {
                 // Check if main client connection is still valid
@@ -2936,13 +2941,13 @@ namespace MELDAREL.velneVia.L4ToGrpc
 
                 // Check if stream already exists and is healthy
                 string streamKey = FbGetRemoteIpPortKey(remoteIp, remotePort);
-                // A stopped tunnel under this key fails validation, while a running one passes.
+                // A stopped tunnel under this key is only logged and passes, as a running one
+                // does, so AddTcpDataStream can restart it.
                 if (_deviceTcpStreams.TryGetValue(streamKey, out var existingStream))
                 {
                     if (existingStream != null && !existingStream.DataStreamUp)
                     {
                         Utils.DebugWrLn($"ValidateConnectionState :: Stream exists but is not running for {remoteIp}:{remotePort}", []);
-                        return false;
                     }
                 }
 

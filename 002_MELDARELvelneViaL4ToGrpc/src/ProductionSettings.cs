@@ -231,9 +231,9 @@ namespace MELDAREL.velneVia.L4ToGrpc
         /// </summary>
         private void LoadFromFile()
         {
-            // The file read and the environment step share one try block. If reading or parsing
-            // throws, LoadFromEnvironment is not reached, and the values already held stay as they
-            // were: defaults on the first load, previous values on a Reload.
+            // If reading or parsing the file throws, the values already held stay as they were:
+            // defaults on the first load, previous values on a Reload. The environment step runs
+            // after the file either way.
             try
             {
                 // When no candidate file exists this still returns the base-directory path, so the
@@ -270,14 +270,14 @@ namespace MELDAREL.velneVia.L4ToGrpc
                     // variables are still applied below.
                     Utils.DebugWrLn($"ProductionSettings :: Configuration file not found, using default values (portable mode)");
                 }
-                
-                // Cargar desde variables de entorno
-                LoadFromEnvironment();
             }
             catch (Exception e)
             {
                 Utils.DebugWrLn($"ProductionSettings :: Error loading configuration: {e.Message}, using defaults");
             }
+
+            // Cargar desde variables de entorno
+            LoadFromEnvironment();
         }
         
         /// <summary>

@@ -98,12 +98,14 @@ namespace MELDAREL.velneVia.L4ToGrpc
                         Serilog.Log.Error("[SSL] Chain status: {ChainStatus} - {StatusInfo}", status.Status, status.StatusInformation);
                         Utils.DebugWrLn($"   Chain Status: {status.Status} - {status.StatusInformation}");
                         
-                        // Si es un certificado autofirmado y están permitidos
-                        if (status.Status == X509ChainStatusFlags.UntrustedRoot)
+                        // Si es un certificado autofirmado y están permitidos: only a chain
+                        // whose sole error is the untrusted root qualifies.
+                        if (status.Status == X509ChainStatusFlags.UntrustedRoot &&
+                            chain.ChainStatus.All(s => s.Status == X509ChainStatusFlags.UntrustedRoot || s.Status == X509ChainStatusFlags.NoError))
                         {
                             // Only UntrustedRoot together with AllowSelfSigned ends the loop with
-                            // a decision. Statuses listed before it are logged only, and those
-                            // after it are not examined.
+                            // a decision. Statuses after it are not logged; an expired, revoked
+                            // or badly signed self-signed certificate is rejected below.
                             if (sslSettings.AllowSelfSigned)
                             {
                                 Serilog.Log.Warning("[SSL] Self-signed certificate allowed by configuration");
@@ -128,8 +130,8 @@ namespace MELDAREL.velneVia.L4ToGrpc
                     }
                 }
                 
-                // Reached when no chain status was UntrustedRoot, or when self-signed certificates
-                // are not allowed.
+                // Reached when no chain status was UntrustedRoot, when the chain has other errors
+                // too, or when self-signed certificates are not allowed.
                 Serilog.Log.Error("[SSL] Certificate chain validation failed: Certificate rejected");
                 return false; // Rechazar si falla la cadena de certificados
             }
@@ -347,7 +349,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
                     return (true, $"⚠️ Certificate expires in {daysUntilExpiration} days ({cert2.NotAfter:yyyy-MM-dd})");
                 }
                 
-                return (true, $"Certificate valid until {cert2.NotAfter:yyyy-MM-dd} ({daysUntilExpiration} days remaining)");
+                return (false, $"Certificate valid until {cert2.NotAfter:yyyy-MM-dd} ({daysUntilExpiration} days remaining)");
             }
             catch (Exception ex)
             {

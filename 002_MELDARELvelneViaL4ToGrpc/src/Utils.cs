@@ -35,21 +35,19 @@ namespace MELDAREL.velneVia.L4ToGrpc
         {
             try
             {
-                // Only the build number is compared, whatever the major version: 21999 gives
-                // false, 22000 or higher gives true, and client and server editions get the same
-                // answer.
+                // Only the build number is compared, whatever the major version: 22000 or higher
+                // gives true, and a server edition also passes from build 20348 (Server 2022).
                 OperatingSystem os = Environment.OSVersion;
                 
                 // Solo verificar en Windows: any other OS passes the gate.
                 if (os.Platform != PlatformID.Win32NT)
                     return true;
                 
-                // Windows 11 y Windows Server 2022 tienen:
-                // - Build >= 22000
+                // Windows 11 tiene Build >= 22000 y Windows Server 2022 Build >= 20348
                 // - Major Version = 10 (ambos usan el mismo número mayor)
                 // La diferencia entre Client y Server no se puede detectar por el build
                 
-                return os.Version.Build >= 22000;
+                return os.Version.Build >= 22000 || (os.Version.Build >= 20348 && IsWindowsServer());
             }
             catch (Exception e)
             {

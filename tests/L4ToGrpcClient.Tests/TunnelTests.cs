@@ -86,9 +86,12 @@ public class TunnelTests : IClassFixture<StandIn>, IClassFixture<EchoDevices>, I
     public void TcpTunnel_StopsAndStartsAgain()
     {
         Assert.True(_client.AddTcpDataStream(TcpIp, TcpPort, out var port));
+        using var connected = new TcpClient("127.0.0.1", port);
+        Exchange(connected);
         Assert.True(_client.StopTcpDataStream(TcpIp, TcpPort));
         Assert.True(_client.GetTcpDataStreamStatus(TcpIp, TcpPort, out var up) && !up);
         Assert.Throws<SocketException>(() => new TcpClient("127.0.0.1", port).Dispose());
+        Assert.Equal(0, connected.GetStream().Read(new byte[1], 0, 1)); // the stop closed the application's connection
 
         Assert.True(_client.StartTcpDataStream(TcpIp, TcpPort));
         Assert.True(_client.GetTcpDataStreamStatus(TcpIp, TcpPort, out up) && up);
@@ -141,6 +144,11 @@ public class TunnelTests : IClassFixture<StandIn>, IClassFixture<EchoDevices>, I
         Assert.True(_client.StopUdpDataStream(UdpIp, UdpPort));
         Assert.True(_client.GetUdpDataStreamStatus(UdpIp, UdpPort, out var up) && !up);
 
+        using (var taken = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp) { ExclusiveAddressUse = true })
+        {
+            taken.Bind(new IPEndPoint(IPAddress.Any, port)); // another application took the local port meanwhile
+            Assert.False(_client.StartUdpDataStream(UdpIp, UdpPort));
+        }
         Assert.True(_client.StartUdpDataStream(UdpIp, UdpPort));
         Assert.True(_client.GetUdpDataStreamStatus(UdpIp, UdpPort, out up) && up);
         AssertUdpEcho(port);
@@ -166,6 +174,11 @@ public class TunnelTests : IClassFixture<StandIn>, IClassFixture<EchoDevices>, I
     private static void AssertTcpEcho(int localPort)
     {
         using var app = new TcpClient("127.0.0.1", localPort);
+        Exchange(app);
+    }
+
+    private static void Exchange(TcpClient app)
+    {
         var stream = app.GetStream();
         stream.ReadTimeout = 10000;
         var sent = Encoding.ASCII.GetBytes("panel status?" + Guid.NewGuid());
