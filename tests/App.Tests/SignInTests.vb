@@ -49,6 +49,14 @@ Public Class SignInTests
                                              Return Enumerable.Range(cell.Left, cell.Width).Any(Function(x) Enumerable.Range(cell.Top, cell.Height).Any(Function(y) picture.GetPixel(x, y).GetBrightness() < 0.5))
                                          End Using
                                      End Function))
+            ' Row headers, when shown, paint through the same handler with column index -1.
+            session.OnUi(Sub()
+                             Dim grid = systems.UserCoreSystemsGrid
+                             grid.RowHeadersVisible = True
+                             Using picture As New Bitmap(grid.Width, grid.Height)
+                                 grid.DrawToBitmap(picture, New Rectangle(Point.Empty, grid.Size))
+                             End Using
+                         End Sub)
             Assert.Equal("installer@cloud.test", session.OnUi(Function() systems.EmailValueLabel.Text))
             Assert.Equal("installer@cloud.test", Registry.CurrentUser.OpenSubKey("Software\AlbeLia\EvacCloudConnect").GetValue("LastUserEmail"))
         End Using

@@ -15,10 +15,10 @@ Namespace ExceptionHandling
         ''' <param name="source">The DataGridView with custom checkbox columns</param>
         ''' <param name="e">Cell painting event arguments containing graphics and cell information</param>
         Friend Sub PaintCheckBoxCell(source As Object, e As DataGridViewCellPaintingEventArgs)
-            ' The row check runs first, so header cells are never indexed. Only exact
-            ' DataGridViewCheckBoxCell instances whose late-bound property reads True are
-            ' custom-painted.
-            If e.RowIndex >= 0 AndAlso source(e.ColumnIndex, e.RowIndex).GetType() Is GetType(DataGridViewCheckBoxCell) AndAlso CallByName(source(e.ColumnIndex, e.RowIndex), StringTable.GetText80(), CallType.Get) Then
+            ' The row and column checks run first, so header cells (index -1) are never indexed.
+            ' Only exact DataGridViewCheckBoxCell instances whose late-bound property reads True
+            ' are custom-painted.
+            If e.RowIndex >= 0 AndAlso e.ColumnIndex >= 0 AndAlso source(e.ColumnIndex, e.RowIndex).GetType() Is GetType(DataGridViewCheckBoxCell) AndAlso CallByName(source(e.ColumnIndex, e.RowIndex), StringTable.GetText80(), CallType.Get) Then
                 e.PaintBackground(e.ClipBounds, True)
 
                 ' Draw the checkmark image manually

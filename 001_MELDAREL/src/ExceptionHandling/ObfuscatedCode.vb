@@ -302,8 +302,8 @@ Namespace ExceptionHandling
             Dim assemblyAsName As New AssemblyName(assemblyName)
 
 
-            ' The lock guards only the dictionary; loading runs outside it, so two threads can
-            ' resolve the same name at the same time.
+            ' The lock guards the dictionary and the load, so a second thread resolving the same
+            ' name waits and then finds the assembly the first one loaded.
             SyncLock _lock
                 ' Check for recursion.
                 If _assemblies.ContainsKey(assemblyName) Then
@@ -312,22 +312,22 @@ Namespace ExceptionHandling
                     Return Nothing
 
                 End If
+
+                ' Check for an already loaded assembly.
+                ' (the AssemblyResolve event only fires when an appropriate assembly cannot be found,
+                '  however if more than one assembly with the same name and culture but differing versions
+                '  is loaded, it is possible that the load request is bound to an already loaded assembly)
+                loadedAssembly = GetLoadedAssembly(assemblyAsName)
+                If loadedAssembly IsNot Nothing Then
+                    Return loadedAssembly
+                End If
+
+
+                ' Attempt to load the assembly.
+                loadedAssembly = LoadAssembly(
+                    ManagedAssemblies,
+                    ManagedAssemblyPasswords, assemblyAsName)
             End SyncLock
-
-            ' Check for an already loaded assembly.
-            ' (the AssemblyResolve event only fires when an appropriate assembly cannot be found,
-            '  however if more than one assembly with the same name and culture but differing versions
-            '  is loaded, it is possible that the load request is bound to an already loaded assembly)
-            loadedAssembly = GetLoadedAssembly(assemblyAsName)
-            If loadedAssembly IsNot Nothing Then
-                Return loadedAssembly
-            End If
-
-
-            ' Attempt to load the assembly.
-            loadedAssembly = LoadAssembly(
-                ManagedAssemblies,
-                ManagedAssemblyPasswords, assemblyAsName)
 
             ' Successful?
             If loadedAssembly Is Nothing Then

@@ -270,6 +270,8 @@ Public Module CustomMessageBox
             Else
                 customMsgBox.ShowDialog()
             End If
+            ' Enter and Escape close the dialog through DialogResult alone, without a click.
+            If result = CustomMessageBoxResult.None Then result = ConvertToCustomResult(customMsgBox.DialogResult, buttons)
 
             ' Cleanup resources only - do NOT dispose the main form's icon
             Try
@@ -279,15 +281,16 @@ Public Module CustomMessageBox
                 End If
 
                 customMsgBox.Dispose()
-                ' The text label still references this font, so it is disposed only after the
+                ' The labels still reference these fonts, so they are disposed only after the
                 ' form.
                 textFont.Dispose()
+                iconLabel.Font.Dispose()
             Catch disposeEx As Exception
                 ' Ignore disposal errors to prevent crashes
             End Try
 
-            ' Reached however the dialog was closed; the value stays None unless a button click
-            ' assigned it.
+            ' Reached however the dialog was closed: a click's answer, or the one the closing key
+            ' or the window's close box left in DialogResult.
             Return result
         Catch ex As Exception
             ' Fallback to standard message box if something goes wrong
@@ -445,7 +448,8 @@ Public Module CustomMessageBox
 
     ''' <summary>
     ''' Only OK, YesNo, OKCancel and RetryCancel get key handlers, and the OK set reacts to Enter
-    ''' only. Each handler sets the form's DialogResult and closes it.
+    ''' only. Each handler sets the form's DialogResult and closes it; ShowCustomMessageBox turns
+    ''' that DialogResult into its answer.
     ''' </summary>
     Private Sub SetupFormForKeyboardNavigation(form As Form, buttonsType As CustomMessageBoxButtons, allButtons As List(Of Button), results As List(Of CustomMessageBoxResult))
         ' Add keyboard navigation with Enter/Escape based on button type

@@ -396,12 +396,10 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
             If _grpcClient IsNot Nothing Then
 
-                ' The stop and the local-port lookup use 60000 as the port, while UpdateLocalPort
-                ' and the status text use serverPort.
-                If _grpcClient.StopUdpDataStream(serverHost, 60000) Then
+                If _grpcClient.StopUdpDataStream(serverHost, serverPort) Then
                     Dim localPort As Integer
 
-                    _grpcClient.GetUdpDataStreamLocalPort(serverHost, 60000, localPort)
+                    _grpcClient.GetUdpDataStreamLocalPort(serverHost, serverPort, localPort)
                     UpdateLocalPort(serverHost, serverPort, Core.tProtocol.Udp.ToString().ToLower())
                     RefreshStatusText(String.Format(StringTable.GetText24(), serverHost, serverPort, localPort))
 

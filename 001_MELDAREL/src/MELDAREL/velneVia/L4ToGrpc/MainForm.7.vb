@@ -13,9 +13,10 @@ Partial Public Class MainForm
 
         If Me.InvokeRequired Then
 
-            ' Marshals the call onto the UI thread. Invoke only waits until the async lambda
-            ' reaches its first Await, so the caller's await finishes before this stage is done.
-            Me.Invoke(New Callback(Async Sub() Await Me.ProcessDeviceAsync(stage)))
+            ' Marshals the call onto the UI thread. Invoke hands back the stage's task, and
+            ' awaiting it lets the caller's await finish only when the stage is done, with its
+            ' errors.
+            Await DirectCast(Me.Invoke(New Func(Of Task)(Function() Me.ProcessDeviceAsync(stage))), Task)
             Return
 
         End If

@@ -159,8 +159,8 @@ Partial Public Class MainForm
 
 #Region " Menu "
     Private Sub OnFormClosing(sender As Object, e As CancelEventArgs) Handles MyBase.Closing
-        ' Disabled means the close was already confirmed. Mono's Application.Exit raises Closing
-        ' again, and that second pass must not ask again.
+        ' Disabled means the close was already confirmed. Application.Exit raises Closing again,
+        ' and that second pass must not ask again.
         If Not Me.Enabled Then Return
         If CustomMessageBox.ShowCustomMessageBox(Localization.StringTable.GetText10(),
                                                  Text,

@@ -82,6 +82,7 @@ Public Class frmUserAccountSelectClass
 
         Else
             _currentSortColumnIndex = -1
+            UpdateSortIndicators()
         End If
 
         ' This runs before the deferred selection, so Continue stays disabled until the queued
