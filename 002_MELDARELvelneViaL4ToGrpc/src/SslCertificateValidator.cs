@@ -104,8 +104,8 @@ namespace MELDAREL.velneVia.L4ToGrpc
                             chain.ChainStatus.All(s => s.Status == X509ChainStatusFlags.UntrustedRoot || s.Status == X509ChainStatusFlags.NoError))
                         {
                             // Only UntrustedRoot together with AllowSelfSigned ends the loop with
-                            // a decision. Statuses after it are not logged; an expired, revoked
-                            // or badly signed self-signed certificate is rejected below.
+                            // a decision, and statuses after it are then not logged. An expired,
+                            // revoked or badly signed self-signed certificate is rejected below.
                             if (sslSettings.AllowSelfSigned)
                             {
                                 Serilog.Log.Warning("[SSL] Self-signed certificate allowed by configuration");

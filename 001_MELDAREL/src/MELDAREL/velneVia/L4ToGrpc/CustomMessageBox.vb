@@ -270,7 +270,7 @@ Public Module CustomMessageBox
             Else
                 customMsgBox.ShowDialog()
             End If
-            ' Enter and Escape close the dialog through DialogResult alone, without a click.
+            ' Enter, Escape and the close box leave their answer in DialogResult alone.
             If result = CustomMessageBoxResult.None Then result = ConvertToCustomResult(customMsgBox.DialogResult, buttons)
 
             ' Cleanup resources only - do NOT dispose the main form's icon
