@@ -643,9 +643,9 @@ return result;
         /// the connection monitor. Cancelling the client source stops the first two, and the
         /// monitor's finally block is where cleanup runs for a connection it ends.
         /// </summary>
-        private void HandleClientRequest(TcpClient clientSocket, string appDir, string appPort)
+        private void HandleClientRequest(TcpClient clientSocket, string appAddr, string appPort)
         {
-            string clientKey = appDir + ":" + appPort;
+            string clientKey = appAddr + ":" + appPort;
 
             // Configure TCP socket for high performance streaming
             clientSocket.ReceiveBufferSize = 256 * 1024;  // 256KB for high-frequency data
@@ -694,17 +694,17 @@ return result;
             _clientTasks.TryAdd(clientKey, clientTaskList);
 
             // Use HighPerformanceThreadManager for the client streaming threads
-            Task taskBackDoorSend = HighPerformanceThreadManager.RunCriticalAsync(
-                async (token) => await StreamTcpSendDummy(appDir, appPort, token).ConfigureAwait(false), 
+            Task taskDummySend = HighPerformanceThreadManager.RunCriticalAsync(
+                async (token) => await StreamTcpSendDummy(appAddr, appPort, token).ConfigureAwait(false), 
                 clientCancelSrc.Token, 
                 $"TCP-Dummy-{clientKey}"
             );
-            clientTaskList.Add(taskBackDoorSend);
+            clientTaskList.Add(taskDummySend);
             
             // Reads from the local socket and forwards each chunk to the device over the shared
             // call.
             Task taskTcpClientRec = HighPerformanceThreadManager.RunCriticalAsync(
-                async (token) => await TcpClientDataReceive(clientSocket, appDir, appPort, token).ConfigureAwait(false), 
+                async (token) => await TcpClientDataReceive(clientSocket, appAddr, appPort, token).ConfigureAwait(false), 
                 clientCancelSrc.Token, 
                 $"TCP-ClientRecv-{clientKey}"
             );
@@ -909,9 +909,9 @@ return result;
         /// the token is cancelled. RPC errors other than Cancelled mark the stream down and retry
         /// after one second.
         /// </summary>
-        private async Task StreamTcpSendDummy(string appDir, string appPort, CancellationToken cancelTkn)
+        private async Task StreamTcpSendDummy(string appAddr, string appPort, CancellationToken cancelTkn)
         {
-            string cliKey = appDir + ":" + appPort;
+            string cliKey = appAddr + ":" + appPort;
 
             while (!cancelTkn.IsCancellationRequested)
             {
@@ -951,7 +951,7 @@ if (!_tcpClients.TryGetValue(cliKey, out tcpClient) || !tcpClient.Connected)
                         // Create dummy keepalive message
                         var dummyMessage = new L4DataStream
                         {
-                            Appaddr = appDir,
+                            Appaddr = appAddr,
                             Appport = appPort,
                             Devaddr = _deviceAddr,
                             Devport = _devicePort,
@@ -1206,9 +1206,9 @@ if (!_tcpClients.TryGetValue(cliKey, out tcpClient) || !tcpClient.Connected)
         /// semaphore. End of stream closes the socket; resets, aborts, cancellation and any other
         /// exception end the loop. The buffer is returned in finally whatever the exit path.
         /// </summary>
-        private async Task TcpClientDataReceive(TcpClient clientSocket, string appDir, string appPort, CancellationToken cancelTkn)
+        private async Task TcpClientDataReceive(TcpClient clientSocket, string appAddr, string appPort, CancellationToken cancelTkn)
         {
-            string cliKey = appDir + ":" + appPort;
+            string cliKey = appAddr + ":" + appPort;
 
             // Rent the receive buffer
             byte[] buffer = TransparentBufferManager.RentOptimal(8192, isTcpOperation: false);
@@ -1247,7 +1247,7 @@ if (!_tcpClients.TryGetValue(cliKey, out tcpClient) || !tcpClient.Connected)
                     // buffer while this message is still queued.
                     L4DataStream grpcMessage = new L4DataStream
                     {
-                        Appaddr = appDir,
+                        Appaddr = appAddr,
                         Appport = appPort,
                         Devaddr = _deviceAddr,
                         Devport = _devicePort,
