@@ -676,7 +676,7 @@ return result;
             try
             {
                 clientSocket.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.DontRoute, false);
-                clientSocket.Client.SetSocketOption(SocketOptionLevel.Tcp, SocketOptionName.Debug, true);
+                clientSocket.Client.SetSocketOption(SocketOptionLevel.Tcp, SocketOptionName.NoDelay, true);
             }
             catch (Exception)
             {
