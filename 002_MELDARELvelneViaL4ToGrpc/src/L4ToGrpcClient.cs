@@ -1452,7 +1452,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
                 }
                 catch (Exception ex)
                 {
-                    Utils.DebugWrLn($"DiscoverPlusDeviceTask :: {ex.Message.ToString()}", []);
+                    Utils.DebugWrLn($"DiscoverPlusDeviceTask :: {ex.Message}", []);
                     await Task.Delay(1, cancelTkn);
                 }
             }
@@ -1657,7 +1657,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
                 }
                 catch (Exception ex)
                 {
-                    Utils.DebugWrLn($"StartDiscover :: {ex.Message.ToString()}", []);
+                    Utils.DebugWrLn($"StartDiscover :: {ex.Message}", []);
                     await Task.Delay(cENDPOINT_URL_CHECK_REQUEST_TIMEOUT_MS, cancelTkn);
                 }
             }
