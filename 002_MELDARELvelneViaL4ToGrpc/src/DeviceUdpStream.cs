@@ -78,7 +78,7 @@ namespace MELDAREL.velneVia.L4ToGrpc
         private int _consecutiveRpcErrors = 0;                  // Contador de errores RPC consecutivos
         private const int MAX_CONSECUTIVE_RPC_ERRORS = 10;      // Máximo de errores antes de cerrar stream
 
-        // PROPIEDADES PÚBLICAS (SOLID - Single Responsibility)
+        // PROPIEDADES PÚBLICAS
         public string DeviceAddr { get { return _deviceAddr; } }
         public string DevicePort { get { return _devicePort; } }
         public int LocalPort { get { return _localPort; } }
