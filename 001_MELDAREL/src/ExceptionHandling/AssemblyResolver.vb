@@ -10,13 +10,13 @@ Namespace ExceptionHandling
     ''' Null and empty input both return the offset basis &amp;H811C9DC5.
     ''' </summary>
     Friend NotInheritable Class FnvHash
-        Friend Shared Function ComputeHash(obf_string As String) As UInt32
+        Friend Shared Function ComputeHash(text As String) As UInt32
             Dim hash As UInt32 = &H811C9DC5UI
             Dim prime As UInt32 = 16777619UI
             Dim index As Integer
-            If obf_string IsNot Nothing Then
-                For index = 0 To obf_string.Length - 1
-                    hash = (CUInt(AscW(obf_string(index))) Xor hash) * prime
+            If text IsNot Nothing Then
+                For index = 0 To text.Length - 1
+                    hash = (CUInt(AscW(text(index))) Xor hash) * prime
                 Next
             End If
             Return hash
@@ -51,7 +51,7 @@ Namespace ExceptionHandling
         ''' <summary>
         ''' Managed assembly symbol resource dictionary (key=full assembly name, value=resource name).
         ''' </summary>
-        Private Shared ReadOnly ManagedAssemblyPasswords As New Dictionary(Of String, String)
+        Private Shared ReadOnly ManagedAssemblySymbols As New Dictionary(Of String, String)
 
         ''' <summary>
         ''' Runs once before the first use of the class. Keys must be the lowercase,
@@ -250,44 +250,44 @@ Namespace ExceptionHandling
         ''' Loads an embedded assembly.
         ''' </summary>
         ''' <param name="assemblies">The embedded assemblies dictionary.</param>
-        ''' <param name="deobfuscationAssemblies">The embedded assembly symbol resources dictionary.</param>
+        ''' <param name="symbolResources">The embedded assembly symbol resources dictionary.</param>
         ''' <param name="assemblyName">The name of the assembly to load.</param>
         ''' <returns>The loaded assembly or nothing if the assembly was not found.</returns>
-        Private Shared Function LoadAssembly(assemblies As Dictionary(Of String, String), deobfuscationAssemblies As Dictionary(Of String, String), assemblyName As AssemblyName) As Assembly
+        Private Shared Function LoadAssembly(assemblies As Dictionary(Of String, String), symbolResources As Dictionary(Of String, String), assemblyName As AssemblyName) As Assembly
             ' The full name of the assembly.
             Dim fullName As String = GetFullAssemblyName(assemblyName)
 
             ' Holds the assembly image after any decompression done in GetResourceStream.
-            Dim assemblyDeflatedBytes() As Byte
+            Dim assemblyBytes() As Byte
 
             ' Get the resource stream containing the deflated assembly.
-            Using assemblyDeflatedStream As Stream = GetAssemblyResourceStream(assemblies, fullName)
+            Using assemblyStream As Stream = GetAssemblyResourceStream(assemblies, fullName)
 
                 ' Check it exists.
-                If assemblyDeflatedStream Is Nothing Then
+                If assemblyStream Is Nothing Then
                     ' Nothing here means no embedded entry; ResolveAssembly then records the name
                     ' as tried.
                     Return Nothing
                 End If
 
                 ' Read the deflated assembly from the resource stream.
-                assemblyDeflatedBytes = StreamToBytes(assemblyDeflatedStream)
+                assemblyBytes = StreamToBytes(assemblyStream)
             End Using
 
             ' Get the resource stream containing the symbol store.
-            Using assemblyDeobfuscationStream As Stream = GetAssemblyResourceStream(deobfuscationAssemblies, fullName)
+            Using assemblySymbolStream As Stream = GetAssemblyResourceStream(symbolResources, fullName)
                 ' Is there a symbol store?
-                If assemblyDeobfuscationStream IsNot Nothing Then
+                If assemblySymbolStream IsNot Nothing Then
                     ' Yes, so read it.
-                    Dim assemblyDeobfuscationBytes() As Byte = StreamToBytes(assemblyDeobfuscationStream)
+                    Dim assemblySymbolBytes() As Byte = StreamToBytes(assemblySymbolStream)
 
                     ' Load the managed assembly.
-                    Return System.Reflection.Assembly.Load(assemblyDeflatedBytes, assemblyDeobfuscationBytes)
+                    Return System.Reflection.Assembly.Load(assemblyBytes, assemblySymbolBytes)
                 End If
             End Using
 
             ' Return the loaded assembly.
-            Return System.Reflection.Assembly.Load(assemblyDeflatedBytes)
+            Return System.Reflection.Assembly.Load(assemblyBytes)
 
         End Function
 
@@ -326,7 +326,7 @@ Namespace ExceptionHandling
                 ' Attempt to load the assembly.
                 loadedAssembly = LoadAssembly(
                     ManagedAssemblies,
-                    ManagedAssemblyPasswords, assemblyAsName)
+                    ManagedAssemblySymbols, assemblyAsName)
             End SyncLock
 
             ' Successful?
