@@ -1,4 +1,3 @@
-Imports L4ToGrpcClient
 Imports Localization
 Imports ExceptionHandling
 Imports System.Runtime.InteropServices
@@ -17,9 +16,9 @@ Public Class frmUserCoreConnectionClass
     Private _filterText As String = String.Empty
 
     ''' <summary>
-    ''' Represents the timer used for delaying sorting operations.
+    ''' Represents the timer used for delaying filtering operations.
     ''' </summary>
-    Private sortingDelayTimer As System.Windows.Forms.Timer
+    Private filterDelayTimer As System.Windows.Forms.Timer
 
     ''' <summary>
     ''' Represents the list of discovered devices.
@@ -49,7 +48,7 @@ Public Class frmUserCoreConnectionClass
     ''' <summary>
     ''' Represents the lock object for the _openableRemotePorts HashSet.
     ''' </summary>
-    Private ReadOnly lockRemotePortsDict As New Object()
+    Private ReadOnly lockOpenableRemotePorts As New Object()
 
     ''' <summary>
     ''' Occurs when the user initiates a disconnect from the core system.
@@ -144,7 +143,7 @@ Public Class frmUserCoreConnectionClass
     ''' <summary>
     ''' Occurs when a factory reset of a device is requested.
     ''' </summary>
-    Public Event DeviceFactoryReset(mas As String, ip As String)
+    Public Event DeviceFactoryReset(mac As String, ip As String)
 
     ''' <summary>
     ''' Represents an event that is raised when the web settings page for EVAC settings is opened.
@@ -177,12 +176,12 @@ Public Class frmUserCoreConnectionClass
         AddHandler DiscoverDeviceGrid.ColumnHeaderMouseClick, AddressOf DiscoverDeviceGrid_ColumnHeaderMouseClick
         AddHandler DiscoverDeviceGrid.KeyDown, AddressOf DiscoverDeviceGrid_KeyDown
         ' Timer
-        sortingDelayTimer = New System.Windows.Forms.Timer With {
+        filterDelayTimer = New System.Windows.Forms.Timer With {
             .Interval = 300
         }
-        ' Debounce for filtering, despite the name: typing that lengthens the filter restarts this
+        ' Debounce for filtering: typing that lengthens the filter restarts this
         ' 300 ms timer, so a burst of keystrokes causes one filter pass.
-        AddHandler sortingDelayTimer.Tick, AddressOf SortingDelayTimer_Tick
+        AddHandler filterDelayTimer.Tick, AddressOf FilterDelayTimer_Tick
         ' when opening, focus search field
         Me.BeginInvoke(New Action(Sub()
                                       ' Runs on a later message. A Focus call made directly during
@@ -212,7 +211,7 @@ Public Class frmUserCoreConnectionClass
         If DiscoverDeviceGrid.SelectedRows.Count = 1 Then
             ' Acts only when exactly one row is selected. The port is always 60000 here, unlike
             ' the grid button path, which uses the row's own port.
-            RaiseEvent AddUdpConnection(DiscoverDeviceGrid.SelectedRows(0).Cells(DiscoverIpAddressColumn.Index).Value, 60000, DiscoverDeviceGrid.SelectedRows(0).Cells(DiscoverOpenRemoteProtocolColumn.Index).Value)
+            RaiseEvent AddUdpConnection(DiscoverDeviceGrid.SelectedRows(0).Cells(DiscoverIpAddressColumn.Index).Value, L4ToGrpcClient.cDEFAULT_PORT_MELDAREL_DEVICES, DiscoverDeviceGrid.SelectedRows(0).Cells(DiscoverOpenRemoteProtocolColumn.Index).Value)
         End If
     End Sub
 
@@ -221,7 +220,7 @@ Public Class frmUserCoreConnectionClass
     ''' </summary>
     Private Sub UdpRemoveButton_Click(sender As Object, e As EventArgs) Handles UdpRemoveButton.Click
         If DiscoverDeviceGrid.SelectedRows.Count = 1 Then
-            RaiseEvent RemoveUdpConnection(DiscoverDeviceGrid.SelectedRows(0).Cells(DiscoverIpAddressColumn.Index).Value, 60000, DiscoverDeviceGrid.SelectedRows(0).Cells(DiscoverOpenRemoteProtocolColumn.Index).Value)
+            RaiseEvent RemoveUdpConnection(DiscoverDeviceGrid.SelectedRows(0).Cells(DiscoverIpAddressColumn.Index).Value, L4ToGrpcClient.cDEFAULT_PORT_MELDAREL_DEVICES, DiscoverDeviceGrid.SelectedRows(0).Cells(DiscoverOpenRemoteProtocolColumn.Index).Value)
         End If
     End Sub
 
@@ -324,7 +323,7 @@ Public Class frmUserCoreConnectionClass
                 keyString = String.Format(StringTable.GetText233(), deviceAddress, remotePort, remotePortProtocol)
 
                 ' Use a lock to ensure that only one operation for the same key is executed at a time.
-                SyncLock lockRemotePortsDict
+                SyncLock lockOpenableRemotePorts
                     ' If the key is still in the set, an earlier action on the same address, port
                     ' and protocol is still inside its 300 ms hold, so this click is dropped.
                     If _openableRemotePorts.Contains(keyString) Then
@@ -337,7 +336,7 @@ Public Class frmUserCoreConnectionClass
                 ' The text on the button decides between the open branch and the close branch
                 ' below. A cell text matching neither branch raises nothing, but the key is still
                 ' held for 300 ms.
-                Dim columnDiscoveredOpenUdpCloudPortType As String = DiscoverDeviceGrid(e.ColumnIndex, e.RowIndex).Value.ToString()
+                Dim buttonText As String = DiscoverDeviceGrid(e.ColumnIndex, e.RowIndex).Value.ToString()
                 Dim l4CloudPortString As String = String.Empty
 
                 If DiscoverDeviceGrid(DiscoverL4CloudPortColumn.Index, e.RowIndex).Value IsNot Nothing Then
@@ -352,10 +351,10 @@ Public Class frmUserCoreConnectionClass
                 ' Opening is skipped when the cloud port cell already holds a value other than
                 ' StringTable.GetText19(). The key is released at once so a later click is not
                 ' blocked.
-                If columnDiscoveredOpenUdpCloudPortType = StringTable.GetText21() Then
+                If buttonText = StringTable.GetText21() Then
                     If Not String.IsNullOrEmpty(l4CloudPortString) AndAlso l4CloudPortString <> StringTable.GetText19() Then
                         DiscoverDeviceGrid.Cursor = savedCursor
-                        SyncLock lockRemotePortsDict
+                        SyncLock lockOpenableRemotePorts
                             _openableRemotePorts.Remove(keyString)
                         End SyncLock
                         Return
@@ -373,13 +372,13 @@ Public Class frmUserCoreConnectionClass
                         RaiseEvent AddUdpConnection(deviceAddress, remotePort, remotePortProtocol)
                     End If
 
-                ElseIf columnDiscoveredOpenUdpCloudPortType = StringTable.GetText20() Then
+                ElseIf buttonText = StringTable.GetText20() Then
 
                     ' Nothing to close while the cloud port cell is empty. The key is released
                     ' immediately.
                     If String.IsNullOrEmpty(l4CloudPortString) Then
                         DiscoverDeviceGrid.Cursor = savedCursor
-                        SyncLock lockRemotePortsDict
+                        SyncLock lockOpenableRemotePorts
                             _openableRemotePorts.Remove(keyString)
                         End SyncLock
                         Return
@@ -405,7 +404,7 @@ Public Class frmUserCoreConnectionClass
                              System.Threading.Thread.Sleep(300)
                              Me.Invoke(New Callback(Sub()
                                                         DiscoverDeviceGrid.Cursor = savedCursor
-                                                        SyncLock lockRemotePortsDict
+                                                        SyncLock lockOpenableRemotePorts
                                                             _openableRemotePorts.Remove(keyString)
                                                         End SyncLock
                                                     End Sub))
@@ -415,7 +414,7 @@ Public Class frmUserCoreConnectionClass
                 ' is released so the row can be clicked again.
                 DiscoverDeviceGrid.Cursor = Cursors.Default
                 ' Remove from SyncLock set
-                SyncLock lockRemotePortsDict
+                SyncLock lockOpenableRemotePorts
                     _openableRemotePorts.Remove(keyString)
                 End SyncLock
             End Try
@@ -586,13 +585,13 @@ Public Class frmUserCoreConnectionClass
                 Dim correctX As Integer = e.CellBounds.X + 4
                 Dim correctY As Integer = e.CellBounds.Y + (e.CellBounds.Height - buttonHeight) \ 2
 
-                Dim xsButtonBounds As New Rectangle(correctX, correctY, buttonWidth, buttonHeight)
+                Dim buttonBounds As New Rectangle(correctX, correctY, buttonWidth, buttonHeight)
 
                 ' Set the normal button state for rendering.
                 Dim state As VisualStyles.PushButtonState = VisualStyles.PushButtonState.Normal
 
                 ' Draw the button using ButtonRenderer.
-                ButtonRenderer.DrawButton(e.Graphics, xsButtonBounds, e.FormattedValue.ToString(), e.CellStyle.Font, False, state)
+                ButtonRenderer.DrawButton(e.Graphics, buttonBounds, e.FormattedValue.ToString(), e.CellStyle.Font, False, state)
                 ' The state is always Normal, so the drawn button never shows a pressed or hot
                 ' look. Because the cell is handled, the grid's own button is never drawn.
                 e.Handled = True
@@ -752,10 +751,10 @@ Public Class frmUserCoreConnectionClass
             Else
                 ' Example: a client width of 169 gives 155. When the vertical scroll bar is shown,
                 ' the client width is smaller by the width of the bar.
-                Dim width125 As Integer = CoreConnectionScrollPanel.ClientSize.Width - 14
+                Dim controlsWidth As Integer = CoreConnectionScrollPanel.ClientSize.Width - 14
 
                 ' SET WIDTH CONTROLS
-                SetWidthControls(width125)
+                SetWidthControls(controlsWidth)
             End If
 
         Catch ex As Exception
@@ -811,14 +810,14 @@ Public Class frmUserCoreConnectionClass
             ' When the filter is deleted or shortened
             If filter.Length < _filterText.Length OrElse
                 String.IsNullOrEmpty(filter) Then
-                sortingDelayTimer?.Stop()
+                filterDelayTimer?.Stop()
                 _filterText = filter
                 ApplyFilter()
             Else
                 ' When the filter is longer
-                If sortingDelayTimer IsNot Nothing Then
-                    sortingDelayTimer.Stop()
-                    sortingDelayTimer.Start()
+                If filterDelayTimer IsNot Nothing Then
+                    filterDelayTimer.Stop()
+                    filterDelayTimer.Start()
                 End If
             End If
 
@@ -831,9 +830,9 @@ Public Class frmUserCoreConnectionClass
     ''' <summary>
     ''' Stopped first, which makes the timer fire once per pause in typing.
     ''' </summary>
-    Private Sub SortingDelayTimer_Tick(sender As Object, e As EventArgs)
+    Private Sub FilterDelayTimer_Tick(sender As Object, e As EventArgs)
         Try
-            sortingDelayTimer?.Stop()
+            filterDelayTimer?.Stop()
             ' Reads the box again at tick time so the text typed last is the text applied.
             _filterText = FilterTextBox.Text.Trim().ToLower()
             ApplyFilter()
@@ -1001,8 +1000,8 @@ Public Class frmUserCoreConnectionClass
             ' Clear filter field
             FilterTextBox.Text = String.Empty
 
-            ' Disables sorting timer to prevent dual filtration
-            sortingDelayTimer?.Stop()
+            ' Disables filter timer to prevent dual filtration
+            filterDelayTimer?.Stop()
             _filterText = String.Empty
 
             ' activated again when deleting the filter, to prevent dual filtration
@@ -1029,11 +1028,11 @@ Public Class frmUserCoreConnectionClass
     Private Sub FilterTextBox_KeyDown(sender As Object, e As KeyEventArgs)
         ' Check if the key pressed is Enter
         If e.KeyCode = Keys.Enter Then
-            ' Stop the sorting timer if it is active and apply the filter immediately
-            If sortingDelayTimer IsNot Nothing AndAlso sortingDelayTimer.Enabled Then
+            ' Stop the filter timer if it is active and apply the filter immediately
+            If filterDelayTimer IsNot Nothing AndAlso filterDelayTimer.Enabled Then
                 ' The timer is enabled only while a lengthened filter is still waiting, so this
                 ' runs only when the shown rows are out of date.
-                sortingDelayTimer.Stop()
+                filterDelayTimer.Stop()
                 _filterText = FilterTextBox.Text.Trim().ToLower()
                 ApplyFilter()
             End If
@@ -1269,7 +1268,7 @@ Public Class frmUserCoreConnectionClass
             ' Clear search box
             FilterTextBox.Text = String.Empty
 
-            sortingDelayTimer?.Stop()
+            filterDelayTimer?.Stop()
             _filterText = String.Empty
 
             ' Reset the timer flag
