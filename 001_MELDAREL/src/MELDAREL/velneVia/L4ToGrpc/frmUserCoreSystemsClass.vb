@@ -42,7 +42,7 @@ Public Class frmUserCoreSystemsClass
             _sortOrder = SortOrder.None
 
             ' Update UI to show no sorting
-            ClearSortIndicators()
+            UpdateSortIndicators()
         Catch ex As Exception
             ' Ignore errors during initialization
         End Try
@@ -100,7 +100,7 @@ Public Class frmUserCoreSystemsClass
             End If
 
             ' Update UI to show sort direction
-            ClearSortIndicators()
+            UpdateSortIndicators()
 
             ' Restore selection
             If Not String.IsNullOrEmpty(selectedUid) Then
@@ -140,7 +140,7 @@ Public Class frmUserCoreSystemsClass
             isUpdatingDataSource = True
 
             ' Disable connect button during update
-            UpdateFilterButtonState()
+            UpdateConnectButtonState()
 
             ' First apply filter
             ' Note: Sorting will be applied after filtering in FilterAndRepopulateLists
@@ -150,12 +150,12 @@ Public Class frmUserCoreSystemsClass
             isUpdatingDataSource = False
 
             ' Re-evaluate connect button after update is complete
-            UpdateFilterButtonState()
+            UpdateConnectButtonState()
         Catch ex As Exception
             ' Clear flag even in case of error
             isUpdatingDataSource = False
             ' Re-evaluate connect button even in case of error
-            UpdateFilterButtonState()
+            UpdateConnectButtonState()
         End Try
     End Sub
 
@@ -187,12 +187,12 @@ Public Class frmUserCoreSystemsClass
     End Sub
 
     ' --- Method to Update Connect Button State ---
-    Private Sub UpdateFilterButtonState()
+    Private Sub UpdateConnectButtonState()
         ' Ensure UI updates happen on the main thread
         If Me.InvokeRequired Then
             ' Invoke is synchronous, so the state is current when a worker thread returns from
             ' this call.
-            Me.Invoke(New Action(AddressOf UpdateFilterButtonState))
+            Me.Invoke(New Action(AddressOf UpdateConnectButtonState))
             Return
         End If
 
@@ -247,7 +247,7 @@ Public Class frmUserCoreSystemsClass
         AddHandler UserCoreSystemsGrid.KeyDown, AddressOf UserCoreSystemsGrid_KeyDown
 
         ' --- Initial UI State Update ---
-        UpdateFilterButtonState()
+        UpdateConnectButtonState()
 
     End Sub
 
@@ -259,7 +259,7 @@ Public Class frmUserCoreSystemsClass
             ' --- Cancel Debounce Timer and filter immediately ---
             If filterDebounceTimer IsNot Nothing AndAlso filterDebounceTimer.Enabled Then
                 filterDebounceTimer.Stop()
-                UpdateFilterButtonState() ' Re-enable button as filtering starts now
+                UpdateConnectButtonState() ' Re-enable button as filtering starts now
                 currentFilterText = FilterTextBox.Text.Trim().ToLower() ' Update filter text BEFORE applying
                 FilterAndRepopulateLists() ' Apply filter immediately
             End If
@@ -617,7 +617,7 @@ Public Class frmUserCoreSystemsClass
                 ' Stop debounce timer
                 If filterDebounceTimer IsNot Nothing Then
                     filterDebounceTimer.Stop()
-                    UpdateFilterButtonState()
+                    UpdateConnectButtonState()
                 End If
                 ' Update filter text and filter immediately
                 currentFilterText = newFilter
@@ -629,7 +629,7 @@ Public Class frmUserCoreSystemsClass
                     ' pause following the last keystroke.
                     filterDebounceTimer.Stop()
                     filterDebounceTimer.Start()
-                    UpdateFilterButtonState()
+                    UpdateConnectButtonState()
                 End If
             End If
         Catch ex As Exception
@@ -643,9 +643,9 @@ Public Class frmUserCoreSystemsClass
             ' Stop the timer (it's a one-shot timer)
             If filterDebounceTimer IsNot Nothing Then
                 ' Stopping first makes the timer fire once per pause. Stopping it also lets
-                ' UpdateFilterButtonState see it as idle.
+                ' UpdateConnectButtonState see it as idle.
                 filterDebounceTimer.Stop()
-                UpdateFilterButtonState()
+                UpdateConnectButtonState()
             End If
 
             ' Update filter text and perform filtering
@@ -675,7 +675,7 @@ Public Class frmUserCoreSystemsClass
             ' The flag is set only after the early return, so it cannot stay True on that path.
             ' While it is True, Connect is disabled and DataBindingComplete does nothing.
             isFilteringInProgress = True 'Set the flag
-            UpdateFilterButtonState() 'Disable buttons
+            UpdateConnectButtonState() 'Disable buttons
 
             ' Store the UID of the currently selected user core system to preserve selection after filtering
             Dim selectedUid As String = String.Empty
@@ -725,12 +725,12 @@ Public Class frmUserCoreSystemsClass
             End If
 
             ' --- Update sort indicators after refreshing the data ---
-            ClearSortIndicators()
+            UpdateSortIndicators()
 
             ' The flag is cleared only after the rebind, so the DataBindingComplete raised by the
             ' assignment above still sees it set.
             isFilteringInProgress = False ' Set the flag to false after filtering is done
-            UpdateFilterButtonState() 'Enable buttons
+            UpdateConnectButtonState() 'Enable buttons
 
             ' Refresh the connection checkboxes for the new rows
             UpdateAllConnectionStatusInGrid()
@@ -762,7 +762,7 @@ Public Class frmUserCoreSystemsClass
         Catch ex As Exception
             ' Clearing the flag on error keeps Connect from staying disabled.
             isFilteringInProgress = False
-            UpdateFilterButtonState() ' Ensure button is re-enabled on error
+            UpdateConnectButtonState() ' Ensure button is re-enabled on error
         End Try
 
     End Sub
@@ -902,15 +902,15 @@ Public Class frmUserCoreSystemsClass
             End If
 
             ' Update sort indicators
-            ClearSortIndicators()
+            UpdateSortIndicators()
         Catch ex As Exception
             ' Ignore errors during sorting
         End Try
     End Sub
 
     ' --- Clear sort glyphs and show the current one ---
-    Private Sub ClearSortIndicators()
-        ' Despite its name, this also sets the glyph on the sorted column. The string indexer
+    Private Sub UpdateSortIndicators()
+        ' This also sets the glyph on the sorted column. The string indexer
         ' returns Nothing for an unknown name, which the check below handles.
         Try
             ' Clear sort glyphs from all columns
@@ -999,7 +999,7 @@ Public Class frmUserCoreSystemsClass
     Private Sub UserCoreSystemsGrid_SelectionChanged(sender As Object, e As EventArgs)
         Try
             ' Call method to update button state on selection change
-            UpdateFilterButtonState()
+            UpdateConnectButtonState()
         Catch ex As Exception
             ' Ignore errors while updating the button
         End Try
@@ -1060,7 +1060,7 @@ Public Class frmUserCoreSystemsClass
     End Function
 
     ' --- Method to switch between manufacturer and partner view ---
-    Private Sub ChangeToManufacturerProfile()
+    Private Sub ApplyProfileColumns()
         ' ProfileValueLabel must hold the profile before the form becomes visible, because it is
         ' read only when the form is shown. The comparison trims the text and ignores case.
         Try
@@ -1119,7 +1119,7 @@ Public Class frmUserCoreSystemsClass
             FilterAndRepopulateLists()
 
             ' 5. Update UI elements that depend on state or selection
-            UpdateFilterButtonState()
+            UpdateConnectButtonState()
 
             ' 6. Select the first row
             SelectDefaultDataGridViewRow()
@@ -1139,7 +1139,7 @@ Public Class frmUserCoreSystemsClass
         ' VisibleChanged also fires on hide, so the reset runs only when the form is shown.
         If Me.Visible Then
 
-            ChangeToManufacturerProfile()
+            ApplyProfileColumns()
 
             ' Check if we need to preserve the current filter
             If preserveCurrentFilter Then
