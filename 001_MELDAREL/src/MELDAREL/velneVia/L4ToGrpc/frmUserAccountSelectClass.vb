@@ -29,7 +29,7 @@ Public Class frmUserAccountSelectClass
         'Prepare the Form
         _accounts = accounts
         ' Matches the initial partner-name sort so the glyph shows on the partner column.
-        _currentSortColumnIndex = 0
+        _currentSortColumnIndex = COLUMN_INDEX_PARTNER
         _ascSortOrder = True
 
         'Label instructions
@@ -51,7 +51,7 @@ Public Class frmUserAccountSelectClass
         If accounts IsNot Nothing AndAlso accounts.Count > 0 Then
 
             'Sort accounts
-            Dim sortedList = _accounts.OrderBy(ComparerFor(Localization.StringTable.GetText314()), StringComparer.OrdinalIgnoreCase).ToList()
+            Dim sortedList = _accounts.OrderBy(SortKeyFor(Localization.StringTable.GetText314()), StringComparer.OrdinalIgnoreCase).ToList()
 
             'Fill grid
             dgvAccounts.DataSource = sortedList
@@ -133,7 +133,7 @@ Public Class frmUserAccountSelectClass
         End If
         ' -------------------------------------------------
 
-        Dim keySelector As Func(Of UserAuth, String) = ComparerFor(sortPropertyName)
+        Dim keySelector As Func(Of UserAuth, String) = SortKeyFor(sortPropertyName)
 
         Dim sortedList As List(Of UserAuth)
         If _ascSortOrder Then
@@ -177,11 +177,11 @@ Public Class frmUserAccountSelectClass
     End Sub
 
     ''' <summary>
-    ''' Returns a sort key, not a comparer. A null account or field becomes the same fallback text,
+    ''' A null account or field becomes the same fallback text,
     ''' and an unknown property gives every row one constant key, so a stable sort leaves the list
     ''' unchanged.
     ''' </summary>
-    Private Shared Function ComparerFor(propertyName As String) As Func(Of UserAuth, String)
+    Private Shared Function SortKeyFor(propertyName As String) As Func(Of UserAuth, String)
         Select Case propertyName
             Case Localization.StringTable.GetText314()
                 Return Function(account) If(account?.partnerName, Localization.StringTable.GetText72())
@@ -197,7 +197,7 @@ Public Class frmUserAccountSelectClass
     ''' <summary>
     ''' RowIndex is -1 for a double-click on the header, which belongs to sorting.
     ''' </summary>
-    Private Sub OnAccountsGridCellMouseClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvAccounts.CellDoubleClick
+    Private Sub OnAccountsGridCellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvAccounts.CellDoubleClick
         If e.RowIndex < 0 Then Exit Sub
 
         AcceptedSelection()

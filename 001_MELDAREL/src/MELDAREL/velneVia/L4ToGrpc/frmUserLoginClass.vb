@@ -11,7 +11,7 @@ Public Class frmUserLoginClass
     ''' The read and the write both use this key and value name. Renaming either one loses the
     ''' stored e-mail for existing users.
     ''' </summary>
-    Private Const keyValue As String = "LastUserEmail"
+    Private Const valueName As String = "LastUserEmail"
 
     ''' <summary>
     ''' Initializes a new instance of the <see cref="frmUserLoginClass"/> class.
@@ -85,11 +85,11 @@ Public Class frmUserLoginClass
     End Sub
 
     ''' <summary>
-    ''' Handles the KeyUp event of the UserEMailTextBox control.
+    ''' Handles the KeyUp event of the form and of both text boxes.
     ''' </summary>
     ''' <param name="sender">Contains a reference to the control/object that raised the event.</param>
     ''' <param name="e">The <see cref="KeyEventArgs"/> instance containing the event data.</param>
-    Private Sub UserEMailTextBox_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp, tbxUserEmail.KeyUp, tbxUserPass.KeyUp
+    Private Sub Form_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp, tbxUserEmail.KeyUp, tbxUserPass.KeyUp
 
         ' Check if the pressed key is ENTER.
         If e.KeyValue = Keys.Enter AndAlso btnUserLogIn.Enabled Then
@@ -110,7 +110,7 @@ Public Class frmUserLoginClass
     ''' </summary>
     ''' <param name="sender">Contains a reference to the control/object that raised the event.</param>
     ''' <param name="e">The <see cref="KeyPressEventArgs"/> instance containing the event data.</param>
-    Private Sub UserEMailTextBox_KeyPress(sender As Object, e As KeyPressEventArgs) Handles Me.KeyPress
+    Private Sub Form_KeyPress(sender As Object, e As KeyPressEventArgs) Handles Me.KeyPress
 
         ' Check if the pressed key is ENTER or ESC, in that case, handle the 
         ' event here to avoid a glitch on compute.
@@ -157,7 +157,7 @@ Public Class frmUserLoginClass
                 If key IsNot Nothing Then
                     ' String.Empty is returned when the value name is missing. A value of another
                     ' registry kind is converted with ToString.
-                    Dim value = key.GetValue(keyValue, String.Empty)
+                    Dim value = key.GetValue(valueName, String.Empty)
                     If value IsNot Nothing Then
                         Return value.ToString()
                     End If
@@ -183,7 +183,7 @@ Public Class frmUserLoginClass
                 If key IsNot Nothing Then
                     ' Stored as a plain string. A Nothing e-mail makes SetValue throw, which the
                     ' Catch absorbs, so nothing is saved.
-                    key.SetValue(keyValue, email, Microsoft.Win32.RegistryValueKind.String)
+                    key.SetValue(valueName, email, Microsoft.Win32.RegistryValueKind.String)
                 End If
             End Using
         Catch ex As Exception
@@ -196,7 +196,7 @@ Public Class frmUserLoginClass
     ''' </summary>
     ''' <param name="sender">Contains a reference to the control/object that raised the event.</param>
     ''' <param name="e">The <see cref="PaintEventArgs"/> instance containing the event data.</param>
-    Private Sub pnlTopLine_Paint(sender As Object, e As PaintEventArgs) Handles pnlLoginTop.Paint
+    Private Sub pnlLoginTop_Paint(sender As Object, e As PaintEventArgs) Handles pnlLoginTop.Paint
 
     End Sub
 
