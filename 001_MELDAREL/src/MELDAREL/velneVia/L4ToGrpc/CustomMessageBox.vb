@@ -218,13 +218,13 @@ Public Module CustomMessageBox
             Dim buttonResults As New List(Of CustomMessageBoxResult)
             ' Parallel to buttonResults. AddButtonsToPanel appends to both in the same order, so
             ' index n of one belongs to index n of the other.
-            Dim buttons2Add As New List(Of Button)
-            AddButtonsToPanel(buttonPanel, buttons, buttonResults, buttons2Add)
+            Dim buttonControls As New List(Of Button)
+            AddButtonsToPanel(buttonPanel, buttons, buttonResults, buttonControls)
 
             ' Add click handlers for the buttons
             Dim result As CustomMessageBoxResult = CustomMessageBoxResult.None
-            For n = 0 To buttons2Add.Count - 1
-                Dim btn As Button = buttons2Add(n)
+            For n = 0 To buttonControls.Count - 1
+                Dim btn As Button = buttonControls(n)
                 ' Copied into a per-iteration local so each click handler keeps its own result
                 ' instead of sharing a later value.
                 Dim btnResult As CustomMessageBoxResult = buttonResults(n)
@@ -239,16 +239,16 @@ Public Module CustomMessageBox
             Next
 
             ' Add keyboard navigation
-            SetupFormForKeyboardNavigation(customMsgBox, buttons, buttons2Add, buttonResults)
+            SetupFormForKeyboardNavigation(customMsgBox, buttons, buttonControls, buttonResults)
 
             ' Set default button if buttons exist
-            If buttons2Add.Count > 0 Then
+            If buttonControls.Count > 0 Then
                 ' Button1 is index 0, the rightmost button (OK, No, Cancel or Ignore), because
                 ' buttons are created right to left. A default beyond the button count, such as
                 ' Button3 with two buttons, selects no button.
                 Dim defaultButtonIndex As Integer = CInt(defaultButton)
-                If defaultButtonIndex >= 0 AndAlso defaultButtonIndex < buttons2Add.Count Then
-                    customMsgBox.ActiveControl = buttons2Add(defaultButtonIndex)
+                If defaultButtonIndex >= 0 AndAlso defaultButtonIndex < buttonControls.Count Then
+                    customMsgBox.ActiveControl = buttonControls(defaultButtonIndex)
                 End If
             End If
 
