@@ -445,19 +445,19 @@ Public Class frmUserCoreConnectionClass
        DiscoverDeviceGrid(hti.ColumnIndex, hti.RowIndex).Value <> String.Empty Then
                 ' The port item's Tag keeps the raw cloud port text. The endpoint item's Tag gets
                 ' a protocol-specific prefix from StringTable in front of it.
-                Dim tValue As String = CType(DiscoverDeviceGrid(hti.ColumnIndex, hti.RowIndex).Value, String)
-                CopyConnectionPortItem.Tag = tValue
+                Dim cloudPortText As String = CType(DiscoverDeviceGrid(hti.ColumnIndex, hti.RowIndex).Value, String)
+                CopyConnectionPortItem.Tag = cloudPortText
                 ' Reads the member named by StringTable.GetText234() from the protocol cell value
                 ' by late binding. It is compared with the _UPPER constants, unlike the lowercase
                 ' comparison in the cell click handler.
                 Dim protocol As Object = CallByName(DiscoverDeviceGrid(DiscoverOpenRemoteProtocolColumn.Index, hti.RowIndex).Value, StringTable.GetText234(), CallType.Get)
 
                 If protocol = L4ToGrpcClient.cPROT_L4_TCP_UPPER OrElse protocol = L4ToGrpcClient.cPROT_L4_UDP_UPPER Then
-                    CopyConnectionEndpointItem.Tag = StringTable.GetText235() & tValue
+                    CopyConnectionEndpointItem.Tag = StringTable.GetText235() & cloudPortText
                 ElseIf protocol = L4ToGrpcClient.cPROT_L4_HTTP_UPPER Then
-                    CopyConnectionEndpointItem.Tag = StringTable.GetText236() & tValue
+                    CopyConnectionEndpointItem.Tag = StringTable.GetText236() & cloudPortText
                 ElseIf protocol = L4ToGrpcClient.cPROT_L4_HTTPS_UPPER Then
-                    CopyConnectionEndpointItem.Tag = StringTable.GetText237() & tValue
+                    CopyConnectionEndpointItem.Tag = StringTable.GetText237() & cloudPortText
                 Else
                     ' An unknown protocol leaves the Tag empty. Menu_Click then falls back to the
                     ' StringTable.GetText235() prefix plus the port.
@@ -582,10 +582,10 @@ Public Class frmUserCoreConnectionClass
                 ' an 80x40 cell gives a 72x23 button at X+4, Y+8. An 80x25 cell gives a height of
                 ' 17 at Y+4.
                 Dim buttonHeight As Integer = Math.Min(23, e.CellBounds.Height - 8)
-                Dim correctX As Integer = e.CellBounds.X + 4
-                Dim correctY As Integer = e.CellBounds.Y + (e.CellBounds.Height - buttonHeight) \ 2
+                Dim buttonX As Integer = e.CellBounds.X + 4
+                Dim buttonY As Integer = e.CellBounds.Y + (e.CellBounds.Height - buttonHeight) \ 2
 
-                Dim buttonBounds As New Rectangle(correctX, correctY, buttonWidth, buttonHeight)
+                Dim buttonBounds As New Rectangle(buttonX, buttonY, buttonWidth, buttonHeight)
 
                 ' Set the normal button state for rendering.
                 Dim state As VisualStyles.PushButtonState = VisualStyles.PushButtonState.Normal
