@@ -169,7 +169,7 @@ Namespace ExceptionHandling
                         CustomMessageBox.ShowCustomMessageBox(message, Localization.StringTable.GetText99(), CustomMessageBox.CustomMessageBoxButtons.OK, CustomMessageBox.CustomMessageBoxIcon.Error, My.Forms.MainForm _
                             , CustomMessageBox.CustomMessageBoxDefaultButton.Button1)
                     Else
-                        ' Plain MessageBox is used when dl is Nothing.
+                        ' Plain MessageBox is used when there is no main form.
                         MessageBox.Show(message, Localization.StringTable.GetText99(), MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 Catch

@@ -843,7 +843,7 @@ Public Class frmUserCoreConnectionClass
     End Sub
 
     ''' <summary>
-    ''' Rebuilds from d_sl4_discover_dict each time, then filters, re-sorts, rebinds and restores
+    ''' Rebuilds from MainForm's _discoveredDevices each time, then filters, re-sorts, rebinds and restores
     ''' the selected row by device key. A missing or empty dictionary returns before the grid is
     ''' touched, so the grid keeps the rows it already shows.
     ''' </summary>
