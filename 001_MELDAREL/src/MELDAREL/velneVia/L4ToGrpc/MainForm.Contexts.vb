@@ -48,9 +48,9 @@ Partial Public Class MainForm
             Me.Owner.SyncTcpStreams()
 
             ' The active stream box is cleared only when this stream's DeviceId and Port equal the
-            ' form's ProductName and RetryCount. The failure and error handlers apply the same
+            ' form's SshHost and SshPort. The failure and error handlers apply the same
             ' test, so the box is cleared whatever the outcome.
-            If Me.DeviceId = Me.Owner.ProductName AndAlso Me.Port = Me.Owner.RetryCount Then
+            If Me.DeviceId = Me.Owner.SshHost AndAlso Me.Port = Me.Owner.SshPort Then
                 Me.Owner.GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
             End If
         End Sub
@@ -61,7 +61,7 @@ Partial Public Class MainForm
             ' call returned False.
             Me.Owner.SetDeviceStreamPort(Me.DeviceId, Me.Port, Me.DeviceId2, String.Empty, Localization.StringTable.GetText21())
 
-            If Me.DeviceId = Me.Owner.ProductName AndAlso Me.Port = Me.Owner.RetryCount Then
+            If Me.DeviceId = Me.Owner.SshHost AndAlso Me.Port = Me.Owner.SshPort Then
                 Me.Owner.GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
             End If
         End Sub
@@ -82,7 +82,7 @@ Partial Public Class MainForm
             Me.Context.Owner.RefreshStatusText(String.Format(Localization.StringTable.GetText509(), Me.[Error].Message))
             Me.Context.Owner.SetDeviceStreamPort(Me.Context.DeviceId, Me.Context.Port, Me.Context.DeviceId2, String.Empty, Localization.StringTable.GetText21())
 
-            If Me.Context.DeviceId = Me.Context.Owner.ProductName AndAlso Me.Context.Port = Me.Context.Owner.RetryCount Then
+            If Me.Context.DeviceId = Me.Context.Owner.SshHost AndAlso Me.Context.Port = Me.Context.Owner.SshPort Then
                 Me.Context.Owner.GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
             End If
         End Sub

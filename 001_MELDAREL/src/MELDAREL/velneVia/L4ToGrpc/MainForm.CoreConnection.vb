@@ -329,9 +329,9 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                                                        Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
                                                        ' The main connection form's local port and stream
                                                        ' status are touched only when Host equals
-                                                       ' Owner.ProductName and Port equals
-                                                       ' Owner.RetryCount.
-                                                       If Host = Owner.ProductName AndAlso Port = Owner.RetryCount Then
+                                                       ' Owner.SshHost and Port equals
+                                                       ' Owner.SshPort.
+                                                       If Host = Owner.SshHost AndAlso Port = Owner.SshPort Then
                                                            Owner.GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
                                                            Owner.GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText34()
                                                            Owner.GetCoreConnectionForm.SshConnStatusValue.BackColor = Owner._disconnectedColor
@@ -347,7 +347,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 Owner.SetDeviceStreamPort(Host, Port, DeviceId, StreamId.ToString(), StringTable.GetText20())
                 ' On success the main form's local port field shows the StreamId for this
                 ' endpoint.
-                If Host = Owner.ProductName AndAlso Port = Owner.RetryCount Then
+                If Host = Owner.SshHost AndAlso Port = Owner.SshPort Then
                     Owner.GetCoreConnectionForm.SshCloudPortValue.Text = StreamId.ToString()
                 End If
             End Sub
@@ -355,7 +355,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             Friend Sub ReportFailed()
                 Owner.RefreshStatusText(String.Format(StringTable.GetText505(), Host, Port))
                 Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
-                If Host = Owner.ProductName AndAlso Port = Owner.RetryCount Then
+                If Host = Owner.SshHost AndAlso Port = Owner.SshPort Then
                     Owner.GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
                     Owner.GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText34()
                     Owner.GetCoreConnectionForm.SshConnStatusValue.BackColor = Owner._disconnectedColor

@@ -13,9 +13,9 @@ Partial Public Class MainForm
         End If
 
 #Region "Set initial Job Parameters"  'Initializes the Contol and then creates a handle
-        ProductName = Localization.StringTable.GetText465()
+        SshHost = Localization.StringTable.GetText465()
 
-        RetryCount = 22122   'Default
+        SshPort = 22122   'Default
 
         'Sets the title for the application.
         Me.Text = FsGetAppNameAndVersion()  'Creates a name for the application. Also populates the common object

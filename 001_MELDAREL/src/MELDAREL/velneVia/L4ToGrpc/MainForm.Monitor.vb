@@ -203,7 +203,7 @@ Partial Public Class MainForm
                     Dim tcpStreamActive As Boolean
 
                     ' A failed status query is treated the same as an inactive stream.
-                    If Not _grpcClient.GetTcpDataStreamStatus(ProductName, RetryCount, tcpStreamActive) Then
+                    If Not _grpcClient.GetTcpDataStreamStatus(SshHost, SshPort, tcpStreamActive) Then
                         tcpStreamActive = False
                     End If
 

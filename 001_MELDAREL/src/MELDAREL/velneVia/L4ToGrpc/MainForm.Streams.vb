@@ -13,7 +13,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
 #Region "Variable(s) Declaration(s)"
 
-        Friend Shadows ProductName As String
+        Friend SshHost As String
 
         ' Método para restaurar el estado de selección de checkboxes
         Private Sub SetUserCheckBoxes(updatedUids As List(Of String))
@@ -485,9 +485,9 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
             End If
 
-            ' For the configured ProductName/RetryCount target, the first status text is left
+            ' For the configured SshHost/SshPort target, the first status text is left
             ' empty instead of using the usual text.
-            If serverHost = ProductName AndAlso serverPort = RetryCount Then
+            If serverHost = SshHost AndAlso serverPort = SshPort Then
                 Call UpdateDeviceStreamPort(serverHost, serverPort, msg, String.Empty, StringTable.GetText20())
 
             Else
@@ -661,10 +661,10 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' </summary>
         Private Sub OnStartSshConnection() Handles FrmUserCoreConnection.StartSshConnection
             Dim active As Boolean
-            If _grpcClient IsNot Nothing AndAlso _grpcClient.GetTcpDataStreamActive(ProductName, RetryCount, active) Then
+            If _grpcClient IsNot Nothing AndAlso _grpcClient.GetTcpDataStreamActive(SshHost, SshPort, active) Then
                 OnConnectClick()
             End If
-            Dim context As New StreamStartContext With {.Host = ProductName, .Port = RetryCount, .DeviceId = L4ToGrpcClient.cPROT_L4_TCP_LOWER, .Owner = Me}
+            Dim context As New StreamStartContext With {.Host = SshHost, .Port = SshPort, .DeviceId = L4ToGrpcClient.cPROT_L4_TCP_LOWER, .Owner = Me}
             Task.Run(AddressOf context.Run)
         End Sub
 
@@ -679,7 +679,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             If GetCoreConnectionForm().SshConnStatusValue.Text <> StringTable.GetText31() Then
 
                 If _grpcClient.Connected Then
-                    Serilog.Log.Information(StringTable.GetText32(), ProductName, RetryCount)
+                    Serilog.Log.Information(StringTable.GetText32(), SshHost, SshPort)
                     GetCoreConnectionForm().SshConnStatusValue.Text = StringTable.GetText31()
                     GetCoreConnectionForm().SshConnStatusValue.BackColor = _connectedColor
                     GetCoreConnectionForm().SshConnStatusValue.ForeColor = Color.White
@@ -687,7 +687,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
                     Dim id As Integer = -1
                     ' The returned id is not used after this call.
-                    Call ReconnectTcpStream(ProductName, RetryCount, L4ToGrpcClient.cPROT_L4_TCP_LOWER, id)
+                    Call ReconnectTcpStream(SshHost, SshPort, L4ToGrpcClient.cPROT_L4_TCP_LOWER, id)
 
                 Else
                     Serilog.Log.Warning(StringTable.GetText33())
@@ -704,14 +704,14 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             ' The button switches to the disconnected look before the stop is queued, whether or
             ' not the stop later succeeds.
             If GetCoreConnectionForm().SshConnStatusValue.Text <> StringTable.GetText34() Then
-                Serilog.Log.Information(StringTable.GetText35(), ProductName, RetryCount)
+                Serilog.Log.Information(StringTable.GetText35(), SshHost, SshPort)
                 GetCoreConnectionForm().SshConnStatusValue.Text = StringTable.GetText34()
                 GetCoreConnectionForm().SshConnStatusValue.BackColor = _disconnectedColor
                 GetCoreConnectionForm().SshConnStatusValue.ForeColor = Color.White
 
                 If _grpcClient.Connected Then
                     ' The label is cleared only when the stop was actually queued.
-                    If StartTcpStreamTask(ProductName, RetryCount, L4ToGrpcClient.cPROT_L4_TCP_LOWER) Then
+                    If StartTcpStreamTask(SshHost, SshPort, L4ToGrpcClient.cPROT_L4_TCP_LOWER) Then
                         GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
 
                     End If

@@ -20,7 +20,7 @@ Partial Public Class MainForm
     Friend Const EmptyText As String = ""
     Friend Const DefaultPort As Integer = 60000
     Friend ReadOnly Endpoints As String() = {Localization.StringTable.GetText9()}
-    Friend RetryCount As Integer
+    Friend SshPort As Integer
     Friend ClientCount As UInt16
     ''' <summary>
     ''' UInt16 limits these ports to 0 to 65535.
