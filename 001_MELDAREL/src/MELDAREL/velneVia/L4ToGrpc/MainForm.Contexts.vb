@@ -18,7 +18,7 @@ Partial Public Class MainForm
             Try
                 ' Owner.Invoke runs each outcome handler on the form's UI thread and blocks here
                 ' until that handler returns.
-                If Me.Owner._grpcClient.RemoveTcpDataStream(Me.DeviceId, Me.Port, True) Then
+                If Me.Owner._grpcClient.RemoveTcpDataStream(Me.Host, Me.Port, True) Then
                     ' Delegates are created on first use and then reused for every later call on
                     ' this context.
                     If Me.RemoveSucceededCallback Is Nothing Then
@@ -44,24 +44,24 @@ Partial Public Class MainForm
         ''' write the device entry directly instead.
         ''' </summary>
         Friend Sub OnStreamRemoved()
-            Me.Owner.RefreshStatusText(String.Format(Localization.StringTable.GetText507(), Me.DeviceId, Me.Port))
+            Me.Owner.RefreshStatusText(String.Format(Localization.StringTable.GetText507(), Me.Host, Me.Port))
             Me.Owner.SyncTcpStreams()
 
-            ' The active stream box is cleared only when this stream's DeviceId and Port equal the
+            ' The active stream box is cleared only when this stream's Host and Port equal the
             ' form's SshHost and SshPort. The failure and error handlers apply the same
             ' test, so the box is cleared whatever the outcome.
-            If Me.DeviceId = Me.Owner.SshHost AndAlso Me.Port = Me.Owner.SshPort Then
+            If Me.Host = Me.Owner.SshHost AndAlso Me.Port = Me.Owner.SshPort Then
                 Me.Owner.GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
             End If
         End Sub
 
         Friend Sub OnStreamRemoveFailed()
-            Me.Owner.RefreshStatusText(String.Format(Localization.StringTable.GetText508(), Me.DeviceId, Me.Port))
+            Me.Owner.RefreshStatusText(String.Format(Localization.StringTable.GetText508(), Me.Host, Me.Port))
             ' Resets this device's stream entry to an empty value with text 21, because the remove
             ' call returned False.
-            Me.Owner.SetDeviceStreamPort(Me.DeviceId, Me.Port, Me.DeviceId2, String.Empty, Localization.StringTable.GetText21())
+            Me.Owner.SetDeviceStreamPort(Me.Host, Me.Port, Me.Protocol, String.Empty, Localization.StringTable.GetText21())
 
-            If Me.DeviceId = Me.Owner.SshHost AndAlso Me.Port = Me.Owner.SshPort Then
+            If Me.Host = Me.Owner.SshHost AndAlso Me.Port = Me.Owner.SshPort Then
                 Me.Owner.GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
             End If
         End Sub
@@ -80,9 +80,9 @@ Partial Public Class MainForm
 
         Friend Sub OnStreamError()
             Me.Context.Owner.RefreshStatusText(String.Format(Localization.StringTable.GetText509(), Me.[Error].Message))
-            Me.Context.Owner.SetDeviceStreamPort(Me.Context.DeviceId, Me.Context.Port, Me.Context.DeviceId2, String.Empty, Localization.StringTable.GetText21())
+            Me.Context.Owner.SetDeviceStreamPort(Me.Context.Host, Me.Context.Port, Me.Context.Protocol, String.Empty, Localization.StringTable.GetText21())
 
-            If Me.Context.DeviceId = Me.Context.Owner.SshHost AndAlso Me.Context.Port = Me.Context.Owner.SshPort Then
+            If Me.Context.Host = Me.Context.Owner.SshHost AndAlso Me.Context.Port = Me.Context.Owner.SshPort Then
                 Me.Context.Owner.GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
             End If
         End Sub

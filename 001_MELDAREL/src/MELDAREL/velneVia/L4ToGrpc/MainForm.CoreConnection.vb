@@ -184,7 +184,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             Public Host As String
             Public Port As Integer
             Public StreamId As Integer
-            Public DeviceId As String
+            Public Protocol As String
             Public Owner As MainForm
 
             ''' <summary>
@@ -223,7 +223,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 Catch ex As Exception
                     Owner.Invoke(New MethodInvoker(Sub()
                                                        Owner.RefreshStatusText(String.Format(StringTable.GetText500(), ex.Message))
-                                                       Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
+                                                       Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
                                                    End Sub))
                 End Try
             End Sub
@@ -231,24 +231,24 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             Friend Sub ReportStarted()
                 Owner.RefreshStatusText(String.Format(StringTable.GetText498(), Host, Port, StreamId))
                 Owner.SyncUdpStreams()
-                Owner.SetDeviceStreamPort(Host, Port, DeviceId, StreamId.ToString(), StringTable.GetText20())
+                Owner.SetDeviceStreamPort(Host, Port, Protocol, StreamId.ToString(), StringTable.GetText20())
             End Sub
 
             Friend Sub ReportFailed()
                 Owner.RefreshStatusText(String.Format(StringTable.GetText499(), Host, Port))
-                Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
+                Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
             End Sub
         End Class
 
-        Friend NotInheritable Class UdpStartContext
+        Friend NotInheritable Class UdpStopContext
             Public Host As String
             Public Port As Integer
-            Public DeviceId As String
+            Public Protocol As String
             Public Owner As MainForm
 
             ''' <summary>
-            ''' Despite the class name, this removes the UDP stream for Host and Port. On success it
-            ''' clears the retry entries for that endpoint.
+            ''' Removes the UDP stream for Host and Port. On success it clears the retry entries for
+            ''' that endpoint.
             ''' </summary>
             Friend Sub Run()
                 Try
@@ -263,7 +263,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 Catch ex As Exception
                     Owner.Invoke(New MethodInvoker(Sub()
                                                        Owner.RefreshStatusText(String.Format(StringTable.GetText504(), ex.Message))
-                                                       Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
+                                                       Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
                                                    End Sub))
                 End Try
             End Sub
@@ -278,7 +278,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
             Friend Sub ReportFailed()
                 Owner.RefreshStatusText(String.Format(StringTable.GetText502(), Host, Port))
-                Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
+                Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
             End Sub
         End Class
 
@@ -298,7 +298,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             Public Host As String
             Public Port As Integer
             Public StreamId As Integer
-            Public DeviceId As String
+            Public Protocol As String
             Public Owner As MainForm
 
             ''' <summary>
@@ -326,7 +326,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 Catch ex As Exception
                     Owner.Invoke(New MethodInvoker(Sub()
                                                        Owner.RefreshStatusText(String.Format(StringTable.GetText506(), ex.Message))
-                                                       Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
+                                                       Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
                                                        ' The main connection form's local port and stream
                                                        ' status are touched only when Host equals
                                                        ' Owner.SshHost and Port equals
@@ -344,7 +344,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             Friend Sub ReportStarted()
                 Owner.RefreshStatusText(String.Format(StringTable.GetText503(), Host, Port, StreamId))
                 Owner.SyncTcpStreams()
-                Owner.SetDeviceStreamPort(Host, Port, DeviceId, StreamId.ToString(), StringTable.GetText20())
+                Owner.SetDeviceStreamPort(Host, Port, Protocol, StreamId.ToString(), StringTable.GetText20())
                 ' On success the main form's local port field shows the StreamId for this
                 ' endpoint.
                 If Host = Owner.SshHost AndAlso Port = Owner.SshPort Then
@@ -354,7 +354,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
             Friend Sub ReportFailed()
                 Owner.RefreshStatusText(String.Format(StringTable.GetText505(), Host, Port))
-                Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
+                Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
                 If Host = Owner.SshHost AndAlso Port = Owner.SshPort Then
                     Owner.GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
                     Owner.GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText34()
@@ -365,9 +365,9 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         End Class
 
         Partial Friend NotInheritable Class PendingStreamContext
-            Public DeviceId As String
+            Public Host As String
             Public Port As Integer
-            Public DeviceId2 As String
+            Public Protocol As String
             Public Owner As MainForm
             Public RemoveSucceededCallback As ExceptionHandling.Callback
             Public FailureAction As ExceptionHandling.Callback
