@@ -281,10 +281,9 @@ Partial Public Class MainForm
                     ' Only remove if port action was not active
                     If vPortaction = False Then
                         ' An entry that still shows the remove action is not streaming by the
-                        ' status checks above. Its stream is started again before the entry is
-                        ' dropped.
+                        ' status checks above. Its stream is stopped before the entry is dropped.
                         If lTempKeyPair.Value.L4CloudPortAction = DEVICE_LIST__UDP_L4_PORT_ACTION_REMOVE_L4 Then
-                            StartDeviceStream(lTempKeyPair.Value)
+                            StopDeviceStream(lTempKeyPair.Value)
                         End If
 
                         vDevicesToRemove.Add(lTempKeyPair.Key)
@@ -349,12 +348,12 @@ Partial Public Class MainForm
         Return sKey
     End Function
 
-    Private Sub StartDeviceStream(o As CoreDiscoveredDeviceV1)
+    Private Sub StopDeviceStream(o As CoreDiscoveredDeviceV1)
         ' Every protocol other than UDP, including unknown ones, takes the TCP path.
         If o.DeviceProtocol.ToLower = L4ToGrpcClient.cPROT_L4_UDP_LOWER Then
-            StartUdpStreamTask(o.IP, o.DevicePort, o.DeviceProtocol)
+            QueueUdpStreamStop(o.IP, o.DevicePort, o.DeviceProtocol)
         Else
-            StartTcpStreamTask(o.IP, o.DevicePort, o.DeviceProtocol)
+            QueueTcpStreamStop(o.IP, o.DevicePort, o.DeviceProtocol)
         End If
     End Sub
 

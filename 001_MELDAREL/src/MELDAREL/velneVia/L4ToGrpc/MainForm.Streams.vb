@@ -309,17 +309,17 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
         End Sub
 
-        Private Sub StartUdpStream(serverHost As String, serverPort As Integer, msg As String)
+        Private Sub StartUdpStream(serverHost As String, serverPort As Integer, protocol As String)
 
             ' A literal 0 is passed ByRef, so any id written back is discarded.
-            Call LaunchUdpStream(serverHost, serverPort, msg, 0)
+            Call LaunchUdpStream(serverHost, serverPort, protocol, 0)
 
 
         End Sub
 
-        Private Sub StartUdpStreamAsync(serverHost As String, serverPort As Integer, msg As String)
+        Private Sub StopUdpStream(serverHost As String, serverPort As Integer, protocol As String)
 
-            Call StartUdpStreamTask(serverHost, serverPort, msg)
+            Call QueueUdpStreamStop(serverHost, serverPort, protocol)
 
         End Sub
 
@@ -333,14 +333,14 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
         End Sub
 
-        Private Sub LaunchUdpStream(serverHost As String, serverPort As Integer, msg As String, ByRef id As Integer)
+        Private Sub LaunchUdpStream(serverHost As String, serverPort As Integer, protocol As String, ByRef id As Integer)
 
             If _grpcClient Is Nothing Then
                 RefreshStatusText(StringTable.GetText18())
                 Return
             End If
 
-            Call UpdateDeviceStreamPort(serverHost, serverPort, msg, StringTable.GetText19(), StringTable.GetText20())
+            Call UpdateDeviceStreamPort(serverHost, serverPort, protocol, StringTable.GetText19(), StringTable.GetText20())
 
             Dim streamId As Integer = -1
             Task.Run(Sub() StartUdpStreamWithPort(serverHost, serverPort, streamId))
@@ -354,14 +354,14 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' <summary>
         ''' Clears the first status text, then stops the UDP stream for this host on a pool thread.
         ''' </summary>
-        Private Sub StartUdpStreamTask(serverHost As String, serverPort As Integer, msg As String)
+        Private Sub QueueUdpStreamStop(serverHost As String, serverPort As Integer, protocol As String)
 
             If _grpcClient Is Nothing Then
                 RefreshStatusText(StringTable.GetText18())
                 Return
             End If
 
-            Call UpdateDeviceStreamPort(serverHost, serverPort, msg, String.Empty, StringTable.GetText21())
+            Call UpdateDeviceStreamPort(serverHost, serverPort, protocol, String.Empty, StringTable.GetText21())
 
             Task.Run(Sub() StopUdpStreamWithPort(serverHost, serverPort))
 
@@ -455,26 +455,26 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         End Sub
 
         ''' <summary>
-        ''' Calls ReconnectTcpStream, which starts a TCP stream to the given host and port.
+        ''' Calls QueueTcpStreamStart, which starts a TCP stream to the given host and port.
         ''' </summary>
-        Private Sub StopTcpStream(serverHost As String, serverPort As Integer, msg As String)
+        Private Sub StartTcpStream(serverHost As String, serverPort As Integer, protocol As String)
 
             Dim id As Integer
 
             id = 0
-            Call ReconnectTcpStream(serverHost, serverPort, msg, id)
+            Call QueueTcpStreamStart(serverHost, serverPort, protocol, id)
 
 
         End Sub
 
-        Private Sub StartTcpStreamAsync(serverHost As String, serverPort As Integer, msg As String)
+        Private Sub StopTcpStream(serverHost As String, serverPort As Integer, protocol As String)
 
-            Call StartTcpStreamTask(serverHost, serverPort, msg)
+            Call QueueTcpStreamStop(serverHost, serverPort, protocol)
 
 
         End Sub
 
-        Private Function ReconnectTcpStream(serverHost As String, serverPort As Integer, msg As String, ByRef id As Integer) As Boolean
+        Private Function QueueTcpStreamStart(serverHost As String, serverPort As Integer, protocol As String, ByRef id As Integer) As Boolean
 
             id = -1
 
@@ -488,15 +488,15 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             ' For the configured SshHost/SshPort target, the first status text is left
             ' empty instead of using the usual text.
             If serverHost = SshHost AndAlso serverPort = SshPort Then
-                Call UpdateDeviceStreamPort(serverHost, serverPort, msg, String.Empty, StringTable.GetText20())
+                Call UpdateDeviceStreamPort(serverHost, serverPort, protocol, String.Empty, StringTable.GetText20())
 
             Else
-                Call UpdateDeviceStreamPort(serverHost, serverPort, msg, StringTable.GetText19(), StringTable.GetText20())
+                Call UpdateDeviceStreamPort(serverHost, serverPort, protocol, StringTable.GetText19(), StringTable.GetText20())
 
             End If
 
             Dim streamId As Integer = -1
-            Task.Run(Sub() StartTcpStreamWithPort(serverHost, serverPort, streamId, msg))
+            Task.Run(Sub() StartTcpStreamWithPort(serverHost, serverPort, streamId, protocol))
             ' The queued task isn't awaited, so streamId is copied before StartTcpStreamWithPort
             ' can write the local port into it. Callers can't rely on id holding that port.
             id = streamId
@@ -513,7 +513,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' Queues a TCP stop for this host and port. True means only that a client existed and the
         ''' stop was queued.
         ''' </summary>
-        Private Function StartTcpStreamTask(serverHost As String, serverPort As Integer, msg As String) As Boolean
+        Private Function QueueTcpStreamStop(serverHost As String, serverPort As Integer, protocol As String) As Boolean
 
             If _grpcClient Is Nothing Then
                 RefreshStatusText(StringTable.GetText18())
@@ -522,10 +522,10 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
             End If
 
-            Call UpdateDeviceStreamPort(serverHost, serverPort, msg, String.Empty, StringTable.GetText21())
+            Call UpdateDeviceStreamPort(serverHost, serverPort, protocol, String.Empty, StringTable.GetText21())
 
 
-            Task.Run(Sub() StopTcpStreamWithPort(serverHost, serverPort, 0, msg))
+            Task.Run(Sub() StopTcpStreamWithPort(serverHost, serverPort, 0, protocol))
 
             Return True
 
@@ -687,7 +687,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
                     Dim id As Integer = -1
                     ' The returned id is not used after this call.
-                    Call ReconnectTcpStream(SshHost, SshPort, L4ToGrpcClient.cPROT_L4_TCP_LOWER, id)
+                    Call QueueTcpStreamStart(SshHost, SshPort, L4ToGrpcClient.cPROT_L4_TCP_LOWER, id)
 
                 Else
                     Serilog.Log.Warning(StringTable.GetText33())
@@ -711,7 +711,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
                 If _grpcClient.Connected Then
                     ' The label is cleared only when the stop was actually queued.
-                    If StartTcpStreamTask(SshHost, SshPort, L4ToGrpcClient.cPROT_L4_TCP_LOWER) Then
+                    If QueueTcpStreamStop(SshHost, SshPort, L4ToGrpcClient.cPROT_L4_TCP_LOWER) Then
                         GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
 
                     End If
