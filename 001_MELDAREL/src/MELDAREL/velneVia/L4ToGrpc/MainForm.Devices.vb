@@ -24,29 +24,29 @@ Partial Public Class MainForm
         Return processedPin
     End Function
 
-    Private Sub OnPortSettingChanged(key As String, val As Object, type As Firebase.Database.Streaming.FirebaseEventType)
+    Private Sub OnHeartBeatConfigChanged(key As String, val As Object, type As Firebase.Database.Streaming.FirebaseEventType)
 
-        If key = SU_ITEM__CLOUD_CONNECT_PORT Then
+        If key = SU_ITEM__HEART_BEAT_PERIOD Then
             Try
-                RemotePort = CUShort(val)
+                HeartBeatPeriod = CUShort(val)
             Catch ex As Exception
-                RemotePort = 15
-                ClientCount = 1
+                HeartBeatPeriod = 15
+                HeartBeatOffset = 1
             End Try
-        ElseIf key = SU_ITEM__FIREBASE_CAPABILITY_PORT Then
+        ElseIf key = SU_ITEM__HEART_BEAT_OFFSET Then
             Try
-                ClientCount = CUShort(val)
+                HeartBeatOffset = CUShort(val)
             Catch ex As Exception
-                RemotePort = 15
-                ClientCount = 1
+                HeartBeatPeriod = 15
+                HeartBeatOffset = 1
             End Try
         End If
 
-        ' ListenPort is always RemotePort + ClientCount, so a failed conversion of either setting
+        ' HeartBeatTimeout is always HeartBeatPeriod + HeartBeatOffset, so a failed conversion of either setting
         ' resets both to 15 and 1 and gives 16. The sum is a UShort, so a total above 65535 raises
         ' an overflow here, outside both Try blocks. The value is also the freshness window in
         ' minutes in IsRecentTimestamp.
-        ListenPort = CUShort(RemotePort + ClientCount)
+        HeartBeatTimeout = CUShort(HeartBeatPeriod + HeartBeatOffset)
     End Sub
 
     Private Function IsRecentTimestamp(ByVal vTimestamp As String) As Boolean
@@ -65,10 +65,10 @@ Partial Public Class MainForm
                     lParsed = lParsed.ToUniversalTime()
                 End If
 
-                ' A connection ListenPort or more minutes old counts as offline. With the fallback
+                ' A connection HeartBeatTimeout or more minutes old counts as offline. With the fallback
                 ' values that is 16 minutes. A timestamp in the future gives a negative difference
                 ' and counts as recent.
-                If DateDiff(DateInterval.Minute, lParsed, lNow) >= ListenPort Then
+                If DateDiff(DateInterval.Minute, lParsed, lNow) >= HeartBeatTimeout Then
                     Return False
                 End If
 

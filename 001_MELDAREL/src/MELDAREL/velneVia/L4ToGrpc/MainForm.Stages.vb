@@ -150,15 +150,15 @@ Partial Public Class MainForm
 
                 End If
 
-                ' ListenPort is period plus offset, e.g. period 5000 and offset 20 give 5020.
+                ' HeartBeatTimeout is period plus offset, e.g. period 5000 and offset 20 give 5020.
                 ' Convert.ToUInt16 throws OverflowException if the sum is outside 0 to 65535, and
                 ' nothing in this method catches it.
-                Dim hearthConfig = Await Me.GetHeartBeatConfigAsync()
-                Me.RemotePort = hearthConfig.period
-                Me.ClientCount = hearthConfig.offset
-                Me.ListenPort = Convert.ToUInt16(hearthConfig.period + hearthConfig.offset)
+                Dim heartBeatConfig = Await Me.GetHeartBeatConfigAsync()
+                Me.HeartBeatPeriod = heartBeatConfig.period
+                Me.HeartBeatOffset = heartBeatConfig.offset
+                Me.HeartBeatTimeout = Convert.ToUInt16(heartBeatConfig.period + heartBeatConfig.offset)
 
-                Me.SubscribeHeartBeatConfig(New Action(Of String, Object, FirebaseEventType)(AddressOf Me.OnPortSettingChanged))
+                Me.SubscribeHeartBeatConfig(New Action(Of String, Object, FirebaseEventType)(AddressOf Me.OnHeartBeatConfigChanged))
                 ' Rows from a previous account are removed before the connection check and the
                 ' subscription that follow.
                 Me.GetCoreSystemsForm().UserCoreSystemsGrid.Rows.Clear()

@@ -63,12 +63,12 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                                     myLastConnectionDate = myLastConnectionDate.ToUniversalTime()
                                 End If
 
-                                ' ListenPort is used here as a minute threshold. DateDiff counts
+                                ' HeartBeatTimeout is used here as a minute threshold. DateDiff counts
                                 ' minute boundaries crossed, not whole elapsed minutes. With
-                                ' ListenPort = 5 and a last connection at 10:00:30, the system
+                                ' HeartBeatTimeout = 5 and a last connection at 10:00:30, the system
                                 ' shows as connected up to 10:04:59 and as disconnected from
                                 ' 10:05:00.
-                                If DateDiff(DateInterval.Minute, myLastConnectionDate, dtNow) >= Me.ListenPort Then
+                                If DateDiff(DateInterval.Minute, myLastConnectionDate, dtNow) >= Me.HeartBeatTimeout Then
 
                                     'System is disconnected...
                                     myConnected = False
@@ -210,8 +210,8 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                                 End If
 
                                 ' Same connected rule as in CheckConnectionAsync2: fewer than
-                                ' ListenPort minute boundaries since the last connection.
-                                If DateDiff(DateInterval.Minute, myDate, dtNow) >= Me.ListenPort Then
+                                ' HeartBeatTimeout minute boundaries since the last connection.
+                                If DateDiff(DateInterval.Minute, myDate, dtNow) >= Me.HeartBeatTimeout Then
 
                                     'System is disconnected...
                                     myConnected = False

@@ -21,17 +21,17 @@ Partial Public Class MainForm
     Friend Const DefaultPort As Integer = 60000
     Friend ReadOnly Endpoints As String() = {Localization.StringTable.GetText9()}
     Friend SshPort As Integer
-    Friend ClientCount As UInt16
+    Friend HeartBeatOffset As UInt16
     ''' <summary>
-    ''' UInt16 limits these ports to 0 to 65535.
+    ''' UInt16 limits these values to 0 to 65535.
     ''' </summary>
-    Friend RemotePort As UInt16
-    Friend ListenPort As UInt16
+    Friend HeartBeatPeriod As UInt16
+    Friend HeartBeatTimeout As UInt16
     Friend Const BatchSize As Integer = 200
     Friend Const AppTitle As String = "EVAC Cloud Connect"
     ' Keys of the heartbeat config in the cloud database.
-    Friend Const SU_ITEM__CLOUD_CONNECT_PORT As String = "period"
-    Friend Const SU_ITEM__FIREBASE_CAPABILITY_PORT As String = "offset"
+    Friend Const SU_ITEM__HEART_BEAT_PERIOD As String = "period"
+    Friend Const SU_ITEM__HEART_BEAT_OFFSET As String = "offset"
     ' The device grid's action texts and key separator, as the connection form compares them.
     Friend Shared ReadOnly DEVICE_LIST__UDP_L4_PORT_ACTION_ADD_L4 As String = Localization.StringTable.GetText21()
     Friend Shared ReadOnly DEVICE_LIST__UDP_L4_PORT_ACTION_REMOVE_L4 As String = Localization.StringTable.GetText20()
