@@ -9,7 +9,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
     Partial Public Class MainForm
         Inherits System.Windows.Forms.Form
 
-        Private Async Function _EcoreDisconnect() As Task(Of Boolean)
+        Private Async Function CloseCoreConnectionAsync() As Task(Of Boolean)
             If _grpcClient IsNot Nothing Then
                 Try
                     ' Clean All Events
@@ -138,7 +138,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                         _firebaseClient.UnsubscribeToUserSystems()
                     End If
                     If Await SignInWithCredentialsAsync(GetUserLoginForm.tbxUserEmail.Text, GetUserLoginForm.tbxUserPass.Text) Then
-                        If Await SubscribeHeartBeatConfig(AddressOf OnSystemChangedAsync) Then
+                        If Await SubscribeUserSystemsAsync(AddressOf OnSystemChangedAsync) Then
                             RefreshStatusText(StringTable.GetText493())
                         Else
                             RefreshStatusText(StringTable.GetText494())

@@ -134,7 +134,7 @@ Partial Public Class MainForm
     ''' Async Sub: callers get control back at the first Await and cannot wait for the reconnection
     ''' to finish.
     ''' </summary>
-    Private Async Sub StartAsyncWorker() Handles FrmUserCoreConnection.UserCoreDisconnect
+    Private Async Sub ReconnectAsync() Handles FrmUserCoreConnection.UserCoreDisconnect
         Serilog.Log.Information(StringTable.GetText450())
 
         ' Failure to clear the text is ignored so the restart still goes ahead.
@@ -245,7 +245,7 @@ Partial Public Class MainForm
         Return Await _firebaseClient.LoginAsyncUser(userName, password)
     End Function
 
-    Private Async Function SubscribeHeartBeatConfig(onSystemChanged As Action(Of String, FireBaseClient.System, FirebaseEventType)) As Task(Of Boolean)
+    Private Async Function SubscribeUserSystemsAsync(onSystemChanged As Action(Of String, FireBaseClient.System, FirebaseEventType)) As Task(Of Boolean)
         ' Returns False without a call to the service when there is no client or it is not signed
         ' in.
         If _firebaseClient Is Nothing Then
@@ -259,18 +259,18 @@ Partial Public Class MainForm
             Return Await _firebaseClient.SubscribeToUserSystems(onSystemChanged)
         Catch ex As Firebase.Database.FirebaseException When ex.Message.Contains(StringTable.GetText454()) OrElse ex.Message.Contains(StringTable.GetText455())
             RefreshStatusText(StringTable.GetText456())
-            StartAsyncWorker()
+            ReconnectAsync()
             Return False
         Catch ex As Net.Http.HttpRequestException When ex.Message.Contains(StringTable.GetText454()) OrElse ex.Message.Contains(StringTable.GetText455())
             RefreshStatusText(StringTable.GetText457())
-            StartAsyncWorker()
+            ReconnectAsync()
             Return False
         Catch ex As Exception
             If ex.InnerException IsNot Nothing AndAlso TypeOf ex.InnerException Is Net.Http.HttpRequestException Then
                 Dim httpException As Net.Http.HttpRequestException = CType(ex.InnerException, Net.Http.HttpRequestException)
                 If httpException.Message.Contains(StringTable.GetText454()) OrElse httpException.Message.Contains(StringTable.GetText455()) Then
                     RefreshStatusText(StringTable.GetText458())
-                    StartAsyncWorker()
+                    ReconnectAsync()
                     Return False
                 End If
             End If
@@ -281,10 +281,9 @@ Partial Public Class MainForm
     End Function
 
     ''' <summary>
-    ''' This overload is chosen by the callback's signature. It has no catch, so exceptions reach
-    ''' the caller.
+    ''' It has no catch, so exceptions reach the caller.
     ''' </summary>
-    Private Async Function SubscribeHeartBeatConfig(onSystemStateChanged As Action(Of String, String, Object, FirebaseEventType)) As Task(Of Boolean)
+    Private Async Function SubscribeAllUserSystemStatesAsync(onSystemStateChanged As Action(Of String, String, Object, FirebaseEventType)) As Task(Of Boolean)
         If _firebaseClient Is Nothing Then
             Return False
         End If

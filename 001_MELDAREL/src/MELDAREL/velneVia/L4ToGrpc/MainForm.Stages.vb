@@ -162,8 +162,8 @@ Partial Public Class MainForm
                 ' Rows from a previous account are removed before the connection check and the
                 ' subscription that follow.
                 Me.GetCoreSystemsForm().UserCoreSystemsGrid.Rows.Clear()
-                Await Me.CheckConnectionAsync2()
-                Await Me.SubscribeHeartBeatConfig(New Action(Of String, FireBaseClient.System, FirebaseEventType)(AddressOf Me.OnSystemChangedAsync))
+                Await Me.SyncUserCoreSystemsAsync()
+                Await Me.SubscribeUserSystemsAsync(New Action(Of String, FireBaseClient.System, FirebaseEventType)(AddressOf Me.OnSystemChangedAsync))
 
                 Me.GetCoreSystemsForm().Show()
                 Me.HideOverlay()
@@ -233,7 +233,7 @@ Partial Public Class MainForm
 
             Case ConnectionStage.FromSystemsToDashboard
 
-                Await Me._EcoreDisconnect()
+                Await Me.CloseCoreConnectionAsync()
 
                 Me.HideOverlay()
                 Me.InitializeGrpcClient()

@@ -8,7 +8,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
     Partial Public Class MainForm
         Inherits System.Windows.Forms.Form
 
-        Private Async Function CheckConnectionAsync2() As Task(Of Boolean)
+        Private Async Function SyncUserCoreSystemsAsync() As Task(Of Boolean)
             Dim Result As Boolean = True
             Dim dtNow As DateTime = DateTime.UtcNow
             Dim myConnected As Boolean = False
@@ -16,16 +16,16 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             Try
 
                 'Get BE version and FB version...
-                Dim myResult1 As List(Of FireBaseClient.System) = Await Me.GetSystemsAsync()
+                Dim mySystems As List(Of FireBaseClient.System) = Await Me.GetSystemsAsync()
 
-                If myResult1 IsNot Nothing Then
+                If mySystems IsNot Nothing Then
 
                     'BE is accessible...
 
                     Me._suppressRefresh = True
                     ' The refresh flag and pending count set here are reset on both the success
                     ' path and the catch block, so a failed sync never leaves refresh suppressed.
-                    Me._pendingUpdates = myResult1.Count
+                    Me._pendingUpdates = mySystems.Count
 
                     ' Snapshot of the cached systems keyed by uid; if two entries share a uid,
                     ' only the first is kept. The entries are the same objects held in
@@ -45,11 +45,11 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                     'Remove - to delete...
                     Dim keyList As List(Of String) = keyDictionary.Keys.ToList()
 
-                    For Each myResult2 As FireBaseClient.System In myResult1
+                    For Each mySystem As FireBaseClient.System In mySystems
 
                         ' One state request per system, awaited one after another, so sync time
                         ' grows with the number of systems.
-                        Dim mySystemState As FireBaseClient.SystemState = Await Me.GetSystemStateAsync(myResult2.uid)
+                        Dim mySystemState As FireBaseClient.SystemState = Await Me.GetSystemStateAsync(mySystem.uid)
 
                         Dim myLastConnectionDate As DateTime
                         If mySystemState IsNot Nothing Then
@@ -97,24 +97,24 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
                         End If
 
-                        If keyDictionary.Keys.Contains(myResult2.uid) Then
+                        If keyDictionary.Keys.Contains(mySystem.uid) Then
 
                             'System to update
-                            keyDictionary.Item(myResult2.uid).name = myResult2.name
-                            keyDictionary.Item(myResult2.uid).serialNumber = myResult2.serialNumber
-                            keyDictionary.Item(myResult2.uid).lastConnectionDate = myLastConnectionDate
-                            keyDictionary.Item(myResult2.uid).connected = myConnected
+                            keyDictionary.Item(mySystem.uid).name = mySystem.name
+                            keyDictionary.Item(mySystem.uid).serialNumber = mySystem.serialNumber
+                            keyDictionary.Item(mySystem.uid).lastConnectionDate = myLastConnectionDate
+                            keyDictionary.Item(mySystem.uid).connected = myConnected
 
                             ' Remove the system from the to-delete list
-                            keyList.Remove(myResult2.uid)
+                            keyList.Remove(mySystem.uid)
 
                         Else
 
                             'System to add
-                            Dim myUserCoreSystem = New UserCoreSystem(myResult2) With {
+                            Dim myUserCoreSystem = New UserCoreSystem(mySystem) With {
                                 .lastConnectionDate = myLastConnectionDate,
                                 .connected = myConnected,
-                                .enabled = Not myResult2.disabled
+                                .enabled = Not mySystem.disabled
                             }
 
                             ' AddOrUpdate replaces any entry another thread added for the same uid
@@ -209,7 +209,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                                     myDate = myDate.ToUniversalTime()
                                 End If
 
-                                ' Same connected rule as in CheckConnectionAsync2: fewer than
+                                ' Same connected rule as in SyncUserCoreSystemsAsync: fewer than
                                 ' HeartBeatTimeout minute boundaries since the last connection.
                                 If DateDiff(DateInterval.Minute, myDate, dtNow) >= Me.HeartBeatTimeout Then
 
@@ -329,13 +329,13 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
                 ' The sync and the stream subscription run at the same time. Only the subscription
                 ' result decides whether the warning below is shown.
-                Dim myReaultTask As Task(Of Boolean) = Me.CheckConnectionAsync2()
+                Dim mySyncTask As Task(Of Boolean) = Me.SyncUserCoreSystemsAsync()
 
                 'Pass to stream task
-                Dim mySubscribeTask As Task(Of Boolean) = Me.SubscribeHeartBeatConfig(AddressOf Me.OnSystemChangedAsync)
+                Dim mySubscribeTask As Task(Of Boolean) = Me.SubscribeUserSystemsAsync(AddressOf Me.OnSystemChangedAsync)
 
                 ' If either task throws, the catch block shows the same warning.
-                Await Task.WhenAll(myReaultTask, mySubscribeTask)
+                Await Task.WhenAll(mySyncTask, mySubscribeTask)
 
                 'BE is not accessible...
                 If mySubscribeTask.Result = False Then
