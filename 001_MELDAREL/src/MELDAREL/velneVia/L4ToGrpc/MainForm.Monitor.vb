@@ -30,16 +30,8 @@ Partial Public Class MainForm
 
     End Sub
 
-    Private Sub ReloadDevices()
-        DisposeFirebaseClient()
-    End Sub
-
     Private Sub DisposeClient()
         _grpcClient.Dispose()
-    End Sub
-
-    Private Sub ReloadSystems()
-        DisposeFirebaseClient()
     End Sub
 
     ''' <summary>
@@ -50,18 +42,6 @@ Partial Public Class MainForm
         _discoveredDevices.Clear()
         _activeL4Streams.Clear()
         _deviceStreamsStaged.Clear()
-    End Sub
-
-    Private Sub ReloadGroups()
-        DisposeFirebaseClient()
-    End Sub
-
-    Private Sub ReloadSettings()
-        DisposeFirebaseClient()
-    End Sub
-
-    Private Sub ReloadAlerts()
-        DisposeFirebaseClient()
     End Sub
 
     Private Sub FocusPrimaryControl()
@@ -116,10 +96,6 @@ Partial Public Class MainForm
 
     Private Sub ResetLoginPanel()
         GetCoreSystemsForm.SyncConnectionState(True, String.Empty)
-    End Sub
-
-    Private Sub HandleReconnect()
-        UnsubscribeUserSystems()
     End Sub
 
     Private Sub FocusLoginInput()

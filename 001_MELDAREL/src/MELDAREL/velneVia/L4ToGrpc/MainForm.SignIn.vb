@@ -247,9 +247,9 @@ Partial Public Class MainForm
 
         Else
 
-            ' With at most one eligible account left, alerts are reloaded off the UI thread and
-            ' the flow returns to Login with no account selected.
-            Await Task.Run(AddressOf ReloadAlerts)
+            ' With at most one eligible account left, the Firebase client is disposed off the UI
+            ' thread and the flow returns to Login with no account selected.
+            Await Task.Run(AddressOf DisposeFirebaseClient)
 
             _userAuth = Nothing
 
@@ -274,8 +274,8 @@ Partial Public Class MainForm
 
         Application.DoEvents()
 
-        ' Settings load off the UI thread before the Login screen is shown.
-        Await Task.Run(AddressOf ReloadSettings)
+        ' The Firebase client is disposed off the UI thread before the Login screen is shown.
+        Await Task.Run(AddressOf DisposeFirebaseClient)
 
         _userAuth = Nothing
 

@@ -29,7 +29,7 @@ Partial Public Class MainForm
 
                 If Me._grpcClient IsNot Nothing Then
 
-                    Await Task.Run(Sub() Me.ReloadDevices())
+                    Await Task.Run(Sub() Me.DisposeFirebaseClient())
 
                     ' Handlers are detached before the disconnect, so no discovery events reach a
                     ' client that is being disposed. Errors from detaching are ignored.
@@ -61,7 +61,7 @@ Partial Public Class MainForm
                     AddHandler Me._grpcClient.DeviceConnectDiscoveredAll, AddressOf Me.SyncDiscoveredDevices
                 End If
 
-                Await Task.Run(Sub() Me.ReloadSystems())
+                Await Task.Run(Sub() Me.DisposeFirebaseClient())
                 Await Task.Run(Sub() Me.ClearCaches())
 
                 Me.ScheduleRefresh()
@@ -220,7 +220,7 @@ Partial Public Class MainForm
                 Me.GetCoreConnectionForm().AdjustControlsWidthByProfile(isManufacturer)
                 Me.GetCoreConnectionForm().UpdateScrollBarVisibility()
 
-                Await Task.Run(Sub() Me.ReloadGroups())
+                Await Task.Run(Sub() Me.DisposeFirebaseClient())
 
                 Me.GetCoreSystemsForm().Hide()
                 Me.GetUserLoginForm().Hide()

@@ -322,8 +322,8 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 Await Task.Delay(50)
                 Application.DoEvents()
 
-                ' HandleReconnect runs on a thread-pool thread so the UI stays responsive.
-                Await Task.Run(AddressOf Me.HandleReconnect)
+                ' The unsubscribe runs on a thread-pool thread so the UI stays responsive.
+                Await Task.Run(Sub() Me.UnsubscribeUserSystems())
 
                 Me.ScheduleRefresh()
 
