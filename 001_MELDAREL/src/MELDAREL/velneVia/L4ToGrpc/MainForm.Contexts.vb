@@ -358,8 +358,8 @@ Partial Public Class MainForm
     End Enum
 
     Private Structure SessionState
-        Public Left As String
-        Public Right As String
+        Public Email As String
+        Public Password As String
     End Structure
 
 End Class

@@ -9,19 +9,19 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
 
-    Private Shared Function UnquoteValue(ByVal pin As String) As String
-        If String.IsNullOrEmpty(pin) Then Return String.Empty
+    Private Shared Function UnquoteValue(ByVal value As String) As String
+        If String.IsNullOrEmpty(value) Then Return String.Empty
 
-        Dim processedPin As String = pin.Trim()
+        Dim unquoted As String = value.Trim()
 
         ' If the value starts with an apostrophe, remove it
-        If processedPin.Length > 0 AndAlso processedPin(0) = "'"c Then
+        If unquoted.Length > 0 AndAlso unquoted(0) = "'"c Then
             ' Only one leading apostrophe is removed, and the text is trimmed again. For example,
             ' "' 1234" becomes "1234".
-            processedPin = processedPin.Substring(1).Trim()
+            unquoted = unquoted.Substring(1).Trim()
         End If
 
-        Return processedPin
+        Return unquoted
     End Function
 
     Private Sub OnHeartBeatConfigChanged(key As String, val As Object, type As Firebase.Database.Streaming.FirebaseEventType)
@@ -170,8 +170,8 @@ Partial Public Class MainForm
         Dim lTempDevice As CoreDiscoveredDeviceV1
         Dim vPortaction As Boolean = False
 
-        ' A model is excluded when it contains any Endpoints entry, ignoring case. An empty
-        ' Endpoints list excludes nothing, and vModelName must not be Nothing.
+        ' A model is excluded when it contains any ExcludedModelNames entry, ignoring case. An empty
+        ' ExcludedModelNames list excludes nothing, and vModelName must not be Nothing.
         If IsExcludedDevice(vDevice.Model) Then
 
         Else
@@ -325,7 +325,7 @@ Partial Public Class MainForm
     Private Function IsExcludedDevice(ByVal vModelName As String)
         Dim vMatch As Boolean = False
 
-        For Each lDeviceString In Endpoints
+        For Each lDeviceString In ExcludedModelNames
             If vModelName.ToLower.Contains(lDeviceString.ToLower) Then
                 ' Match found - exit the loop early
                 vMatch = True
@@ -607,13 +607,13 @@ Partial Public Class MainForm
         Return AppVersionText
     End Function
 
-    Private Function MaskEmail(ByVal vPin As String) As String
-        If String.IsNullOrEmpty(vPin) Then
+    Private Function MaskEmail(ByVal vEmail As String) As String
+        If String.IsNullOrEmpty(vEmail) Then
             Return String.Empty
         End If
 
         Try
-            Dim vAtIndex As Integer = vPin.IndexOf("@"c)
+            Dim vAtIndex As Integer = vEmail.IndexOf("@"c)
 
             ' If no @ found, return asterisk only
             If vAtIndex <= 0 Then
@@ -621,8 +621,8 @@ Partial Public Class MainForm
             End If
 
             ' Get first letter and everything from first @ onwards
-            Dim firstLetter As String = vPin.Substring(0, 1)
-            Dim afterAtSymbol As String = vPin.Substring(vAtIndex)
+            Dim firstLetter As String = vEmail.Substring(0, 1)
+            Dim afterAtSymbol As String = vEmail.Substring(vAtIndex)
 
             ' Return: first letter + asterisk + everything after first @
             Return firstLetter & "*" & afterAtSymbol

@@ -52,7 +52,7 @@ Partial Public Class MainForm
         'Once the Form (whatever) object is instantiated, you need to prep the object before using it.
         GetWaitDialogForm().CreateControl()   'This insures that when the threaded user process starts, the handle already will be available
         ' Reading Handle forces the window handle to be created now, on the UI thread.
-        Dim BlewBy = GetWaitDialogForm().Handle
+        Dim waitDialogHandle = GetWaitDialogForm().Handle
         GetWaitDialogForm().SuspendLayout()
         GetWaitDialogForm().PerformLayout()   'Finishes the suspendLayout actions
         GetWaitDialogForm().ResumeLayout(False)

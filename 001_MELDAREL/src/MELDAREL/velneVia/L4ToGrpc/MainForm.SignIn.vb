@@ -13,7 +13,7 @@ Partial Public Class MainForm
 #Region "Private Methods"
 
 
-    Private Async Sub HandleStringPairAsync(ByVal thisEmail As String, ByVal thisPassword As String) Handles FrmUserLogin.UserLogin
+    Private Async Sub OnUserLoginAsync(ByVal thisEmail As String, ByVal thisPassword As String) Handles FrmUserLogin.UserLogin
 
         Log.Information(StringTable.GetText467(), MaskEmail(thisEmail))
         ShowOverlay(StringTable.GetText468())
@@ -27,8 +27,8 @@ Partial Public Class MainForm
         ' Credentials are kept in session state only after sign-in succeeds.
         If Await SignInWithCredentialsAsync(thisEmail, thisPassword) Then
 
-            _sessionState.Left = thisEmail
-            _sessionState.Right = thisPassword
+            _sessionState.Email = thisEmail
+            _sessionState.Password = thisPassword
 
             GetUserLoginForm().SaveLastEmail(thisEmail)
 
@@ -266,7 +266,7 @@ Partial Public Class MainForm
 
 
     ' Design/Pages
-    Private Async Sub LoadUiTask() Handles FrmUserAccountSelect.GoBackToLogin
+    Private Async Sub OnGoBackToLogin() Handles FrmUserAccountSelect.GoBackToLogin
 
         ShowOverlay(StringTable.GetText476())
 

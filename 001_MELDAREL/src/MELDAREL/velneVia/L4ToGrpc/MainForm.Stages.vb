@@ -241,9 +241,9 @@ Partial Public Class MainForm
                 ' Both stored values must be non-empty; otherwise the flow returns to the login
                 ' stage. If SignInWithCredentialsAsync returns False, no stage change happens
                 ' here.
-                If Not Me._sessionState.Left = String.Empty AndAlso Not Me._sessionState.Right = String.Empty Then
+                If Not Me._sessionState.Email = String.Empty AndAlso Not Me._sessionState.Password = String.Empty Then
 
-                    If Await Me.SignInWithCredentialsAsync(Me._sessionState.Left, Me._sessionState.Right) Then
+                    If Await Me.SignInWithCredentialsAsync(Me._sessionState.Email, Me._sessionState.Password) Then
 
                         If Me._userAuth IsNot Nothing Then
                             ' Set before the profile query below, so the query runs against the

@@ -19,7 +19,7 @@ Partial Public Class MainForm
     Friend Const DisabledFlag As Boolean = False
     Friend Const EmptyText As String = ""
     Friend Const DefaultPort As Integer = 60000
-    Friend ReadOnly Endpoints As String() = {Localization.StringTable.GetText9()}
+    Friend ReadOnly ExcludedModelNames As String() = {Localization.StringTable.GetText9()}
     Friend SshPort As Integer
     Friend HeartBeatOffset As UInt16
     ''' <summary>
@@ -158,7 +158,7 @@ Partial Public Class MainForm
     End Sub
 
 #Region " Menu "
-    Private Sub OnFormClosing(sender As Object, e As CancelEventArgs) Handles MyBase.Closing
+    Private Sub ConfirmClose(sender As Object, e As CancelEventArgs) Handles MyBase.Closing
         ' Disabled means the close was already confirmed. Application.Exit raises Closing again,
         ' and that second pass must not ask again.
         If Not Me.Enabled Then Return
