@@ -340,7 +340,7 @@ Partial Public Class MainForm
         Running = 2
         Stopping = 3
         Stopped = 4
-        ' The stages ProcessDeviceAsync handles, and the names its callers use for them.
+        ' The stages GoToStageAsync handles, and the names its callers use for them.
         ScanningForCoreService = 5
         SelectingUserAccount = 6
         ConnectDialogCorePortal = 7

@@ -73,9 +73,9 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                     _connectionInfo.User = GetCoreSystemsForm.UserValueLabel.Text
                     _connectionInfo.Profile = GetCoreSystemsForm.ProfileValueLabel.Text
                     _connectionInfo.Model = _grpcClient.CoreModel
-                    ' The overlay stays up until the device stage finishes. If ProcessDeviceAsync
+                    ' The overlay stays up until the device stage finishes. If GoToStageAsync
                     ' throws, HideOverlay is not reached.
-                    Await ProcessDeviceAsync(ConnectionStage.deviceSelectedConnected)
+                    Await GoToStageAsync(ConnectionStage.deviceSelectedConnected)
                     HideOverlay()
                 Else
                     ' Core Server Connection Error

@@ -120,10 +120,10 @@ Partial Public Class MainForm
         End Try
 
         ShowOverlay(StringTable.GetText451())
-        ' The short delay and DoEvents let the overlay paint before ProcessDeviceAsync starts.
+        ' The short delay and DoEvents let the overlay paint before GoToStageAsync starts.
         Await Task.Delay(50)
         Application.DoEvents()
-        Await ProcessDeviceAsync(ConnectionStage.Disconnected)
+        Await GoToStageAsync(ConnectionStage.Disconnected)
     End Sub
 
     Private Async Function RunMonitorAsync(cancellationToken As Threading.CancellationToken) As Task
@@ -141,7 +141,7 @@ Partial Public Class MainForm
                     If _grpcClient.Connected Then
 
                         ' Connected but not authorized sends the user back to sign-in through
-                        ' ProcessDeviceAsync with the Login stage.
+                        ' GoToStageAsync with the Login stage.
                         If Not _grpcClient.AuthorizedUser Then
                             GetCoreConnectionForm.Hide()
 
@@ -149,7 +149,7 @@ Partial Public Class MainForm
                                 ShowOverlay(StringTable.GetText451())
                                 Await Task.Delay(50)
                                 Application.DoEvents()
-                                Await ProcessDeviceAsync(ConnectionStage.Login)
+                                Await GoToStageAsync(ConnectionStage.Login)
                             End If
                         End If
 
@@ -171,7 +171,7 @@ Partial Public Class MainForm
                                 ShowOverlay(StringTable.GetText451())
                                 Await Task.Delay(50)
                                 Application.DoEvents()
-                                Await ProcessDeviceAsync(ConnectionStage.Disconnected)
+                                Await GoToStageAsync(ConnectionStage.Disconnected)
                             End If
                         End If
                     End If

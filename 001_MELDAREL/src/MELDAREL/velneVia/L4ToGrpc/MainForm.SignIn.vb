@@ -70,7 +70,7 @@ Partial Public Class MainForm
 
                     GetAccountSelectForm().LoadAccounts(oUsers, uid, thisEmail)
 
-                    Await ProcessDeviceAsync(ConnectionStage.AccountSelect)
+                    Await GoToStageAsync(ConnectionStage.AccountSelect)
 
                 Else
 
@@ -104,7 +104,7 @@ Partial Public Class MainForm
                        oUserProfile = UserProfile.Administrator OrElse oUserProfile = UserProfile.Installer Then
 
                         GetCoreSystemsForm().LogOutButton.Text = StringTable.GetText322()
-                        Await ProcessDeviceAsync(ConnectionStage.CoreSystems)
+                        Await GoToStageAsync(ConnectionStage.CoreSystems)
 
                     Else
 
@@ -206,7 +206,7 @@ Partial Public Class MainForm
         ' This button text differs from the one set when the account was picked automatically.
         GetCoreSystemsForm().LogOutButton.Text = StringTable.GetText253()
 
-        Await ProcessDeviceAsync(ConnectionStage.CoreSystems)
+        Await GoToStageAsync(ConnectionStage.CoreSystems)
 
         HideOverlay()
 
@@ -243,7 +243,7 @@ Partial Public Class MainForm
 
             GetAccountSelectForm().LoadAccounts(oUsers, uid, GetUserLoginForm().tbxUserEmail.Text)
 
-            Await ProcessDeviceAsync(ConnectionStage.AccountSelect)
+            Await GoToStageAsync(ConnectionStage.AccountSelect)
 
         Else
 
@@ -253,7 +253,7 @@ Partial Public Class MainForm
 
             _userAuth = Nothing
 
-            Await ProcessDeviceAsync(ConnectionStage.Login)
+            Await GoToStageAsync(ConnectionStage.Login)
 
         End If
 
@@ -279,7 +279,7 @@ Partial Public Class MainForm
 
         _userAuth = Nothing
 
-        Await ProcessDeviceAsync(ConnectionStage.Login)
+        Await GoToStageAsync(ConnectionStage.Login)
 
         HideOverlay()
 

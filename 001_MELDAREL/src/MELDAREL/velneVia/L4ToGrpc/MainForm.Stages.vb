@@ -9,14 +9,14 @@ Partial Public Class MainForm
     Inherits Form
 
 
-    Private Async Function ProcessDeviceAsync(ByVal stage As ConnectionStage) As Task
+    Private Async Function GoToStageAsync(ByVal stage As ConnectionStage) As Task
 
         If Me.InvokeRequired Then
 
             ' Marshals the call onto the UI thread. Invoke hands back the stage's task, and
             ' awaiting it lets the caller's await finish only when the stage is done, with its
             ' errors.
-            Await DirectCast(Me.Invoke(New Func(Of Task)(Function() Me.ProcessDeviceAsync(stage))), Task)
+            Await DirectCast(Me.Invoke(New Func(Of Task)(Function() Me.GoToStageAsync(stage))), Task)
             Return
 
         End If
@@ -267,11 +267,11 @@ Partial Public Class MainForm
                                 ' it finishes.
                                 Await Task.Delay(50)
                                 Application.DoEvents()
-                                Await Me.ProcessDeviceAsync(ConnectionStage.ConnectDialogCorePortal)
+                                Await Me.GoToStageAsync(ConnectionStage.ConnectDialogCorePortal)
 
                             Case Else
 
-                                Await Me.ProcessDeviceAsync(ConnectionStage.ScanningForCoreService)
+                                Await Me.GoToStageAsync(ConnectionStage.ScanningForCoreService)
 
                         End Select
 
@@ -279,7 +279,7 @@ Partial Public Class MainForm
 
                 Else
 
-                    Await Me.ProcessDeviceAsync(ConnectionStage.ScanningForCoreService)
+                    Await Me.GoToStageAsync(ConnectionStage.ScanningForCoreService)
 
                 End If
 
