@@ -1,6 +1,5 @@
 Imports System.Threading
 Imports FireBaseClient
-Imports L4ToGrpcClient
 Imports MELDAREL.velneVia.L4ToGrpc.Classes
 Imports Localization
 Imports Serilog

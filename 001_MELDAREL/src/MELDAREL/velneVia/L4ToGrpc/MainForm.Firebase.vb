@@ -1,5 +1,3 @@
-Imports L4ToGrpcClient
-
 Namespace MELDAREL.velneVia.L4ToGrpc
     Partial Public Class MainForm
         Inherits Form

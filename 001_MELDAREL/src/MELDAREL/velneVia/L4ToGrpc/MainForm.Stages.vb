@@ -1,6 +1,5 @@
 Imports Firebase.Database.Streaming
 Imports FireBaseClient
-Imports MELDAREL.L4ToGrpc.L4ToGrpc
 Imports Localization
 Imports ExceptionHandling
 

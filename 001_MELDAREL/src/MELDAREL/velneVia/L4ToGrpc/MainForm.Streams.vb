@@ -1,6 +1,5 @@
 Imports System.Collections.Concurrent
 
-Imports L4ToGrpcClient
 Imports MELDAREL.velneVia.L4ToGrpc.Classes
 Imports Serilog
 Imports Firebase.Database.Streaming

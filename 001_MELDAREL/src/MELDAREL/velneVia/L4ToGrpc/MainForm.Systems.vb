@@ -1,7 +1,6 @@
 Imports System.Globalization
 Imports FireBaseClient
 Imports Firebase.Database.Streaming
-Imports L4ToGrpcClient
 
 Namespace MELDAREL.velneVia.L4ToGrpc
 

@@ -1,8 +1,5 @@
 Imports System.Collections.Concurrent
 Imports System.ComponentModel
-Imports L4ToGrpcClient
-Imports L4ToGrpcClient.Classes
-Imports L4ToGrpcClient.L4ToGrpcClient
 Imports Serilog
 Imports FireBaseClient
 Imports MELDAREL.velneVia.L4ToGrpc.Classes
