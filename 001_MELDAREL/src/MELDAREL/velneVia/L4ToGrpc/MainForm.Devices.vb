@@ -482,8 +482,8 @@ Partial Public Class MainForm
                                     Dim lastAttemptTime As DateTime = _lastRetryTimes.GetOrAdd(lKey, DateTime.MinValue)
 
                                     ' Check retry limit
-                                    If attempts >= 3 Then
-                                        Log.Warning(DEVICE_LIST__UDP_LOG_RETRY_LIMIT, lDevice.IP, lDevice.DevicePort, 3)
+                                    If attempts >= MaxAttempts Then
+                                        Log.Warning(DEVICE_LIST__UDP_LOG_RETRY_LIMIT, lDevice.IP, lDevice.DevicePort, MaxAttempts)
                                         Continue For
                                     End If
 
@@ -500,7 +500,7 @@ Partial Public Class MainForm
                                     _connectionRetryCounts(lKey) = attempts + 1
                                     _lastRetryTimes(lKey) = DateTime.Now
 
-                                    Log.Information(DEVICE_LIST__UDP_LOG_RETRY_ATTEMPT, attempts + 1, 3, lDevice.IP, lDevice.DevicePort, timeSinceLastAttempt.TotalSeconds)
+                                    Log.Information(DEVICE_LIST__UDP_LOG_RETRY_ATTEMPT, attempts + 1, MaxAttempts, lDevice.IP, lDevice.DevicePort, timeSinceLastAttempt.TotalSeconds)
 
                                     _grpcClient.StartUdpDataStream(lDevice.IP, lDevice.DevicePort)
                                 End If
@@ -601,10 +601,7 @@ Partial Public Class MainForm
     End Sub
 
     Public Function FsGetAppNameAndVersion() As String
-        Dim AppVersionText As String = String.Empty
-
-        AppVersionText = "Version " + Application.ProductVersion
-        Return AppVersionText
+        Return "Version " + Application.ProductVersion
     End Function
 
     Private Function MaskEmail(ByVal vEmail As String) As String
