@@ -575,7 +575,7 @@ Partial Public Class MainForm
 
     End Sub
 
-    Friend Sub RefreshStatusText(ByVal vKey As String)
+    Friend Sub RefreshStatusText(ByVal vText As String)
         'Nothing here 
     End Sub
 

@@ -94,11 +94,11 @@ Partial Public Class MainForm
         GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
     End Sub
 
-    Private Sub ResetLoginPanel()
+    Private Sub RefreshSystemsConnectionStates()
         GetCoreSystemsForm.SyncConnectionState(True, String.Empty)
     End Sub
 
-    Private Sub FocusLoginInput()
+    Private Sub FocusSystemsFilter()
         ' A failure to set focus is ignored.
         Try
             GetCoreSystemsForm.FilterTextBox.Focus()
@@ -201,10 +201,10 @@ Partial Public Class MainForm
             End Try
 
             Try
-                ' Every 25 passes (25 × 200 = 5000) the login panel is reset and the counter
-                ' starts again.
+                ' Every 25 passes (25 × 200 = 5000) the systems grid's connection states are
+                ' refreshed and the counter starts again.
                 If waitedMilliseconds >= 5000 Then
-                    GetCoreSystemsForm.Invoke(New MethodInvoker(AddressOf ResetLoginPanel))
+                    GetCoreSystemsForm.Invoke(New MethodInvoker(AddressOf RefreshSystemsConnectionStates))
                     waitedMilliseconds = 0
                 End If
             Catch ex As Exception

@@ -354,7 +354,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                     If Me.GetCoreSystemsForm().Visible Then
                         ' BeginInvoke queues the focus change behind pending UI messages instead
                         ' of running it immediately.
-                        Me.GetCoreSystemsForm().BeginInvoke(New Action(AddressOf Me.FocusLoginInput))
+                        Me.GetCoreSystemsForm().BeginInvoke(New Action(AddressOf Me.FocusSystemsFilter))
                     End If
                 End If
 
