@@ -1,6 +1,5 @@
 Imports System.Threading
 Imports FireBaseClient
-Imports L4ToGrpcClient
 Imports MELDAREL.velneVia.L4ToGrpc.Classes
 Imports Localization
 Imports Serilog
@@ -9,7 +8,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
     Partial Public Class MainForm
         Inherits System.Windows.Forms.Form
 
-        Private Async Function _EcoreDisconnect() As Task(Of Boolean)
+        Private Async Function CloseCoreConnectionAsync() As Task(Of Boolean)
             If _grpcClient IsNot Nothing Then
                 Try
                     ' Clean All Events
@@ -73,9 +72,9 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                     _connectionInfo.User = GetCoreSystemsForm.UserValueLabel.Text
                     _connectionInfo.Profile = GetCoreSystemsForm.ProfileValueLabel.Text
                     _connectionInfo.Model = _grpcClient.CoreModel
-                    ' The overlay stays up until the device stage finishes. If ProcessDeviceAsync
+                    ' The overlay stays up until the device stage finishes. If GoToStageAsync
                     ' throws, HideOverlay is not reached.
-                    Await ProcessDeviceAsync(ConnectionStage.deviceSelectedConnected)
+                    Await GoToStageAsync(ConnectionStage.deviceSelectedConnected)
                     HideOverlay()
                 Else
                     ' Core Server Connection Error
@@ -138,7 +137,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                         _firebaseClient.UnsubscribeToUserSystems()
                     End If
                     If Await SignInWithCredentialsAsync(GetUserLoginForm.tbxUserEmail.Text, GetUserLoginForm.tbxUserPass.Text) Then
-                        If Await SubscribeHeartBeatConfig(AddressOf OnSystemChangedAsync) Then
+                        If Await SubscribeUserSystemsAsync(AddressOf OnSystemChangedAsync) Then
                             RefreshStatusText(StringTable.GetText493())
                         Else
                             RefreshStatusText(StringTable.GetText494())
@@ -184,7 +183,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             Public Host As String
             Public Port As Integer
             Public StreamId As Integer
-            Public DeviceId As String
+            Public Protocol As String
             Public Owner As MainForm
 
             ''' <summary>
@@ -223,7 +222,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 Catch ex As Exception
                     Owner.Invoke(New MethodInvoker(Sub()
                                                        Owner.RefreshStatusText(String.Format(StringTable.GetText500(), ex.Message))
-                                                       Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
+                                                       Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
                                                    End Sub))
                 End Try
             End Sub
@@ -231,24 +230,24 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             Friend Sub ReportStarted()
                 Owner.RefreshStatusText(String.Format(StringTable.GetText498(), Host, Port, StreamId))
                 Owner.SyncUdpStreams()
-                Owner.SetDeviceStreamPort(Host, Port, DeviceId, StreamId.ToString(), StringTable.GetText20())
+                Owner.SetDeviceStreamPort(Host, Port, Protocol, StreamId.ToString(), StringTable.GetText20())
             End Sub
 
             Friend Sub ReportFailed()
                 Owner.RefreshStatusText(String.Format(StringTable.GetText499(), Host, Port))
-                Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
+                Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
             End Sub
         End Class
 
-        Friend NotInheritable Class UdpStartContext
+        Friend NotInheritable Class UdpStopContext
             Public Host As String
             Public Port As Integer
-            Public DeviceId As String
+            Public Protocol As String
             Public Owner As MainForm
 
             ''' <summary>
-            ''' Despite the class name, this removes the UDP stream for Host and Port. On success it
-            ''' clears the retry entries for that endpoint.
+            ''' Removes the UDP stream for Host and Port. On success it clears the retry entries for
+            ''' that endpoint.
             ''' </summary>
             Friend Sub Run()
                 Try
@@ -263,7 +262,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 Catch ex As Exception
                     Owner.Invoke(New MethodInvoker(Sub()
                                                        Owner.RefreshStatusText(String.Format(StringTable.GetText504(), ex.Message))
-                                                       Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
+                                                       Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
                                                    End Sub))
                 End Try
             End Sub
@@ -278,7 +277,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
             Friend Sub ReportFailed()
                 Owner.RefreshStatusText(String.Format(StringTable.GetText502(), Host, Port))
-                Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
+                Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
             End Sub
         End Class
 
@@ -298,7 +297,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             Public Host As String
             Public Port As Integer
             Public StreamId As Integer
-            Public DeviceId As String
+            Public Protocol As String
             Public Owner As MainForm
 
             ''' <summary>
@@ -326,12 +325,12 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 Catch ex As Exception
                     Owner.Invoke(New MethodInvoker(Sub()
                                                        Owner.RefreshStatusText(String.Format(StringTable.GetText506(), ex.Message))
-                                                       Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
+                                                       Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
                                                        ' The main connection form's local port and stream
                                                        ' status are touched only when Host equals
-                                                       ' Owner.ProductName and Port equals
-                                                       ' Owner.RetryCount.
-                                                       If Host = Owner.ProductName AndAlso Port = Owner.RetryCount Then
+                                                       ' Owner.SshHost and Port equals
+                                                       ' Owner.SshPort.
+                                                       If Host = Owner.SshHost AndAlso Port = Owner.SshPort Then
                                                            Owner.GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
                                                            Owner.GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText34()
                                                            Owner.GetCoreConnectionForm.SshConnStatusValue.BackColor = Owner._disconnectedColor
@@ -344,18 +343,18 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             Friend Sub ReportStarted()
                 Owner.RefreshStatusText(String.Format(StringTable.GetText503(), Host, Port, StreamId))
                 Owner.SyncTcpStreams()
-                Owner.SetDeviceStreamPort(Host, Port, DeviceId, StreamId.ToString(), StringTable.GetText20())
+                Owner.SetDeviceStreamPort(Host, Port, Protocol, StreamId.ToString(), StringTable.GetText20())
                 ' On success the main form's local port field shows the StreamId for this
                 ' endpoint.
-                If Host = Owner.ProductName AndAlso Port = Owner.RetryCount Then
+                If Host = Owner.SshHost AndAlso Port = Owner.SshPort Then
                     Owner.GetCoreConnectionForm.SshCloudPortValue.Text = StreamId.ToString()
                 End If
             End Sub
 
             Friend Sub ReportFailed()
                 Owner.RefreshStatusText(String.Format(StringTable.GetText505(), Host, Port))
-                Owner.SetDeviceStreamPort(Host, Port, DeviceId, String.Empty, StringTable.GetText21())
-                If Host = Owner.ProductName AndAlso Port = Owner.RetryCount Then
+                Owner.SetDeviceStreamPort(Host, Port, Protocol, String.Empty, StringTable.GetText21())
+                If Host = Owner.SshHost AndAlso Port = Owner.SshPort Then
                     Owner.GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
                     Owner.GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText34()
                     Owner.GetCoreConnectionForm.SshConnStatusValue.BackColor = Owner._disconnectedColor
@@ -365,9 +364,9 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         End Class
 
         Partial Friend NotInheritable Class PendingStreamContext
-            Public DeviceId As String
+            Public Host As String
             Public Port As Integer
-            Public DeviceId2 As String
+            Public Protocol As String
             Public Owner As MainForm
             Public RemoveSucceededCallback As ExceptionHandling.Callback
             Public FailureAction As ExceptionHandling.Callback

@@ -9,44 +9,44 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
 
-    Private Shared Function UnquoteValue(ByVal pin As String) As String
-        If String.IsNullOrEmpty(pin) Then Return String.Empty
+    Private Shared Function UnquoteValue(ByVal value As String) As String
+        If String.IsNullOrEmpty(value) Then Return String.Empty
 
-        Dim processedPin As String = pin.Trim()
+        Dim unquoted As String = value.Trim()
 
         ' If the value starts with an apostrophe, remove it
-        If processedPin.Length > 0 AndAlso processedPin(0) = "'"c Then
+        If unquoted.Length > 0 AndAlso unquoted(0) = "'"c Then
             ' Only one leading apostrophe is removed, and the text is trimmed again. For example,
             ' "' 1234" becomes "1234".
-            processedPin = processedPin.Substring(1).Trim()
+            unquoted = unquoted.Substring(1).Trim()
         End If
 
-        Return processedPin
+        Return unquoted
     End Function
 
-    Private Sub OnPortSettingChanged(key As String, val As Object, type As Firebase.Database.Streaming.FirebaseEventType)
+    Private Sub OnHeartBeatConfigChanged(key As String, val As Object, type As Firebase.Database.Streaming.FirebaseEventType)
 
-        If key = SU_ITEM__CLOUD_CONNECT_PORT Then
+        If key = SU_ITEM__HEART_BEAT_PERIOD Then
             Try
-                RemotePort = CUShort(val)
+                HeartBeatPeriod = CUShort(val)
             Catch ex As Exception
-                RemotePort = 15
-                ClientCount = 1
+                HeartBeatPeriod = 15
+                HeartBeatOffset = 1
             End Try
-        ElseIf key = SU_ITEM__FIREBASE_CAPABILITY_PORT Then
+        ElseIf key = SU_ITEM__HEART_BEAT_OFFSET Then
             Try
-                ClientCount = CUShort(val)
+                HeartBeatOffset = CUShort(val)
             Catch ex As Exception
-                RemotePort = 15
-                ClientCount = 1
+                HeartBeatPeriod = 15
+                HeartBeatOffset = 1
             End Try
         End If
 
-        ' ListenPort is always RemotePort + ClientCount, so a failed conversion of either setting
+        ' HeartBeatTimeout is always HeartBeatPeriod + HeartBeatOffset, so a failed conversion of either setting
         ' resets both to 15 and 1 and gives 16. The sum is a UShort, so a total above 65535 raises
         ' an overflow here, outside both Try blocks. The value is also the freshness window in
         ' minutes in IsRecentTimestamp.
-        ListenPort = CUShort(RemotePort + ClientCount)
+        HeartBeatTimeout = CUShort(HeartBeatPeriod + HeartBeatOffset)
     End Sub
 
     Private Function IsRecentTimestamp(ByVal vTimestamp As String) As Boolean
@@ -65,10 +65,10 @@ Partial Public Class MainForm
                     lParsed = lParsed.ToUniversalTime()
                 End If
 
-                ' A connection ListenPort or more minutes old counts as offline. With the fallback
+                ' A connection HeartBeatTimeout or more minutes old counts as offline. With the fallback
                 ' values that is 16 minutes. A timestamp in the future gives a negative difference
                 ' and counts as recent.
-                If DateDiff(DateInterval.Minute, lParsed, lNow) >= ListenPort Then
+                If DateDiff(DateInterval.Minute, lParsed, lNow) >= HeartBeatTimeout Then
                     Return False
                 End If
 
@@ -170,8 +170,8 @@ Partial Public Class MainForm
         Dim lTempDevice As CoreDiscoveredDeviceV1
         Dim vPortaction As Boolean = False
 
-        ' A model is excluded when it contains any Endpoints entry, ignoring case. An empty
-        ' Endpoints list excludes nothing, and vModelName must not be Nothing.
+        ' A model is excluded when it contains any ExcludedModelNames entry, ignoring case. An empty
+        ' ExcludedModelNames list excludes nothing, and vModelName must not be Nothing.
         If IsExcludedDevice(vDevice.Model) Then
 
         Else
@@ -281,10 +281,9 @@ Partial Public Class MainForm
                     ' Only remove if port action was not active
                     If vPortaction = False Then
                         ' An entry that still shows the remove action is not streaming by the
-                        ' status checks above. Its stream is started again before the entry is
-                        ' dropped.
+                        ' status checks above. Its stream is stopped before the entry is dropped.
                         If lTempKeyPair.Value.L4CloudPortAction = DEVICE_LIST__UDP_L4_PORT_ACTION_REMOVE_L4 Then
-                            StartDeviceStream(lTempKeyPair.Value)
+                            StopDeviceStream(lTempKeyPair.Value)
                         End If
 
                         vDevicesToRemove.Add(lTempKeyPair.Key)
@@ -326,7 +325,7 @@ Partial Public Class MainForm
     Private Function IsExcludedDevice(ByVal vModelName As String)
         Dim vMatch As Boolean = False
 
-        For Each lDeviceString In Endpoints
+        For Each lDeviceString In ExcludedModelNames
             If vModelName.ToLower.Contains(lDeviceString.ToLower) Then
                 ' Match found - exit the loop early
                 vMatch = True
@@ -349,12 +348,12 @@ Partial Public Class MainForm
         Return sKey
     End Function
 
-    Private Sub StartDeviceStream(o As CoreDiscoveredDeviceV1)
+    Private Sub StopDeviceStream(o As CoreDiscoveredDeviceV1)
         ' Every protocol other than UDP, including unknown ones, takes the TCP path.
         If o.DeviceProtocol.ToLower = L4ToGrpcClient.cPROT_L4_UDP_LOWER Then
-            StartUdpStreamTask(o.IP, o.DevicePort, o.DeviceProtocol)
+            QueueUdpStreamStop(o.IP, o.DevicePort, o.DeviceProtocol)
         Else
-            StartTcpStreamTask(o.IP, o.DevicePort, o.DeviceProtocol)
+            QueueTcpStreamStop(o.IP, o.DevicePort, o.DeviceProtocol)
         End If
     End Sub
 
@@ -483,8 +482,8 @@ Partial Public Class MainForm
                                     Dim lastAttemptTime As DateTime = _lastRetryTimes.GetOrAdd(lKey, DateTime.MinValue)
 
                                     ' Check retry limit
-                                    If attempts >= 3 Then
-                                        Log.Warning(DEVICE_LIST__UDP_LOG_RETRY_LIMIT, lDevice.IP, lDevice.DevicePort, 3)
+                                    If attempts >= MaxAttempts Then
+                                        Log.Warning(DEVICE_LIST__UDP_LOG_RETRY_LIMIT, lDevice.IP, lDevice.DevicePort, MaxAttempts)
                                         Continue For
                                     End If
 
@@ -501,7 +500,7 @@ Partial Public Class MainForm
                                     _connectionRetryCounts(lKey) = attempts + 1
                                     _lastRetryTimes(lKey) = DateTime.Now
 
-                                    Log.Information(DEVICE_LIST__UDP_LOG_RETRY_ATTEMPT, attempts + 1, 3, lDevice.IP, lDevice.DevicePort, timeSinceLastAttempt.TotalSeconds)
+                                    Log.Information(DEVICE_LIST__UDP_LOG_RETRY_ATTEMPT, attempts + 1, MaxAttempts, lDevice.IP, lDevice.DevicePort, timeSinceLastAttempt.TotalSeconds)
 
                                     _grpcClient.StartUdpDataStream(lDevice.IP, lDevice.DevicePort)
                                 End If
@@ -576,7 +575,7 @@ Partial Public Class MainForm
 
     End Sub
 
-    Friend Sub RefreshStatusText(ByVal vKey As String)
+    Friend Sub RefreshStatusText(ByVal vText As String)
         'Nothing here 
     End Sub
 
@@ -602,19 +601,16 @@ Partial Public Class MainForm
     End Sub
 
     Public Function FsGetAppNameAndVersion() As String
-        Dim AppVersionText As String = String.Empty
-
-        AppVersionText = "Version " + Application.ProductVersion
-        Return AppVersionText
+        Return "Version " + Application.ProductVersion
     End Function
 
-    Private Function MaskEmail(ByVal vPin As String) As String
-        If String.IsNullOrEmpty(vPin) Then
+    Private Function MaskEmail(ByVal vEmail As String) As String
+        If String.IsNullOrEmpty(vEmail) Then
             Return String.Empty
         End If
 
         Try
-            Dim vAtIndex As Integer = vPin.IndexOf("@"c)
+            Dim vAtIndex As Integer = vEmail.IndexOf("@"c)
 
             ' If no @ found, return asterisk only
             If vAtIndex <= 0 Then
@@ -622,8 +618,8 @@ Partial Public Class MainForm
             End If
 
             ' Get first letter and everything from first @ onwards
-            Dim firstLetter As String = vPin.Substring(0, 1)
-            Dim afterAtSymbol As String = vPin.Substring(vAtIndex)
+            Dim firstLetter As String = vEmail.Substring(0, 1)
+            Dim afterAtSymbol As String = vEmail.Substring(vAtIndex)
 
             ' Return: first letter + asterisk + everything after first @
             Return firstLetter & "*" & afterAtSymbol

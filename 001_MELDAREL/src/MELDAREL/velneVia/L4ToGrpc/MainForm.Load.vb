@@ -13,9 +13,9 @@ Partial Public Class MainForm
         End If
 
 #Region "Set initial Job Parameters"  'Initializes the Contol and then creates a handle
-        ProductName = Localization.StringTable.GetText465()
+        SshHost = Localization.StringTable.GetText465()
 
-        RetryCount = 22122   'Default
+        SshPort = 22122   'Default
 
         'Sets the title for the application.
         Me.Text = FsGetAppNameAndVersion()  'Creates a name for the application. Also populates the common object
@@ -52,7 +52,7 @@ Partial Public Class MainForm
         'Once the Form (whatever) object is instantiated, you need to prep the object before using it.
         GetWaitDialogForm().CreateControl()   'This insures that when the threaded user process starts, the handle already will be available
         ' Reading Handle forces the window handle to be created now, on the UI thread.
-        Dim BlewBy = GetWaitDialogForm().Handle
+        Dim waitDialogHandle = GetWaitDialogForm().Handle
         GetWaitDialogForm().SuspendLayout()
         GetWaitDialogForm().PerformLayout()   'Finishes the suspendLayout actions
         GetWaitDialogForm().ResumeLayout(False)
@@ -137,7 +137,7 @@ Partial Public Class MainForm
 #End Region
 
         ' This runs while the monitor task is already in progress.
-        Await ProcessDeviceAsync(ConnectionStage.Initial)
+        Await GoToStageAsync(ConnectionStage.Initial)
         ' This keeps the Async Sub pending until the monitor ends. A fault from the monitor is
         ' rethrown here, and because this is an Async Sub no caller can await it.
         Await _backgroundTask

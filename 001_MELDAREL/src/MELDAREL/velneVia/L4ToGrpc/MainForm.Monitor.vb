@@ -30,16 +30,8 @@ Partial Public Class MainForm
 
     End Sub
 
-    Private Sub ReloadDevices()
-        DisposeFirebaseClient()
-    End Sub
-
     Private Sub DisposeClient()
         _grpcClient.Dispose()
-    End Sub
-
-    Private Sub ReloadSystems()
-        DisposeFirebaseClient()
     End Sub
 
     ''' <summary>
@@ -50,18 +42,6 @@ Partial Public Class MainForm
         _discoveredDevices.Clear()
         _activeL4Streams.Clear()
         _deviceStreamsStaged.Clear()
-    End Sub
-
-    Private Sub ReloadGroups()
-        DisposeFirebaseClient()
-    End Sub
-
-    Private Sub ReloadSettings()
-        DisposeFirebaseClient()
-    End Sub
-
-    Private Sub ReloadAlerts()
-        DisposeFirebaseClient()
     End Sub
 
     Private Sub FocusPrimaryControl()
@@ -114,15 +94,11 @@ Partial Public Class MainForm
         GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
     End Sub
 
-    Private Sub ResetLoginPanel()
+    Private Sub RefreshSystemsConnectionStates()
         GetCoreSystemsForm.SyncConnectionState(True, String.Empty)
     End Sub
 
-    Private Sub HandleReconnect()
-        UnsubscribeUserSystems()
-    End Sub
-
-    Private Sub FocusLoginInput()
+    Private Sub FocusSystemsFilter()
         ' A failure to set focus is ignored.
         Try
             GetCoreSystemsForm.FilterTextBox.Focus()
@@ -134,7 +110,7 @@ Partial Public Class MainForm
     ''' Async Sub: callers get control back at the first Await and cannot wait for the reconnection
     ''' to finish.
     ''' </summary>
-    Private Async Sub StartAsyncWorker() Handles FrmUserCoreConnection.UserCoreDisconnect
+    Private Async Sub ReconnectAsync() Handles FrmUserCoreConnection.UserCoreDisconnect
         Serilog.Log.Information(StringTable.GetText450())
 
         ' Failure to clear the text is ignored so the restart still goes ahead.
@@ -144,10 +120,10 @@ Partial Public Class MainForm
         End Try
 
         ShowOverlay(StringTable.GetText451())
-        ' The short delay and DoEvents let the overlay paint before ProcessDeviceAsync starts.
+        ' The short delay and DoEvents let the overlay paint before GoToStageAsync starts.
         Await Task.Delay(50)
         Application.DoEvents()
-        Await ProcessDeviceAsync(ConnectionStage.Disconnected)
+        Await GoToStageAsync(ConnectionStage.Disconnected)
     End Sub
 
     Private Async Function RunMonitorAsync(cancellationToken As Threading.CancellationToken) As Task
@@ -165,7 +141,7 @@ Partial Public Class MainForm
                     If _grpcClient.Connected Then
 
                         ' Connected but not authorized sends the user back to sign-in through
-                        ' ProcessDeviceAsync with the Login stage.
+                        ' GoToStageAsync with the Login stage.
                         If Not _grpcClient.AuthorizedUser Then
                             GetCoreConnectionForm.Hide()
 
@@ -173,7 +149,7 @@ Partial Public Class MainForm
                                 ShowOverlay(StringTable.GetText451())
                                 Await Task.Delay(50)
                                 Application.DoEvents()
-                                Await ProcessDeviceAsync(ConnectionStage.Login)
+                                Await GoToStageAsync(ConnectionStage.Login)
                             End If
                         End If
 
@@ -195,7 +171,7 @@ Partial Public Class MainForm
                                 ShowOverlay(StringTable.GetText451())
                                 Await Task.Delay(50)
                                 Application.DoEvents()
-                                Await ProcessDeviceAsync(ConnectionStage.Disconnected)
+                                Await GoToStageAsync(ConnectionStage.Disconnected)
                             End If
                         End If
                     End If
@@ -203,7 +179,7 @@ Partial Public Class MainForm
                     Dim tcpStreamActive As Boolean
 
                     ' A failed status query is treated the same as an inactive stream.
-                    If Not _grpcClient.GetTcpDataStreamStatus(ProductName, RetryCount, tcpStreamActive) Then
+                    If Not _grpcClient.GetTcpDataStreamStatus(SshHost, SshPort, tcpStreamActive) Then
                         tcpStreamActive = False
                     End If
 
@@ -225,10 +201,10 @@ Partial Public Class MainForm
             End Try
 
             Try
-                ' Every 25 passes (25 × 200 = 5000) the login panel is reset and the counter
-                ' starts again.
+                ' Every 25 passes (25 × 200 = 5000) the systems grid's connection states are
+                ' refreshed and the counter starts again.
                 If waitedMilliseconds >= 5000 Then
-                    GetCoreSystemsForm.Invoke(New MethodInvoker(AddressOf ResetLoginPanel))
+                    GetCoreSystemsForm.Invoke(New MethodInvoker(AddressOf RefreshSystemsConnectionStates))
                     waitedMilliseconds = 0
                 End If
             Catch ex As Exception
@@ -245,7 +221,7 @@ Partial Public Class MainForm
         Return Await _firebaseClient.LoginAsyncUser(userName, password)
     End Function
 
-    Private Async Function SubscribeHeartBeatConfig(onSystemChanged As Action(Of String, FireBaseClient.System, FirebaseEventType)) As Task(Of Boolean)
+    Private Async Function SubscribeUserSystemsAsync(onSystemChanged As Action(Of String, FireBaseClient.System, FirebaseEventType)) As Task(Of Boolean)
         ' Returns False without a call to the service when there is no client or it is not signed
         ' in.
         If _firebaseClient Is Nothing Then
@@ -259,18 +235,18 @@ Partial Public Class MainForm
             Return Await _firebaseClient.SubscribeToUserSystems(onSystemChanged)
         Catch ex As Firebase.Database.FirebaseException When ex.Message.Contains(StringTable.GetText454()) OrElse ex.Message.Contains(StringTable.GetText455())
             RefreshStatusText(StringTable.GetText456())
-            StartAsyncWorker()
+            ReconnectAsync()
             Return False
         Catch ex As Net.Http.HttpRequestException When ex.Message.Contains(StringTable.GetText454()) OrElse ex.Message.Contains(StringTable.GetText455())
             RefreshStatusText(StringTable.GetText457())
-            StartAsyncWorker()
+            ReconnectAsync()
             Return False
         Catch ex As Exception
             If ex.InnerException IsNot Nothing AndAlso TypeOf ex.InnerException Is Net.Http.HttpRequestException Then
                 Dim httpException As Net.Http.HttpRequestException = CType(ex.InnerException, Net.Http.HttpRequestException)
                 If httpException.Message.Contains(StringTable.GetText454()) OrElse httpException.Message.Contains(StringTable.GetText455()) Then
                     RefreshStatusText(StringTable.GetText458())
-                    StartAsyncWorker()
+                    ReconnectAsync()
                     Return False
                 End If
             End If
@@ -281,10 +257,9 @@ Partial Public Class MainForm
     End Function
 
     ''' <summary>
-    ''' This overload is chosen by the callback's signature. It has no catch, so exceptions reach
-    ''' the caller.
+    ''' It has no catch, so exceptions reach the caller.
     ''' </summary>
-    Private Async Function SubscribeHeartBeatConfig(onSystemStateChanged As Action(Of String, String, Object, FirebaseEventType)) As Task(Of Boolean)
+    Private Async Function SubscribeAllUserSystemStatesAsync(onSystemStateChanged As Action(Of String, String, Object, FirebaseEventType)) As Task(Of Boolean)
         If _firebaseClient Is Nothing Then
             Return False
         End If

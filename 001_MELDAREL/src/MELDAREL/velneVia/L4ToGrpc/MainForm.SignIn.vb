@@ -13,7 +13,7 @@ Partial Public Class MainForm
 #Region "Private Methods"
 
 
-    Private Async Sub HandleStringPairAsync(ByVal thisEmail As String, ByVal thisPassword As String) Handles FrmUserLogin.UserLogin
+    Private Async Sub OnUserLoginAsync(ByVal thisEmail As String, ByVal thisPassword As String) Handles FrmUserLogin.UserLogin
 
         Log.Information(StringTable.GetText467(), MaskEmail(thisEmail))
         ShowOverlay(StringTable.GetText468())
@@ -27,8 +27,8 @@ Partial Public Class MainForm
         ' Credentials are kept in session state only after sign-in succeeds.
         If Await SignInWithCredentialsAsync(thisEmail, thisPassword) Then
 
-            _sessionState.Left = thisEmail
-            _sessionState.Right = thisPassword
+            _sessionState.Email = thisEmail
+            _sessionState.Password = thisPassword
 
             GetUserLoginForm().SaveLastEmail(thisEmail)
 
@@ -70,7 +70,7 @@ Partial Public Class MainForm
 
                     GetAccountSelectForm().LoadAccounts(oUsers, uid, thisEmail)
 
-                    Await ProcessDeviceAsync(ConnectionStage.AccountSelect)
+                    Await GoToStageAsync(ConnectionStage.AccountSelect)
 
                 Else
 
@@ -104,7 +104,7 @@ Partial Public Class MainForm
                        oUserProfile = UserProfile.Administrator OrElse oUserProfile = UserProfile.Installer Then
 
                         GetCoreSystemsForm().LogOutButton.Text = StringTable.GetText322()
-                        Await ProcessDeviceAsync(ConnectionStage.CoreSystems)
+                        Await GoToStageAsync(ConnectionStage.CoreSystems)
 
                     Else
 
@@ -206,7 +206,7 @@ Partial Public Class MainForm
         ' This button text differs from the one set when the account was picked automatically.
         GetCoreSystemsForm().LogOutButton.Text = StringTable.GetText253()
 
-        Await ProcessDeviceAsync(ConnectionStage.CoreSystems)
+        Await GoToStageAsync(ConnectionStage.CoreSystems)
 
         HideOverlay()
 
@@ -243,17 +243,17 @@ Partial Public Class MainForm
 
             GetAccountSelectForm().LoadAccounts(oUsers, uid, GetUserLoginForm().tbxUserEmail.Text)
 
-            Await ProcessDeviceAsync(ConnectionStage.AccountSelect)
+            Await GoToStageAsync(ConnectionStage.AccountSelect)
 
         Else
 
-            ' With at most one eligible account left, alerts are reloaded off the UI thread and
-            ' the flow returns to Login with no account selected.
-            Await Task.Run(AddressOf ReloadAlerts)
+            ' With at most one eligible account left, the Firebase client is disposed off the UI
+            ' thread and the flow returns to Login with no account selected.
+            Await Task.Run(AddressOf DisposeFirebaseClient)
 
             _userAuth = Nothing
 
-            Await ProcessDeviceAsync(ConnectionStage.Login)
+            Await GoToStageAsync(ConnectionStage.Login)
 
         End If
 
@@ -266,7 +266,7 @@ Partial Public Class MainForm
 
 
     ' Design/Pages
-    Private Async Sub LoadUiTask() Handles FrmUserAccountSelect.GoBackToLogin
+    Private Async Sub OnGoBackToLogin() Handles FrmUserAccountSelect.GoBackToLogin
 
         ShowOverlay(StringTable.GetText476())
 
@@ -274,12 +274,12 @@ Partial Public Class MainForm
 
         Application.DoEvents()
 
-        ' Settings load off the UI thread before the Login screen is shown.
-        Await Task.Run(AddressOf ReloadSettings)
+        ' The Firebase client is disposed off the UI thread before the Login screen is shown.
+        Await Task.Run(AddressOf DisposeFirebaseClient)
 
         _userAuth = Nothing
 
-        Await ProcessDeviceAsync(ConnectionStage.Login)
+        Await GoToStageAsync(ConnectionStage.Login)
 
         HideOverlay()
 

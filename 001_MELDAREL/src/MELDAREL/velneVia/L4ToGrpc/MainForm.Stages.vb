@@ -1,6 +1,5 @@
 Imports Firebase.Database.Streaming
 Imports FireBaseClient
-Imports MELDAREL.L4ToGrpc.L4ToGrpc
 Imports Localization
 Imports ExceptionHandling
 
@@ -9,14 +8,14 @@ Partial Public Class MainForm
     Inherits Form
 
 
-    Private Async Function ProcessDeviceAsync(ByVal stage As ConnectionStage) As Task
+    Private Async Function GoToStageAsync(ByVal stage As ConnectionStage) As Task
 
         If Me.InvokeRequired Then
 
             ' Marshals the call onto the UI thread. Invoke hands back the stage's task, and
             ' awaiting it lets the caller's await finish only when the stage is done, with its
             ' errors.
-            Await DirectCast(Me.Invoke(New Func(Of Task)(Function() Me.ProcessDeviceAsync(stage))), Task)
+            Await DirectCast(Me.Invoke(New Func(Of Task)(Function() Me.GoToStageAsync(stage))), Task)
             Return
 
         End If
@@ -29,7 +28,7 @@ Partial Public Class MainForm
 
                 If Me._grpcClient IsNot Nothing Then
 
-                    Await Task.Run(Sub() Me.ReloadDevices())
+                    Await Task.Run(Sub() Me.DisposeFirebaseClient())
 
                     ' Handlers are detached before the disconnect, so no discovery events reach a
                     ' client that is being disposed. Errors from detaching are ignored.
@@ -61,7 +60,7 @@ Partial Public Class MainForm
                     AddHandler Me._grpcClient.DeviceConnectDiscoveredAll, AddressOf Me.SyncDiscoveredDevices
                 End If
 
-                Await Task.Run(Sub() Me.ReloadSystems())
+                Await Task.Run(Sub() Me.DisposeFirebaseClient())
                 Await Task.Run(Sub() Me.ClearCaches())
 
                 Me.ScheduleRefresh()
@@ -150,20 +149,20 @@ Partial Public Class MainForm
 
                 End If
 
-                ' ListenPort is period plus offset, e.g. period 5000 and offset 20 give 5020.
+                ' HeartBeatTimeout is period plus offset, e.g. period 5000 and offset 20 give 5020.
                 ' Convert.ToUInt16 throws OverflowException if the sum is outside 0 to 65535, and
                 ' nothing in this method catches it.
-                Dim hearthConfig = Await Me.GetHeartBeatConfigAsync()
-                Me.RemotePort = hearthConfig.period
-                Me.ClientCount = hearthConfig.offset
-                Me.ListenPort = Convert.ToUInt16(hearthConfig.period + hearthConfig.offset)
+                Dim heartBeatConfig = Await Me.GetHeartBeatConfigAsync()
+                Me.HeartBeatPeriod = heartBeatConfig.period
+                Me.HeartBeatOffset = heartBeatConfig.offset
+                Me.HeartBeatTimeout = Convert.ToUInt16(heartBeatConfig.period + heartBeatConfig.offset)
 
-                Me.SubscribeHeartBeatConfig(New Action(Of String, Object, FirebaseEventType)(AddressOf Me.OnPortSettingChanged))
+                Me.SubscribeHeartBeatConfig(New Action(Of String, Object, FirebaseEventType)(AddressOf Me.OnHeartBeatConfigChanged))
                 ' Rows from a previous account are removed before the connection check and the
                 ' subscription that follow.
                 Me.GetCoreSystemsForm().UserCoreSystemsGrid.Rows.Clear()
-                Await Me.CheckConnectionAsync2()
-                Await Me.SubscribeHeartBeatConfig(New Action(Of String, FireBaseClient.System, FirebaseEventType)(AddressOf Me.OnSystemChangedAsync))
+                Await Me.SyncUserCoreSystemsAsync()
+                Await Me.SubscribeUserSystemsAsync(New Action(Of String, FireBaseClient.System, FirebaseEventType)(AddressOf Me.OnSystemChangedAsync))
 
                 Me.GetCoreSystemsForm().Show()
                 Me.HideOverlay()
@@ -220,7 +219,7 @@ Partial Public Class MainForm
                 Me.GetCoreConnectionForm().AdjustControlsWidthByProfile(isManufacturer)
                 Me.GetCoreConnectionForm().UpdateScrollBarVisibility()
 
-                Await Task.Run(Sub() Me.ReloadGroups())
+                Await Task.Run(Sub() Me.DisposeFirebaseClient())
 
                 Me.GetCoreSystemsForm().Hide()
                 Me.GetUserLoginForm().Hide()
@@ -233,7 +232,7 @@ Partial Public Class MainForm
 
             Case ConnectionStage.FromSystemsToDashboard
 
-                Await Me._EcoreDisconnect()
+                Await Me.CloseCoreConnectionAsync()
 
                 Me.HideOverlay()
                 Me.InitializeGrpcClient()
@@ -241,9 +240,9 @@ Partial Public Class MainForm
                 ' Both stored values must be non-empty; otherwise the flow returns to the login
                 ' stage. If SignInWithCredentialsAsync returns False, no stage change happens
                 ' here.
-                If Not Me._sessionState.Left = String.Empty AndAlso Not Me._sessionState.Right = String.Empty Then
+                If Not Me._sessionState.Email = String.Empty AndAlso Not Me._sessionState.Password = String.Empty Then
 
-                    If Await Me.SignInWithCredentialsAsync(Me._sessionState.Left, Me._sessionState.Right) Then
+                    If Await Me.SignInWithCredentialsAsync(Me._sessionState.Email, Me._sessionState.Password) Then
 
                         If Me._userAuth IsNot Nothing Then
                             ' Set before the profile query below, so the query runs against the
@@ -267,11 +266,11 @@ Partial Public Class MainForm
                                 ' it finishes.
                                 Await Task.Delay(50)
                                 Application.DoEvents()
-                                Await Me.ProcessDeviceAsync(ConnectionStage.ConnectDialogCorePortal)
+                                Await Me.GoToStageAsync(ConnectionStage.ConnectDialogCorePortal)
 
                             Case Else
 
-                                Await Me.ProcessDeviceAsync(ConnectionStage.ScanningForCoreService)
+                                Await Me.GoToStageAsync(ConnectionStage.ScanningForCoreService)
 
                         End Select
 
@@ -279,7 +278,7 @@ Partial Public Class MainForm
 
                 Else
 
-                    Await Me.ProcessDeviceAsync(ConnectionStage.ScanningForCoreService)
+                    Await Me.GoToStageAsync(ConnectionStage.ScanningForCoreService)
 
                 End If
 

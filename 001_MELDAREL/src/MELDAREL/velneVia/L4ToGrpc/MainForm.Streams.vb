@@ -1,6 +1,5 @@
 Imports System.Collections.Concurrent
 
-Imports L4ToGrpcClient
 Imports MELDAREL.velneVia.L4ToGrpc.Classes
 Imports Serilog
 Imports Firebase.Database.Streaming
@@ -13,7 +12,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
 #Region "Variable(s) Declaration(s)"
 
-        Friend Shadows ProductName As String
+        Friend SshHost As String
 
         ' Método para restaurar el estado de selección de checkboxes
         Private Sub SetUserCheckBoxes(updatedUids As List(Of String))
@@ -309,17 +308,17 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
         End Sub
 
-        Private Sub StartUdpStream(serverHost As String, serverPort As Integer, msg As String)
+        Private Sub StartUdpStream(serverHost As String, serverPort As Integer, protocol As String)
 
             ' A literal 0 is passed ByRef, so any id written back is discarded.
-            Call LaunchUdpStream(serverHost, serverPort, msg, 0)
+            Call LaunchUdpStream(serverHost, serverPort, protocol, 0)
 
 
         End Sub
 
-        Private Sub StartUdpStreamAsync(serverHost As String, serverPort As Integer, msg As String)
+        Private Sub StopUdpStream(serverHost As String, serverPort As Integer, protocol As String)
 
-            Call StartUdpStreamTask(serverHost, serverPort, msg)
+            Call QueueUdpStreamStop(serverHost, serverPort, protocol)
 
         End Sub
 
@@ -333,14 +332,14 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
         End Sub
 
-        Private Sub LaunchUdpStream(serverHost As String, serverPort As Integer, msg As String, ByRef id As Integer)
+        Private Sub LaunchUdpStream(serverHost As String, serverPort As Integer, protocol As String, ByRef id As Integer)
 
             If _grpcClient Is Nothing Then
                 RefreshStatusText(StringTable.GetText18())
                 Return
             End If
 
-            Call UpdateDeviceStreamPort(serverHost, serverPort, msg, StringTable.GetText19(), StringTable.GetText20())
+            Call UpdateDeviceStreamPort(serverHost, serverPort, protocol, StringTable.GetText19(), StringTable.GetText20())
 
             Dim streamId As Integer = -1
             Task.Run(Sub() StartUdpStreamWithPort(serverHost, serverPort, streamId))
@@ -354,14 +353,14 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' <summary>
         ''' Clears the first status text, then stops the UDP stream for this host on a pool thread.
         ''' </summary>
-        Private Sub StartUdpStreamTask(serverHost As String, serverPort As Integer, msg As String)
+        Private Sub QueueUdpStreamStop(serverHost As String, serverPort As Integer, protocol As String)
 
             If _grpcClient Is Nothing Then
                 RefreshStatusText(StringTable.GetText18())
                 Return
             End If
 
-            Call UpdateDeviceStreamPort(serverHost, serverPort, msg, String.Empty, StringTable.GetText21())
+            Call UpdateDeviceStreamPort(serverHost, serverPort, protocol, String.Empty, StringTable.GetText21())
 
             Task.Run(Sub() StopUdpStreamWithPort(serverHost, serverPort))
 
@@ -455,26 +454,26 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         End Sub
 
         ''' <summary>
-        ''' Calls ReconnectTcpStream, which starts a TCP stream to the given host and port.
+        ''' Calls QueueTcpStreamStart, which starts a TCP stream to the given host and port.
         ''' </summary>
-        Private Sub StopTcpStream(serverHost As String, serverPort As Integer, msg As String)
+        Private Sub StartTcpStream(serverHost As String, serverPort As Integer, protocol As String)
 
             Dim id As Integer
 
             id = 0
-            Call ReconnectTcpStream(serverHost, serverPort, msg, id)
+            Call QueueTcpStreamStart(serverHost, serverPort, protocol, id)
 
 
         End Sub
 
-        Private Sub StartTcpStreamAsync(serverHost As String, serverPort As Integer, msg As String)
+        Private Sub StopTcpStream(serverHost As String, serverPort As Integer, protocol As String)
 
-            Call StartTcpStreamTask(serverHost, serverPort, msg)
+            Call QueueTcpStreamStop(serverHost, serverPort, protocol)
 
 
         End Sub
 
-        Private Function ReconnectTcpStream(serverHost As String, serverPort As Integer, msg As String, ByRef id As Integer) As Boolean
+        Private Function QueueTcpStreamStart(serverHost As String, serverPort As Integer, protocol As String, ByRef id As Integer) As Boolean
 
             id = -1
 
@@ -485,18 +484,18 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
             End If
 
-            ' For the configured ProductName/RetryCount target, the first status text is left
+            ' For the configured SshHost/SshPort target, the first status text is left
             ' empty instead of using the usual text.
-            If serverHost = ProductName AndAlso serverPort = RetryCount Then
-                Call UpdateDeviceStreamPort(serverHost, serverPort, msg, String.Empty, StringTable.GetText20())
+            If serverHost = SshHost AndAlso serverPort = SshPort Then
+                Call UpdateDeviceStreamPort(serverHost, serverPort, protocol, String.Empty, StringTable.GetText20())
 
             Else
-                Call UpdateDeviceStreamPort(serverHost, serverPort, msg, StringTable.GetText19(), StringTable.GetText20())
+                Call UpdateDeviceStreamPort(serverHost, serverPort, protocol, StringTable.GetText19(), StringTable.GetText20())
 
             End If
 
             Dim streamId As Integer = -1
-            Task.Run(Sub() StartTcpStreamWithPort(serverHost, serverPort, streamId, msg))
+            Task.Run(Sub() StartTcpStreamWithPort(serverHost, serverPort, streamId, protocol))
             ' The queued task isn't awaited, so streamId is copied before StartTcpStreamWithPort
             ' can write the local port into it. Callers can't rely on id holding that port.
             id = streamId
@@ -513,7 +512,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' Queues a TCP stop for this host and port. True means only that a client existed and the
         ''' stop was queued.
         ''' </summary>
-        Private Function StartTcpStreamTask(serverHost As String, serverPort As Integer, msg As String) As Boolean
+        Private Function QueueTcpStreamStop(serverHost As String, serverPort As Integer, protocol As String) As Boolean
 
             If _grpcClient Is Nothing Then
                 RefreshStatusText(StringTable.GetText18())
@@ -522,10 +521,10 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
             End If
 
-            Call UpdateDeviceStreamPort(serverHost, serverPort, msg, String.Empty, StringTable.GetText21())
+            Call UpdateDeviceStreamPort(serverHost, serverPort, protocol, String.Empty, StringTable.GetText21())
 
 
-            Task.Run(Sub() StopTcpStreamWithPort(serverHost, serverPort, 0, msg))
+            Task.Run(Sub() StopTcpStreamWithPort(serverHost, serverPort, 0, protocol))
 
             Return True
 
@@ -631,25 +630,25 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' </summary>
         Private Sub OnAddTcpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.AddTcpConnection
             Call UpdateDeviceStreamPort(deviceAddr, port, prot, StringTable.GetText19(), StringTable.GetText20())
-            Dim context As New StreamStartContext With {.Host = deviceAddr, .Port = port, .DeviceId = prot, .Owner = Me}
+            Dim context As New StreamStartContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
             Task.Run(AddressOf context.Run)
         End Sub
 
         Private Sub OnRemoveTcpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.RemoveTcpConnection
             Call UpdateDeviceStreamPort(deviceAddr, port, prot, String.Empty, StringTable.GetText21())
-            Dim context As New PendingStreamContext With {.DeviceId = deviceAddr, .Port = port, .DeviceId2 = prot, .Owner = Me}
+            Dim context As New PendingStreamContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
             Task.Run(AddressOf context.TryRemoveStream)
         End Sub
 
         Private Sub OnAddUdpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.AddUdpConnection
             Call UpdateDeviceStreamPort(deviceAddr, port, prot, StringTable.GetText19(), StringTable.GetText20())
-            Dim context As New UdpRunContext With {.Host = deviceAddr, .Port = port, .DeviceId = prot, .Owner = Me}
+            Dim context As New UdpRunContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
             Task.Run(AddressOf context.Run)
         End Sub
 
         Private Sub OnRemoveUdpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.RemoveUdpConnection
             Call UpdateDeviceStreamPort(deviceAddr, port, prot, String.Empty, StringTable.GetText21())
-            Dim context As New UdpStartContext With {.Host = deviceAddr, .Port = port, .DeviceId = prot, .Owner = Me}
+            Dim context As New UdpStopContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
             Task.Run(AddressOf context.Run)
         End Sub
 
@@ -661,10 +660,10 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' </summary>
         Private Sub OnStartSshConnection() Handles FrmUserCoreConnection.StartSshConnection
             Dim active As Boolean
-            If _grpcClient IsNot Nothing AndAlso _grpcClient.GetTcpDataStreamActive(ProductName, RetryCount, active) Then
+            If _grpcClient IsNot Nothing AndAlso _grpcClient.GetTcpDataStreamActive(SshHost, SshPort, active) Then
                 OnConnectClick()
             End If
-            Dim context As New StreamStartContext With {.Host = ProductName, .Port = RetryCount, .DeviceId = L4ToGrpcClient.cPROT_L4_TCP_LOWER, .Owner = Me}
+            Dim context As New StreamStartContext With {.Host = SshHost, .Port = SshPort, .Protocol = L4ToGrpcClient.cPROT_L4_TCP_LOWER, .Owner = Me}
             Task.Run(AddressOf context.Run)
         End Sub
 
@@ -679,7 +678,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             If GetCoreConnectionForm().SshConnStatusValue.Text <> StringTable.GetText31() Then
 
                 If _grpcClient.Connected Then
-                    Serilog.Log.Information(StringTable.GetText32(), ProductName, RetryCount)
+                    Serilog.Log.Information(StringTable.GetText32(), SshHost, SshPort)
                     GetCoreConnectionForm().SshConnStatusValue.Text = StringTable.GetText31()
                     GetCoreConnectionForm().SshConnStatusValue.BackColor = _connectedColor
                     GetCoreConnectionForm().SshConnStatusValue.ForeColor = Color.White
@@ -687,7 +686,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 
                     Dim id As Integer = -1
                     ' The returned id is not used after this call.
-                    Call ReconnectTcpStream(ProductName, RetryCount, L4ToGrpcClient.cPROT_L4_TCP_LOWER, id)
+                    Call QueueTcpStreamStart(SshHost, SshPort, L4ToGrpcClient.cPROT_L4_TCP_LOWER, id)
 
                 Else
                     Serilog.Log.Warning(StringTable.GetText33())
@@ -704,14 +703,14 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             ' The button switches to the disconnected look before the stop is queued, whether or
             ' not the stop later succeeds.
             If GetCoreConnectionForm().SshConnStatusValue.Text <> StringTable.GetText34() Then
-                Serilog.Log.Information(StringTable.GetText35(), ProductName, RetryCount)
+                Serilog.Log.Information(StringTable.GetText35(), SshHost, SshPort)
                 GetCoreConnectionForm().SshConnStatusValue.Text = StringTable.GetText34()
                 GetCoreConnectionForm().SshConnStatusValue.BackColor = _disconnectedColor
                 GetCoreConnectionForm().SshConnStatusValue.ForeColor = Color.White
 
                 If _grpcClient.Connected Then
                     ' The label is cleared only when the stop was actually queued.
-                    If StartTcpStreamTask(ProductName, RetryCount, L4ToGrpcClient.cPROT_L4_TCP_LOWER) Then
+                    If QueueTcpStreamStop(SshHost, SshPort, L4ToGrpcClient.cPROT_L4_TCP_LOWER) Then
                         GetCoreConnectionForm().SshCloudPortValue.Text = String.Empty
 
                     End If

@@ -1,8 +1,5 @@
 Imports System.Collections.Concurrent
 Imports System.ComponentModel
-Imports L4ToGrpcClient
-Imports L4ToGrpcClient.Classes
-Imports L4ToGrpcClient.L4ToGrpcClient
 Imports Serilog
 Imports FireBaseClient
 Imports MELDAREL.velneVia.L4ToGrpc.Classes
@@ -19,19 +16,19 @@ Partial Public Class MainForm
     Friend Const DisabledFlag As Boolean = False
     Friend Const EmptyText As String = ""
     Friend Const DefaultPort As Integer = 60000
-    Friend ReadOnly Endpoints As String() = {Localization.StringTable.GetText9()}
-    Friend RetryCount As Integer
-    Friend ClientCount As UInt16
+    Friend ReadOnly ExcludedModelNames As String() = {Localization.StringTable.GetText9()}
+    Friend SshPort As Integer
+    Friend HeartBeatOffset As UInt16
     ''' <summary>
-    ''' UInt16 limits these ports to 0 to 65535.
+    ''' UInt16 limits these values to 0 to 65535.
     ''' </summary>
-    Friend RemotePort As UInt16
-    Friend ListenPort As UInt16
+    Friend HeartBeatPeriod As UInt16
+    Friend HeartBeatTimeout As UInt16
     Friend Const BatchSize As Integer = 200
     Friend Const AppTitle As String = "EVAC Cloud Connect"
     ' Keys of the heartbeat config in the cloud database.
-    Friend Const SU_ITEM__CLOUD_CONNECT_PORT As String = "period"
-    Friend Const SU_ITEM__FIREBASE_CAPABILITY_PORT As String = "offset"
+    Friend Const SU_ITEM__HEART_BEAT_PERIOD As String = "period"
+    Friend Const SU_ITEM__HEART_BEAT_OFFSET As String = "offset"
     ' The device grid's action texts and key separator, as the connection form compares them.
     Friend Shared ReadOnly DEVICE_LIST__UDP_L4_PORT_ACTION_ADD_L4 As String = Localization.StringTable.GetText21()
     Friend Shared ReadOnly DEVICE_LIST__UDP_L4_PORT_ACTION_REMOVE_L4 As String = Localization.StringTable.GetText20()
@@ -158,7 +155,7 @@ Partial Public Class MainForm
     End Sub
 
 #Region " Menu "
-    Private Sub OnFormClosing(sender As Object, e As CancelEventArgs) Handles MyBase.Closing
+    Private Sub ConfirmClose(sender As Object, e As CancelEventArgs) Handles MyBase.Closing
         ' Disabled means the close was already confirmed. Application.Exit raises Closing again,
         ' and that second pass must not ask again.
         If Not Me.Enabled Then Return
