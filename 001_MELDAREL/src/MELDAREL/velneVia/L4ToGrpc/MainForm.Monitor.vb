@@ -56,13 +56,13 @@ Partial Public Class MainForm
         GetCoreConnectionForm.CoreConnectionStatusShow.ForeColor = Color.Black
     End Sub
 
-    Private Sub ShowSecondaryStatusNeutral()
+    Private Sub ShowSshStatusNeutral()
         GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText57()
         GetCoreConnectionForm.SshConnStatusValue.BackColor = Color.DimGray
         GetCoreConnectionForm.SshConnStatusValue.ForeColor = Color.Black
     End Sub
 
-    Private Sub ClearStatusText()
+    Private Sub ClearSshCloudPort()
         GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
     End Sub
 
@@ -78,20 +78,16 @@ Partial Public Class MainForm
         GetCoreConnectionForm.CoreConnectionStatusShow.ForeColor = Color.Red
     End Sub
 
-    Private Sub ShowDeviceOnline()
+    Private Sub ShowSshConnected()
         GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText31()
         GetCoreConnectionForm.SshConnStatusValue.BackColor = _connectedColor
         GetCoreConnectionForm.SshConnStatusValue.ForeColor = Color.White
     End Sub
 
-    Private Sub ShowDeviceOffline()
+    Private Sub ShowSshDisconnected()
         GetCoreConnectionForm.SshConnStatusValue.Text = StringTable.GetText34()
         GetCoreConnectionForm.SshConnStatusValue.BackColor = _disconnectedColor
         GetCoreConnectionForm.SshConnStatusValue.ForeColor = Color.White
-    End Sub
-
-    Private Sub ClearDeviceStatusText()
-        GetCoreConnectionForm.SshCloudPortValue.Text = String.Empty
     End Sub
 
     Private Sub RefreshSystemsConnectionStates()
@@ -135,8 +131,8 @@ Partial Public Class MainForm
                 If _grpcClient Is Nothing Then
                     ' Invoke runs each update on the thread that owns the form.
                     GetCoreConnectionForm.Invoke(New MethodInvoker(AddressOf ShowStatusNeutral))
-                    GetCoreConnectionForm.Invoke(New MethodInvoker(AddressOf ShowSecondaryStatusNeutral))
-                    GetCoreConnectionForm.Invoke(New MethodInvoker(AddressOf ClearStatusText))
+                    GetCoreConnectionForm.Invoke(New MethodInvoker(AddressOf ShowSshStatusNeutral))
+                    GetCoreConnectionForm.Invoke(New MethodInvoker(AddressOf ClearSshCloudPort))
                 Else
                     If _grpcClient.Connected Then
 
@@ -184,12 +180,12 @@ Partial Public Class MainForm
                     End If
 
                     ' While the client still reports Connected and the stream is inactive, neither
-                    ' branch runs and the device indicator keeps its last value.
+                    ' branch runs and the SSH indicator keeps its last value.
                     If tcpStreamActive Then
-                        GetCoreConnectionForm.Invoke(New MethodInvoker(AddressOf ShowDeviceOnline))
+                        GetCoreConnectionForm.Invoke(New MethodInvoker(AddressOf ShowSshConnected))
                     ElseIf Not _grpcClient.Connected Then
-                        GetCoreConnectionForm.Invoke(New MethodInvoker(AddressOf ShowDeviceOffline))
-                        GetCoreConnectionForm.Invoke(New MethodInvoker(AddressOf ClearDeviceStatusText))
+                        GetCoreConnectionForm.Invoke(New MethodInvoker(AddressOf ShowSshDisconnected))
+                        GetCoreConnectionForm.Invoke(New MethodInvoker(AddressOf ClearSshCloudPort))
                     End If
                 End If
             Catch ex As Exception
