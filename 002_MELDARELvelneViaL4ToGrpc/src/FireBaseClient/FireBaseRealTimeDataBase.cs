@@ -339,7 +339,7 @@ namespace FireBaseClient
             return true;
         }
 
-        public void UnsubcriptionToHeartBeatConfig() => Swap(ref _heartBeatSubscription, null);
+        public void UnsubscribeFromHeartBeatConfig() => Swap(ref _heartBeatSubscription, null);
 
         private DatabaseSubscription NewSubscription(string path, Action<string, JsonNode, JsonNode> childChanged) =>
             new(path, OpenStreamAsync, () => _refreshAtUtc = DateTime.MinValue, childChanged);

@@ -828,7 +828,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             If _firebaseClient Is Nothing Then Return False
             If Not _firebaseClient.Logged Then Return False
 
-            Call _firebaseClient.UnsubcriptionToHeartBeatConfig()
+            Call _firebaseClient.UnsubscribeFromHeartBeatConfig()
             Return True
 
 
