@@ -340,21 +340,13 @@ Partial Public Class MainForm
         Running = 2
         Stopping = 3
         Stopped = 4
-        ' The stages GoToStageAsync handles, and the names its callers use for them.
-        ScanningForCoreService = 5
-        SelectingUserAccount = 6
-        ConnectDialogCorePortal = 7
-        DisplayingSystems = 8
-        FromSystemsToDashboard = 9
+        ' The stages GoToStageAsync handles.
+        Login = 5
+        AccountSelect = 6
+        CoreSystems = 7
+        Connected = 8
+        Disconnected = 9
         None = Idle
-        Initial = ScanningForCoreService
-        Login = ScanningForCoreService
-        AccountSelect = SelectingUserAccount
-        CoreSystems = ConnectDialogCorePortal
-        UsersAdminCert = ConnectDialogCorePortal
-        deviceSelectedConnected = DisplayingSystems
-        Connected = DisplayingSystems
-        Disconnected = FromSystemsToDashboard
     End Enum
 
     Private Structure SessionState

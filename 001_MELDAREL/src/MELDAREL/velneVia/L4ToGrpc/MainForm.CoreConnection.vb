@@ -74,7 +74,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                     _connectionInfo.Model = _grpcClient.CoreModel
                     ' The overlay stays up until the device stage finishes. If GoToStageAsync
                     ' throws, HideOverlay is not reached.
-                    Await GoToStageAsync(ConnectionStage.deviceSelectedConnected)
+                    Await GoToStageAsync(ConnectionStage.Connected)
                     HideOverlay()
                 Else
                     ' Core Server Connection Error

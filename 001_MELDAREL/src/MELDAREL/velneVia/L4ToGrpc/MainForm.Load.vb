@@ -137,7 +137,7 @@ Partial Public Class MainForm
 #End Region
 
         ' This runs while the monitor task is already in progress.
-        Await GoToStageAsync(ConnectionStage.Initial)
+        Await GoToStageAsync(ConnectionStage.Login)
         ' This keeps the Async Sub pending until the monitor ends. A fault from the monitor is
         ' rethrown here, and because this is an Async Sub no caller can await it.
         Await _backgroundTask

@@ -24,7 +24,7 @@ Partial Public Class MainForm
 
         Select Case stage
 
-            Case ConnectionStage.ScanningForCoreService
+            Case ConnectionStage.Login
 
                 If Me._grpcClient IsNot Nothing Then
 
@@ -76,7 +76,7 @@ Partial Public Class MainForm
                 Me.GetUserLoginForm().Show()
                 Me.GetUserLoginForm().Focus()
 
-            Case ConnectionStage.SelectingUserAccount
+            Case ConnectionStage.AccountSelect
 
                 Me.GetUserLoginForm().Hide()
                 Me.GetCoreSystemsForm().Hide()
@@ -87,7 +87,7 @@ Partial Public Class MainForm
                 Me.GetAccountSelectForm().Show()
                 Me.GetAccountSelectForm().Focus()
 
-            Case ConnectionStage.ConnectDialogCorePortal
+            Case ConnectionStage.CoreSystems
 
                 Me.GetAccountSelectForm().Hide()
                 Me.GetCoreConnectionForm().Hide()
@@ -167,7 +167,7 @@ Partial Public Class MainForm
                 Me.GetCoreSystemsForm().Show()
                 Me.HideOverlay()
 
-            Case ConnectionStage.DisplayingSystems
+            Case ConnectionStage.Connected
 
                 Me.GetCoreConnectionForm().SystemNameValue.Text = Me._connectionInfo.CoreName
                 Me.GetCoreConnectionForm().SystemAccountValue.Text = If(String.IsNullOrEmpty(Me._connectionInfo.SystemAccount), StringTable.GetText57(), Me._connectionInfo.SystemAccount)
@@ -224,13 +224,13 @@ Partial Public Class MainForm
                 Me.GetCoreSystemsForm().Hide()
                 Me.GetUserLoginForm().Hide()
 
-                ' Needs the client created during ScanningForCoreService. If that stage has not
+                ' Needs the client created during the Login stage. If that stage has not
                 ' run first, _grpcClient is Nothing here.
                 Me._grpcClient.StartDiscoverDeviceConnect()
 
                 Me.GetCoreConnectionForm().Show()
 
-            Case ConnectionStage.FromSystemsToDashboard
+            Case ConnectionStage.Disconnected
 
                 Await Me.CloseCoreConnectionAsync()
 
@@ -262,15 +262,15 @@ Partial Public Class MainForm
                                 Me.GetCoreSystemsForm().SetPreserveFilter()
                                 Me.ShowOverlay(StringTable.GetText463())
                                 ' The short delay and DoEvents let the overlay paint before the
-                                ' long systems load. ConnectDialogCorePortal hides it again when
+                                ' long systems load. The CoreSystems stage hides it again when
                                 ' it finishes.
                                 Await Task.Delay(50)
                                 Application.DoEvents()
-                                Await Me.GoToStageAsync(ConnectionStage.ConnectDialogCorePortal)
+                                Await Me.GoToStageAsync(ConnectionStage.CoreSystems)
 
                             Case Else
 
-                                Await Me.GoToStageAsync(ConnectionStage.ScanningForCoreService)
+                                Await Me.GoToStageAsync(ConnectionStage.Login)
 
                         End Select
 
@@ -278,7 +278,7 @@ Partial Public Class MainForm
 
                 Else
 
-                    Await Me.GoToStageAsync(ConnectionStage.ScanningForCoreService)
+                    Await Me.GoToStageAsync(ConnectionStage.Login)
 
                 End If
 

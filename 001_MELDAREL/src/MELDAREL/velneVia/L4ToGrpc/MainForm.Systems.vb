@@ -302,7 +302,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
                 'GRID REFRESH
                 Me.ScheduleRefresh()
 
-                If Me._currentState = ConnectionStage.UsersAdminCert Then
+                If Me._currentState = ConnectionStage.CoreSystems Then
                     'systemconStateUidCanDontExist = False (this parameter is used in case of "delete"...
                     Me.GetCoreSystemsForm().SyncConnectionState(False, mySystem.uid)
                 End If
