@@ -8,7 +8,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
 Partial Public Class MainForm
     Inherits Form
 
-    Partial Friend NotInheritable Class PendingStreamContext
+    Partial Friend NotInheritable Class TcpRemoveContext
 
         ''' <summary>
         ''' Any exception from the remove call, or from a callback that Invoke runs, ends in the
@@ -73,7 +73,7 @@ Partial Public Class MainForm
     ''' </summary>
     Friend NotInheritable Class StreamErrorReporter
         Public [Error] As Exception
-        Public Context As PendingStreamContext
+        Public Context As TcpRemoveContext
 
         Public Sub New()
         End Sub

@@ -179,7 +179,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             End Function
         End Class
 
-        Friend NotInheritable Class UdpRunContext
+        Friend NotInheritable Class UdpAddContext
             Public Host As String
             Public Port As Integer
             Public StreamId As Integer
@@ -239,7 +239,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             End Sub
         End Class
 
-        Friend NotInheritable Class UdpStopContext
+        Friend NotInheritable Class UdpRemoveContext
             Public Host As String
             Public Port As Integer
             Public Protocol As String
@@ -293,7 +293,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             End Function
         End Class
 
-        Friend NotInheritable Class StreamStartContext
+        Friend NotInheritable Class TcpAddContext
             Public Host As String
             Public Port As Integer
             Public StreamId As Integer
@@ -363,7 +363,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             End Sub
         End Class
 
-        Partial Friend NotInheritable Class PendingStreamContext
+        Partial Friend NotInheritable Class TcpRemoveContext
             Public Host As String
             Public Port As Integer
             Public Protocol As String

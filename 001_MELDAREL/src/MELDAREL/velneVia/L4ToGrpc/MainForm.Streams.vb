@@ -630,25 +630,25 @@ Namespace MELDAREL.velneVia.L4ToGrpc
         ''' </summary>
         Private Sub OnAddTcpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.AddTcpConnection
             Call UpdateDeviceStreamPort(deviceAddr, port, prot, StringTable.GetText19(), StringTable.GetText20())
-            Dim context As New StreamStartContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
+            Dim context As New TcpAddContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
             Task.Run(AddressOf context.Run)
         End Sub
 
         Private Sub OnRemoveTcpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.RemoveTcpConnection
             Call UpdateDeviceStreamPort(deviceAddr, port, prot, String.Empty, StringTable.GetText21())
-            Dim context As New PendingStreamContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
+            Dim context As New TcpRemoveContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
             Task.Run(AddressOf context.TryRemoveStream)
         End Sub
 
         Private Sub OnAddUdpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.AddUdpConnection
             Call UpdateDeviceStreamPort(deviceAddr, port, prot, StringTable.GetText19(), StringTable.GetText20())
-            Dim context As New UdpRunContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
+            Dim context As New UdpAddContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
             Task.Run(AddressOf context.Run)
         End Sub
 
         Private Sub OnRemoveUdpConnection(deviceAddr As String, port As Integer, prot As String) Handles FrmUserCoreConnection.RemoveUdpConnection
             Call UpdateDeviceStreamPort(deviceAddr, port, prot, String.Empty, StringTable.GetText21())
-            Dim context As New UdpStopContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
+            Dim context As New UdpRemoveContext With {.Host = deviceAddr, .Port = port, .Protocol = prot, .Owner = Me}
             Task.Run(AddressOf context.Run)
         End Sub
 
@@ -663,7 +663,7 @@ Namespace MELDAREL.velneVia.L4ToGrpc
             If _grpcClient IsNot Nothing AndAlso _grpcClient.GetTcpDataStreamActive(SshHost, SshPort, active) Then
                 OnConnectClick()
             End If
-            Dim context As New StreamStartContext With {.Host = SshHost, .Port = SshPort, .Protocol = L4ToGrpcClient.cPROT_L4_TCP_LOWER, .Owner = Me}
+            Dim context As New TcpAddContext With {.Host = SshHost, .Port = SshPort, .Protocol = L4ToGrpcClient.cPROT_L4_TCP_LOWER, .Owner = Me}
             Task.Run(AddressOf context.Run)
         End Sub
 
